@@ -543,4 +543,263 @@ Public Class DataAccess
 
     End Function
 
+
+    ''' <summary>
+    ''' Runs one branch of an area's stored procedure, as the methods above do, and fills
+    ''' resultado when it is a DataTable or a DataSet (one table per result set).
+    ''' </summary>
+    Private Function Ejecuta(sp As String, resultado As Object, ParamArray sqlParameter As SqlParameter()) As Boolean
+        _daError = String.Empty
+        Try
+            Dim ok As Boolean
+            If TypeOf resultado Is DataSet Then
+                ok = db.SqlExecuteSp(_sqlConexion, sp, sqlParameter, 30, CType(resultado, DataSet))
+            ElseIf TypeOf resultado Is DataTable Then
+                ok = db.SqlExecuteSp(_sqlConexion, sp, sqlParameter, 30, CType(resultado, DataTable))
+            Else
+                ok = db.SqlExecuteSp(_sqlConexion, sp, sqlParameter, 30)
+            End If
+            If Not ok Then _daError = db._dbError.ToString.Trim.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace("""", "")
+            Return ok
+        Catch ex As Exception
+            _daError = ex.Message.ToString.Trim.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace("""", "")
+            Return False
+        End Try
+    End Function
+
+    Public Function login(usuario As String, dt As DataTable) As Boolean
+        Return Ejecuta("sp_Usuarios", dt, New SqlParameter("@opcion", "login"), New SqlParameter("@usuario", usuario))
+    End Function
+
+    Public Function getUsuarios(dt As DataTable) As Boolean
+        Return Ejecuta("sp_Usuarios", dt, New SqlParameter("@opcion", "getUsuarios"))
+    End Function
+
+    Public Function getUsuario(usuario As String, dt As DataTable) As Boolean
+        Return Ejecuta("sp_Usuarios", dt, New SqlParameter("@opcion", "getUsuario"), New SqlParameter("@usuario", usuario))
+    End Function
+
+    Public Function insUsuario(usuario As String, nombre As String, password As String, correo As String, rfc As String, rfcR As String, usrAdmin As Boolean, usrCliente As Boolean, usrCuentas As Boolean, taxId As String) As Boolean
+        Return Ejecuta("sp_Usuarios", Nothing, New SqlParameter("@opcion", "insUsuario"), New SqlParameter("@usuario", usuario), New SqlParameter("@usrNombre", nombre),
+                       New SqlParameter("@usrPass", password), New SqlParameter("@usrCorreo", correo), New SqlParameter("@usrRfc", rfc), New SqlParameter("@usrRfc2", rfcR),
+                       New SqlParameter("@usrAdmin", usrAdmin), New SqlParameter("@usrCliente", usrCliente), New SqlParameter("@usrCuentas", usrCuentas), New SqlParameter("@taxId", taxId))
+    End Function
+
+    Public Function getPermisos(usrId As String, dt As DataTable) As Boolean
+        Return Ejecuta("sp_Usuarios", dt, New SqlParameter("@opcion", "getPermisos"), New SqlParameter("@usrId", usrId))
+    End Function
+
+    Public Function getUsuarioFiltroRfc(usrId As String, dt As DataTable) As Boolean
+        Return Ejecuta("sp_Usuarios", dt, New SqlParameter("@opcion", "getUsuarioFiltroRfc"), New SqlParameter("@usrId", usrId))
+    End Function
+
+    Public Function getUsuarioFiltroRfc2(usrId As String, dt As DataTable) As Boolean
+        Return Ejecuta("sp_Usuarios", dt, New SqlParameter("@opcion", "getUsuarioFiltroRfc2"), New SqlParameter("@usrId", usrId))
+    End Function
+
+    Public Function loadClientes(rfcEmisor As String, rfcReceptor As String, sort As String, dir As String, dt As DataTable) As Boolean
+        Return Ejecuta("sp_Clientes", dt, New SqlParameter("@opcion", "loadClientes"), New SqlParameter("@rfcEmisor", rfcEmisor), New SqlParameter("@rfc", rfcReceptor),
+                       New SqlParameter("@sort", sort), New SqlParameter("@dir", dir))
+    End Function
+
+    Public Function getCliente(clienteId As Integer, dt As DataTable) As Boolean
+        Return Ejecuta("sp_Clientes", dt, New SqlParameter("@opcion", "getCliente"), New SqlParameter("@clienteId", clienteId))
+    End Function
+
+    Public Function getClienteByRfc(rfc As String, rfcEmisor As String, taxId As String, dt As DataTable) As Boolean
+        Return Ejecuta("sp_Clientes", dt, New SqlParameter("@opcion", "getClienteByRfc"), New SqlParameter("@rfc", rfc), New SqlParameter("@rfcEmisor", rfcEmisor), New SqlParameter("@taxId", taxId))
+    End Function
+
+    Public Function getRfcCliente(rfc As String, rfcEmisor As String, taxId As String, dt As DataTable) As Boolean
+        Return Ejecuta("sp_Clientes", dt, New SqlParameter("@opcion", "getRfcCliente"), New SqlParameter("@rfc", rfc), New SqlParameter("@rfcEmisor", rfcEmisor), New SqlParameter("@taxId", taxId))
+    End Function
+
+    ''' <summary>
+    ''' A row of the "Clientes" sheet: RFC, name, mail, credit days, alert start, periodicity, mail
+    ''' sending ("1"), contact mail, phone, bank name, bank RFC, account, CLABE, issuer RFC, tax id.
+    ''' </summary>
+    Public Function insClientes(row As String()) As Boolean
+        Return Ejecuta("sp_Clientes", Nothing, New SqlParameter("@opcion", "insClienteExcel"), New SqlParameter("@rfc", row(0)), New SqlParameter("@nombre", row(1)),
+                       New SqlParameter("@correo", row(2)), New SqlParameter("@credito", row(3)), New SqlParameter("@inicio", row(4)), New SqlParameter("@periodicidad", row(5)),
+                       New SqlParameter("@envio", row(6) = "1"), New SqlParameter("@correoContacto", row(7)), New SqlParameter("@telefonoContacto", row(8)),
+                       New SqlParameter("@nombreBanco", row(9)), New SqlParameter("@rfcBanco", row(10)), New SqlParameter("@cuenta", row(11)), New SqlParameter("@clabe", row(12)),
+                       New SqlParameter("@rfcEmisor", row(13)), New SqlParameter("@taxId", row(14)))
+    End Function
+
+    Public Function loadBancosEditar(clienteId As String, dt As DataTable) As Boolean
+        Return Ejecuta("sp_Clientes", dt, New SqlParameter("@opcion", "loadBancosEditar"), New SqlParameter("@clienteId", clienteId))
+    End Function
+
+    Public Function getBancoCliente(rfc As String, dt As DataTable) As Boolean
+        Return Ejecuta("sp_Clientes", dt, New SqlParameter("@opcion", "getBancoCliente"), New SqlParameter("@rfc", rfc))
+    End Function
+
+    Public Function getEmisores(dt As DataTable) As Boolean
+        Return Ejecuta("sp_Emisores", dt, New SqlParameter("@opcion", "getEmisores"))
+    End Function
+
+    Public Function insEmisor(rfc, razonS, licencia, smtpD, smtpP, mail, mailP, mailA, mailUser, mailPass, mailDominio, serie, lugarExp, regimen, formato) As Boolean
+        Return Ejecuta("sp_Emisores", Nothing, New SqlParameter("@opcion", "insEmisor"), New SqlParameter("@rfc", rfc), New SqlParameter("@nombre", razonS),
+                       New SqlParameter("@licencia", licencia), New SqlParameter("@smtp", smtpD), New SqlParameter("@puertoSmtp", smtpP), New SqlParameter("@cuentaSalida", mail),
+                       New SqlParameter("@password", mailP), New SqlParameter("@autentificacionSsl", mailA), New SqlParameter("@usuario", mailUser),
+                       New SqlParameter("@mailPassword", mailPass), New SqlParameter("@dominio", mailDominio), New SqlParameter("@serie", serie),
+                       New SqlParameter("@lugarExp", lugarExp), New SqlParameter("@regimenFiscal", regimen), New SqlParameter("@formatoPdf", formato))
+    End Function
+
+    Public Function getLiencia(rfc As String, dt As DataTable) As Boolean
+        Return Ejecuta("sp_Emisores", dt, New SqlParameter("@opcion", "getLicencia"), New SqlParameter("@rfc", rfc))
+    End Function
+
+    Public Function loadRFCEmisor(dt As DataTable) As Boolean
+        Return Ejecuta("sp_Emisores", dt, New SqlParameter("@opcion", "loadRFCEmisor"))
+    End Function
+
+    Public Function loadBancos(dt As DataTable, rfcEmisor As String, opcion As String) As Boolean
+        Return Ejecuta("sp_Bancos", dt, New SqlParameter("@opcion", opcion), New SqlParameter("@rfcEmisores", rfcEmisor))
+    End Function
+
+    Public Function getBanco(bancoId As Integer, dt As DataTable) As Boolean
+        Return Ejecuta("sp_Bancos", dt, New SqlParameter("@opcion", "getBanco"), New SqlParameter("@bancoId", bancoId))
+    End Function
+
+    Public Function delBanco(bancoId As String) As Boolean
+        Return Ejecuta("sp_Bancos", Nothing, New SqlParameter("@opcion", "delBanco"), New SqlParameter("@bancoId", bancoId))
+    End Function
+
+    Public Function loadBancoEmisorPago(rfc As String, dt As DataTable) As Boolean
+        Return Ejecuta("sp_Bancos", dt, New SqlParameter("@opcion", "loadBancoEmisorPago"), New SqlParameter("@rfc", rfc))
+    End Function
+
+    Public Function getFacturas(serie As String, folio As String, rfcE As String, rfcR As String, fecha1 As String, fecha2 As String, sort As String, dir As String, estatus As String, usrRfc As String, usrRfc2 As String, usrAdmin As String, dt As DataTable, facturaId As String) As Boolean
+        Return Ejecuta("sp_Facturas", dt, New SqlParameter("@opcion", "getFacturas"), New SqlParameter("@serie", serie), New SqlParameter("@folio", folio),
+                       New SqlParameter("@rfcE", rfcE), New SqlParameter("@rfcR", rfcR), New SqlParameter("@fecha1", fecha1), New SqlParameter("@fecha2", fecha2),
+                       New SqlParameter("@sort", sort), New SqlParameter("@dir", dir), New SqlParameter("@estatus", estatus), New SqlParameter("@usrRfc", usrRfc),
+                       New SqlParameter("@usrRfc2", usrRfc2), New SqlParameter("@usrAdmin", usrAdmin), New SqlParameter("@facturaId", facturaId))
+    End Function
+
+    Public Function loadEstatus(dt As DataTable) As Boolean
+        Return Ejecuta("sp_Facturas", dt, New SqlParameter("@opcion", "loadEstatus"))
+    End Function
+
+    Public Function getRechazo(rfcE As String, rfcR As String, fecha1 As String, fecha2 As String, sort As String, dir As String, estatus As String, dt As DataTable) As Boolean
+        Return Ejecuta("sp_Facturas", dt, New SqlParameter("@opcion", "getRechazo"), New SqlParameter("@rfcE", rfcE), New SqlParameter("@rfcR", rfcR),
+                       New SqlParameter("@fecha1", fecha1), New SqlParameter("@fecha2", fecha2), New SqlParameter("@sort", sort), New SqlParameter("@dir", dir),
+                       New SqlParameter("@estatus", estatus))
+    End Function
+
+    Public Function getReportes(dt As DataTable) As Boolean
+        Return Ejecuta("sp_Facturas", dt, New SqlParameter("@opcion", "getReportes"))
+    End Function
+
+    Public Function getConsulta(facturaId As String, dt As DataTable) As Boolean
+        Return Ejecuta("sp_Facturas", dt, New SqlParameter("@opcion", "getConsulta"), New SqlParameter("@facturaId", facturaId))
+    End Function
+
+    Public Function insCfd(xml As String, estatus As String, cadenaOriginal As String, estatusSat As String, version As String, dt As DataTable) As Boolean
+        Return Ejecuta("sp_Facturas", dt, New SqlParameter("@opcion", "insCfd"), New SqlParameter("@xml", xml), New SqlParameter("@estatus", estatus),
+                       New SqlParameter("@cadenaOriginal", cadenaOriginal), New SqlParameter("@estatusSat", estatusSat), New SqlParameter("@version", version))
+    End Function
+
+    Public Function getRFC(tipo As String, facturaId As String, dt As DataTable) As Boolean
+        Return Ejecuta("sp_Facturas", dt, New SqlParameter("@opcion", "getRFC"), New SqlParameter("@tipo", tipo), New SqlParameter("@facturaId", facturaId))
+    End Function
+
+    Public Function RevisaRFC(tipo As String, rfc As String, dt As DataTable) As Boolean
+        Return Ejecuta("sp_Facturas", dt, New SqlParameter("@opcion", "RevisaRFC"), New SqlParameter("@tipo", tipo), New SqlParameter("@rfc", rfc))
+    End Function
+
+    Public Function loadMoneda(dt As DataTable) As Boolean
+        Return Ejecuta("sp_Pagos", dt, New SqlParameter("@opcion", "loadMoneda"))
+    End Function
+
+    Public Function loadFormaPago(dt As DataTable) As Boolean
+        Return Ejecuta("sp_Pagos", dt, New SqlParameter("@opcion", "loadFormaPago"))
+    End Function
+
+    Public Function loadPagos(start As String, limit As String, sort As String, dir As String, facturaId As String, dt As DataTable) As Boolean
+        Return Ejecuta("sp_Pagos", dt, New SqlParameter("@opcion", "loadPagos"), New SqlParameter("@start", start), New SqlParameter("@limit", limit),
+                       New SqlParameter("@sort", sort), New SqlParameter("@dir", dir), New SqlParameter("@facturaId", facturaId))
+    End Function
+
+    ''' <summary>
+    ''' The last table of ds names the tables before it.
+    ''' </summary>
+    Public Function getPago(facturaId As String, pagoId As String, ds As DataSet) As Boolean
+        Return Ejecuta("sp_Pagos", ds, New SqlParameter("@opcion", "getPago"), New SqlParameter("@facturaId", facturaId), New SqlParameter("@pagoId", pagoId))
+    End Function
+
+    Public Function getPagoEdit(pagoId As String, dt As DataTable) As Boolean
+        Return Ejecuta("sp_Pagos", dt, New SqlParameter("@opcion", "getPagoEdit"), New SqlParameter("@pagoId", pagoId))
+    End Function
+
+    Public Function loadInfoPago(pagoId As String, dt As DataTable) As Boolean
+        Return Ejecuta("sp_Pagos", dt, New SqlParameter("@opcion", "loadInfoPago"), New SqlParameter("@pagoId", pagoId))
+    End Function
+
+    Public Function loadInfoDR(pagoId As String, dt As DataTable) As Boolean
+        Return Ejecuta("sp_Pagos", dt, New SqlParameter("@opcion", "loadInfoDR"), New SqlParameter("@pagoId", pagoId))
+    End Function
+
+    Private Function ParametrosPago(opcion As String, pago As Pagos, archivo As Byte()) As List(Of SqlParameter)
+        Return New List(Of SqlParameter) From {New SqlParameter("@opcion", opcion), New SqlParameter("@archivo", archivo), New SqlParameter("@noOperacion", pago.noOperacion),
+            New SqlParameter("@fecha", pago.fecha), New SqlParameter("@moneda", pago.moneda), New SqlParameter("@tipoCambio", pago.tipoCambio), New SqlParameter("@banco", pago.banco),
+            New SqlParameter("@cuentaBeneficiario", pago.cuentaBeneficiario), New SqlParameter("@monto", pago.monto), New SqlParameter("@formaPago", pago.formaPago),
+            New SqlParameter("@nombreArchivo", pago.nombreArchivo), New SqlParameter("@comentario", pago.comentario), New SqlParameter("@bancoId", pago.bancoid),
+            New SqlParameter("@bancoEmisor", pago.bancoEmisor), New SqlParameter("@rfcBancoEmisor", pago.rfcBancoEmisor), New SqlParameter("@cuentaOrdenante", pago.cuentaOrdenante),
+            New SqlParameter("@rfcCuentaBen", pago.rfcCuentaBen)}
+    End Function
+
+    ''' <summary>
+    ''' Saves one payment with its PDF and returns its PAGOID in dt.
+    ''' </summary>
+    Public Function insFacturasAPago(archivo As Byte(), pago As Pagos, dt As DataTable) As Boolean
+        Return Ejecuta("sp_Pagos", dt, ParametrosPago("insFacturasAPago", pago, archivo).ToArray())
+    End Function
+
+    Public Function updFacturasAPago(factura As Facturas, pagoId As String, pago As Pagos) As Boolean
+        Return Ejecuta("sp_Pagos", Nothing, New SqlParameter("@opcion", "updFacturasAPago"), New SqlParameter("@pagoId", pagoId), New SqlParameter("@facturaId", factura.ID),
+                       New SqlParameter("@importe", factura.APLICAMONTO), New SqlParameter("@tipoCambioDR", factura.TIPOCAMBIODR), New SqlParameter("@parcialidad", factura.parcialidad))
+    End Function
+
+    Public Function insFacturaAPagos(factura As Facturas, archivo As Byte(), pago As Pagos) As Boolean
+        Dim sqlParameter As List(Of SqlParameter) = ParametrosPago("insFacturaAPagos", pago, archivo)
+        sqlParameter.AddRange({New SqlParameter("@facturaId", factura.ID), New SqlParameter("@tipoCambioDR", pago.tipoCambioDR), New SqlParameter("@parcialidad", pago.parcialidad)})
+        Return Ejecuta("sp_Pagos", Nothing, sqlParameter.ToArray())
+    End Function
+
+    Public Function updEstatusPago(relacion As String, id As String, motivo As String, saldos As String) As Boolean
+        Return Ejecuta("UpdEstatusPago", Nothing, New SqlParameter("@opcion", "updEstatusPago"), New SqlParameter("@relacion", relacion), New SqlParameter("@id", id),
+                       New SqlParameter("@comentarios", motivo), New SqlParameter("@saldos", saldos))
+    End Function
+
+    Public Function updEditPago(xmlPago As String) As Boolean
+        Return Ejecuta("UpdEstatusPago", Nothing, New SqlParameter("@opcion", "updEditPago"), New SqlParameter("@xmlPago", xmlPago))
+    End Function
+
+    Public Function loadNotas(rfcEmisor As String, rfcReceptor As String, dt As DataTable) As Boolean
+        Return Ejecuta("sp_insNotas", dt, New SqlParameter("@opcion", "loadNotas"), New SqlParameter("@rfcEmisor", rfcEmisor), New SqlParameter("@rfcReceptor", rfcReceptor))
+    End Function
+
+    Public Function loadNotasAplicadas(start As String, limit As String, sort As String, dir As String, facturaId As String, dt As DataTable) As Boolean
+        Return Ejecuta("sp_insNotas", dt, New SqlParameter("@opcion", "loadNotasAplicadas"), New SqlParameter("@sort", sort), New SqlParameter("@dir", dir), New SqlParameter("@facturaId", facturaId))
+    End Function
+
+    Public Function insSaldarSinComplemento(facturaId As String, motivoId As String, fechaSaldada As Integer, fechaAplicada As String, comentario As String, monto As String, usuario As String) As Boolean
+        Return Ejecuta("sp_insNotas", Nothing, New SqlParameter("@opcion", "insSaldarSinComplemento"), New SqlParameter("@facturaId", facturaId), New SqlParameter("@motivoId", motivoId),
+                       New SqlParameter("@fechaSaldada", fechaSaldada), New SqlParameter("@fechaAplicada", fechaAplicada), New SqlParameter("@comentario", comentario),
+                       New SqlParameter("@importe", monto), New SqlParameter("@usuario", usuario))
+    End Function
+
+    Public Function loadFSaldada(facturaId As String, dt As DataTable) As Boolean
+        Return Ejecuta("sp_insNotas", dt, New SqlParameter("@opcion", "loadFSaldada"), New SqlParameter("@facturaId", facturaId))
+    End Function
+
+    Public Function getImgBienvenida(dt As DataTable) As Boolean
+        Return Ejecuta("sp_Imagen", dt, New SqlParameter("@opcion", "getImgBienvenida"))
+    End Function
+
+    Public Function insImgBienvenida(imagen As Byte()) As Boolean
+        Return Ejecuta("sp_Imagen", Nothing, New SqlParameter("@opcion", "insImgBienvenida"), New SqlParameter("@imagen", imagen))
+    End Function
+
 End Class

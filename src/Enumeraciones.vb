@@ -51,4 +51,18 @@ Public Class Enumeraciones
     End Property
 
 
+    ''' <summary>
+    ''' Finds the member of the enum T whose XmlEnum name (or, without one, its own name) is code.
+    ''' </summary>
+    Public Function GetEnum(Of T)(code As String, ByRef value As T) As Boolean
+        For Each member In GetType(T).GetFields(Reflection.BindingFlags.Public Or Reflection.BindingFlags.Static)
+            Dim xmlEnum = CType(Attribute.GetCustomAttribute(member, GetType(Xml.Serialization.XmlEnumAttribute)), Xml.Serialization.XmlEnumAttribute)
+            If If(xmlEnum?.Name, member.Name) = code Then
+                value = member.GetValue(Nothing)
+                Return True
+            End If
+        Next
+        Return False
+    End Function
+
 End Class

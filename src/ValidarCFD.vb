@@ -337,7 +337,7 @@ Public Class ValidarCFD
             _rdMailParam.Close()
             _rdMailParam.Dispose()
             _dsReportParam.Dispose()
-            If Not Mail.sendMail(mStr.ToString(), strCorreo, strDestino, strCopia, strCopiaOculta, rutaPdfCorreo, True) Then
+            If Not Mail.sendMail(_strRfcEmisor, mStr.ToString(), strCorreo, strDestino, strCopia, strCopiaOculta, True, rutaPdfCorreo) Then
                 mStrBody.Append("Modulo:Envia Correo<br><br>")
                 mStrBody.Append("Descripcion:<br>" & Mail._mailError & "<br>")
                 _resultado = "Clase Correo " & mStrBody.ToString()

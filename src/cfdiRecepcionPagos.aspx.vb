@@ -440,7 +440,7 @@ Partial Public Class remote
         For Each Itm As String In ListaRFC
             If Me.DataAccess.getRFC(Itm, facturaid, ListaRes) Then
                 If ListaRes.Rows.Count > 0 Then
-                    RFCValor = ListaRes(0)(0).ToString
+                    RFCValor = ListaRes.Rows(0)(0).ToString
                     ListaRes.Clear()
                 Else
                     respuesta = "{ success:false,msg:'Hubo un problema al obtener el RFC " & Itm & " de esta Factura, favor de contactar al equipo de Soporte'}"

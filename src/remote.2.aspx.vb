@@ -168,7 +168,7 @@ Partial Public Class remote
 
         'Inserta usuario
         If String.Equals(pass, passRC) Then
-            pass = Encrypt(pass, "PASSPHRASE_PLACEHOLDER", "SALT_PLACEHOLDER", "SHA1", 2, "IV16_PLACEHOLDER", 256)
+            pass = encryption.Encrypt(pass, "PASSPHRASE_PLACEHOLDER", "SALT_PLACEHOLDER", "SHA1", 2, "IV16_PLACEHOLDER", 256)
 
             If DataAccess.insUsuario(usuario, nombre, pass, correo, rfc, rfcR, adm, clnt, cxc, taxId) Then
                 msg = "{ success:true, msg:'Usuario actualizado correctamente'}"
@@ -271,7 +271,7 @@ Partial Public Class remote
                     sb.Append("</table>")
 
                     'Encripta
-                    pass = Encrypt(pass, "PASSPHRASE_PLACEHOLDER", "SALT_PLACEHOLDER", "SHA1", 2, "IV16_PLACEHOLDER", 256)
+                    pass = encryption.Encrypt(pass, "PASSPHRASE_PLACEHOLDER", "SALT_PLACEHOLDER", "SHA1", 2, "IV16_PLACEHOLDER", 256)
 
                     If DataAccess.updPassword(id, pass) Then
                         msg = "{ success:true, msg:'Usuario actualizado correctamente'}"

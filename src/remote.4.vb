@@ -162,7 +162,7 @@ Partial Public Class remote
     End Function
 
     Public Sub loadRFCEmisor_Banco()
-        Dim dt As New Data.DataTable
+        Dim dt As New DataTable
 
         Dim stringWriter As New StringWriter()
 
@@ -201,7 +201,7 @@ Partial Public Class remote
         clienteId = Request.Params("clienteId").ToString().Trim()
 
 
-        Dim dt As New Data.DataTable
+        Dim dt As New DataTable
         Dim stringWriter As New StringWriter()
         Dim jsonWriter As New JsonTextWriter(stringWriter)
         If DataAccess.loadBancosEditar(clienteId, dt) Then
@@ -257,7 +257,7 @@ Partial Public Class remote
     Public Sub getPagoEdit()
         Dim msg = String.Empty, pagoId As String
         pagoId = Request.Params("pagoId").Trim()
-        Dim dt As New Data.DataTable
+        Dim dt As New DataTable
         If DataAccess.getPagoEdit(pagoId, dt) Then
 
             Dim doctosIdrelacion(dt.Rows.Count - 1) As String
@@ -282,7 +282,7 @@ Partial Public Class remote
     Public Sub loadInfoPago()
         Dim pagoId As String = Request.Params("pagoId").ToString().Trim()
 
-        Dim dt As New Data.DataTable
+        Dim dt As New DataTable
         Dim stringWriter As New StringWriter()
         Dim jsonWriter As New JsonTextWriter(stringWriter)
         If DataAccess.loadInfoPago(pagoId, dt) Then
@@ -334,7 +334,7 @@ Partial Public Class remote
     Public Sub loadInfoDR()
         Dim pagoId As String = Request.Params("pagoId").ToString().Trim()
 
-        Dim dt As New Data.DataTable
+        Dim dt As New DataTable
         Dim stringWriter As New StringWriter()
         Dim jsonWriter As New JsonTextWriter(stringWriter)
         If DataAccess.loadInfoDR(pagoId, dt) Then

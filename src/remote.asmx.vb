@@ -153,7 +153,7 @@ Partial Public Class remote
         param1 = Request.Params("param1").Trim()
         param2 = Request.Params("param2").Trim()
         cadena = param1 & "|" & param2
-        cadenaEncrypt = encryption.Encrypt(cadena, "PASSPHRASE_PLACEHOLDER", "SALT_PLACEHOLDER", "SHA1", 2, "IV_PLACEHOLDER16", 256)
+        cadenaEncrypt = encryption.Encrypt(cadena, "PASSPHRASE_PLACEHOLDER", "SALT_PLACEHOLDER", "SHA1", 2, "IV16_PLACEHOLDER", 256)
         cadenaEncrypt = cadenaEncrypt.Replace("+", "-")
         result = "{ success:true, msg:'" & cadenaEncrypt & "'}"
         Response.ContentType = "text/html"

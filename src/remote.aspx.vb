@@ -191,7 +191,7 @@ Partial Public Class remote
             Dim v As New Version
             If DataAccess.login(user, dt) Then
                 If dt.Rows.Count > 0 Then
-                    If String.Compare(pass, encrypt.encryption.Decrypt(CStr(dt.Rows(0).Item("401password")), "PASSPHRASE", "SALT_VALUE", "SHA1", 2, "INIT_VECTOR_16CH", 256)) = 0 Then
+                    If String.Compare(pass, encrypt.encryption.Decrypt(CStr(dt.Rows(0).Item("401password")), "PASSPHRASE_PLACEHOLDER", "SALT_PLACEHOLDER", "SHA1", 2, "IV16_PLACEHOLDER", 256)) = 0 Then
                         s.Session("usrId") = dt.Rows(0).Item("401id").ToString.Trim
                         s.Session("usuario") = dt.Rows(0).Item("401usuario").ToString.Trim
                         s.Session("nombre") = dt.Rows(0).Item("401nombre").ToString.Trim
@@ -250,7 +250,7 @@ Partial Public Class remote
         msg.Append("</table>")
 
         Dim success As String = String.Empty
-        pass = encrypt.encryption.Encrypt(pass, "PASSPHRASE", "SALT_VALUE", "SHA1", 2, "INIT_VECTOR_16CH", 256)
+        pass = encrypt.encryption.Encrypt(pass, "PASSPHRASE_PLACEHOLDER", "SALT_PLACEHOLDER", "SHA1", 2, "IV16_PLACEHOLDER", 256)
         If DataAccess.updPassword(id, pass) Then
             success = "{ success:true, msg:'Usuario actualizado correctamente'}"
 
