@@ -431,9 +431,27 @@ Public Class ValidarCFD
 
     End Function
 
+    ''' <summary>
+    ''' Asks the SAT's CFDI consultation service (the UrlWsSat setting) for the invoice's state and
+    ''' leaves it in _resultado. True only when the state is "Vigente".
+    ''' </summary>
     Public Function validarWsSat(ByRef _strVersion As String, ByRef strRfcEmisor As String, ByRef strRfcReceptor As String, ByRef _strTotal As String, ByRef _strUuid As String) As Boolean
-
-      
+        Try
+            Dim expresion As String = "?re=" & strRfcEmisor & "&rr=" & strRfcReceptor & "&tt=" & _strTotal & "&id=" & _strUuid
+            Dim soap As String = "<soapenv:Envelope xmlns:soapenv=""http://schemas.xmlsoap.org/soap/envelope/"" xmlns:tem=""http://tempuri.org/""><soapenv:Body><tem:Consulta><tem:expresionImpresa>" &
+                System.Security.SecurityElement.Escape(expresion) & "</tem:expresionImpresa></tem:Consulta></soapenv:Body></soapenv:Envelope>"
+            Using cliente As New Net.WebClient With {.Encoding = Text.Encoding.UTF8}
+                cliente.Headers.Add("Content-Type", "text/xml; charset=utf-8")
+                cliente.Headers.Add("SOAPAction", "http://tempuri.org/IConsultaCFDIService/Consulta")
+                Dim respuesta As New XmlDocument With {.XmlResolver = Nothing}
+                respuesta.LoadXml(cliente.UploadString(System.Configuration.ConfigurationManager.AppSettings("UrlWsSat"), soap))
+                _resultado = respuesta.SelectSingleNode("//*[local-name()='Estado']").InnerText
+            End Using
+            Return _resultado.Equals("Vigente")
+        Catch ex As Exception
+            _resultado = ex.Message
+            Return False
+        End Try
     End Function
 
 

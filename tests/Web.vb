@@ -1,0 +1,34 @@
+Imports System.Net
+Imports System.Net.Http
+
+''' <summary>
+''' A browser session against the running application (run.sh test starts it on 127.0.0.1:8080):
+''' it keeps the session cookie and posts forms to remote.aspx as the pages do.
+''' </summary>
+Public Class Web
+    Public Shared ReadOnly Base As String = "http://127.0.0.1:8080/"
+    Public ReadOnly Cookies As New CookieContainer()
+    Public ReadOnly Client As HttpClient
+
+    Public Sub New()
+        Client = New HttpClient(New HttpClientHandler With {.CookieContainer = Cookies, .AllowAutoRedirect = False})
+        Abre("Start.aspx")
+    End Sub
+
+    Public Function Abre(pagina As String) As HttpResponseMessage
+        Return Client.GetAsync(Base & pagina).Result
+    End Function
+
+    Public Function Texto(pagina As String) As String
+        Return Abre(pagina).Content.ReadAsStringAsync().Result
+    End Function
+
+    ''' <summary>Posts the fields (name, value, name, value ...) to remote.aspx?opcion=op.</summary>
+    Public Function Envia(op As String, ParamArray campos As String()) As String
+        Dim datos As New MultipartFormDataContent()
+        For i As Integer = 0 To campos.Length - 1 Step 2
+            datos.Add(New StringContent(campos(i + 1)), campos(i))
+        Next
+        Return Client.PostAsync(Base & "remote.aspx?opcion=" & op, datos).Result.Content.ReadAsStringAsync().Result
+    End Function
+End Class
