@@ -107,7 +107,7 @@ Partial Public Class remote
                 sbMsg.Append("usrCc:'" + dt.Rows(0)("usrCc") + "', ")
                 sbMsg.Append("usrCco:'" + dt.Rows(0)("usrCco") + "', ")
                 sbMsg.Append("usrRfc:'" + dt.Rows(0)("usrRfc") + "', ")
-                sbMsg.Append("usrRfc2:'" + dt.Rows(0)("usrRfc") + "' ")
+                sbMsg.Append("usrRfc2:'" + dt.Rows(0)("usrRfc2") + "' ")
                 sbMsg.Append("}")
             End If
             msg = sbMsg.ToString
@@ -145,7 +145,7 @@ Partial Public Class remote
         Dim permiso As String = Request.Params("usrPermiso").Trim()
         Dim taxId As String = Request.Params("usrTaxId").Trim()
 
-        If Not String.Equals(rfcR, "XEX010101000") Then
+        If Not String.Equals(rfcR, "XEXX010101000") Then
             taxId = String.Empty
         End If
 
@@ -538,7 +538,7 @@ Partial Public Class remote
         Dim clnt As Boolean = False
         Dim cxc As Boolean = False
 
-        If Not String.Equals(rfcR, "XEX010101000") Then
+        If Not String.Equals(rfcR, "XEXX010101000") Then
             taxId = String.Empty
         End If
 

@@ -231,7 +231,7 @@ Partial Public Class remote
         Dim pass As String = Request.Params("pass").Trim()
         Dim s As New Start
         Dim id, usuario, nombre, correo, cc, cco As String
-        id = s.Session("id")
+        id = s.Session("usrId")
         usuario = s.Session("usuario")
         nombre = s.Session("nombre")
         correo = s.Session("correo")
