@@ -31,4 +31,19 @@ Public Class Web
         Next
         Return Client.PostAsync(Base & "remote.aspx?opcion=" & op, datos).Result.Content.ReadAsStringAsync().Result
     End Function
+    ''' <summary>
+    ''' Creates a user through insUsuario (permiso "1" administrator, "2" customer, "3" accounts
+    ''' receivable) with a name of its own, and signs in with it.
+    ''' </summary>
+    Public Shared Function Usuario(permiso As String, Optional rfcE As String = "", Optional rfcR As String = "") As Web
+        Dim web As New Web()
+        Dim nombre As String = "u" & Guid.NewGuid().ToString("N").Substring(0, 10)
+        web.Envia("insUsuario", "usrName", nombre, "usrNombre", "Prueba " & nombre, "usrPass", "secreta", "usrPassConf", "secreta", "usrCorreo", nombre & "@localhost",
+                  "usrFRFC", rfcE, "usrFRFCR", rfcR, "usrPermiso", permiso, "usrTaxId", "")
+        web.Nombre = nombre
+        web.Envia("login", "user", nombre, "pass", "secreta")
+        Return web
+    End Function
+
+    Public Nombre As String
 End Class
