@@ -555,7 +555,7 @@ Partial Public Class remote
         Dim msg As String = String.Empty
 
         'Actualiza usuario
-        If DataAccess.updatePermisos(id, adm, clnt, cxc, rfc, rfcR, taxId) Then
+        If DataAccess.updatePermisos(id, adm, cxc, clnt, rfc, rfcR, taxId) Then
             msg = "{ success:true, msg:'Usuario actualizado correctamente'}"
         Else
             msg = "{ success:false, msg:'" + DataAccess._daError.Replace("'", "").Replace(vbCr, "").Replace(vbCrLf, "").Replace(Chr(10), "") + "'}"
