@@ -35,7 +35,6 @@ Public Class Pagos1
                 ' Turns each '-' back into '+', because a literal '+' in a query string is read as
                 ' a space.
                 opcionAuto = opcionAuto.Replace("-", "+")
-                ' loginAuto uses the same decryption settings for the time value.
                 opcionAuto = encrypt.encryption.Decrypt(opcionAuto, "PASSPHRASE_PLACEHOLDER", "SALT_PLACEHOLDER", "SHA1", 2, "IV16_PLACEHOLDER", 256)
                 loginAuto(opcionAuto)
             End If
@@ -113,11 +112,9 @@ Public Class Pagos1
         strFechaHora = vector(2).ToString
         ' Kept in a field so Page_Load can name this user on the access-denied link.
         strUsuarioLog = strUsuario
-        If (strFechaHora.Split("|"c).Length > 1) Then
-            strFechaHora = strFechaHora.Split("|"c)(1).ToString
-            timeFecha = encrypt.encryption.Decrypt(strFechaHora, "PASSPHRASE_PLACEHOLDER", "SALT_PLACEHOLDER", "SHA1", 2, "IV16_PLACEHOLDER", 256)
-            ' The decrypted time needs at least five characters: four compared with today's MMdd,
-            ' then one flag character.
+        ' The stamp field (inside the encrypted link) is today's MMdd and a flag character, e.g. "12151".
+        If (strFechaHora.Length > 4) Then
+            timeFecha = strFechaHora
             hora = timeFecha.Substring(0, 4)
 
             If (hora.Equals(Date.Now.ToString("MMdd"))) Then
@@ -127,6 +124,20 @@ Public Class Pagos1
             Else
                 timeHora = True
             End If
+        End If
+        If timeHora AndAlso da.login(strUsuario, usr) AndAlso usr.Rows.Count > 0 Then
+            Dim r As System.Data.DataRow = usr.Rows(0)
+            Session("usrId") = r("401id").ToString.Trim
+            Session("usuario") = r("401usuario").ToString.Trim
+            Session("nombre") = r("401nombre").ToString.Trim
+            Session("correo") = r("401correo").ToString.Trim
+            Session("usrAdmin") = r("401administrador").ToString.Trim.ToLower
+            Session("usrCuentas") = r("401cuentasporcobrar").ToString.Trim.ToLower
+            Session("usrCliente") = r("401cliente").ToString.Trim.ToLower
+            Session("usrRfc") = r("401rfcE").ToString.Trim
+            Session("usrRfc2") = r("401rfcR").ToString.Trim
+            Session("usrTaxId") = r("401taxId").ToString.Trim
+            Session("version") = New Version().h
         End If
     End Sub
 

@@ -19,7 +19,8 @@ document.addEventListener('DOMContentLoaded', function () {
         .then(function (r) { return r.text(); })
         .then(function (t) {
           f.querySelector('pre').textContent = t;
-          if (f.dataset.show) document.getElementById(f.dataset.show).src = 'data:image;base64,' + t.trim();
+          var imagen = /bytes\s*:\s*'([^']*)'/.exec(t);
+          if (f.dataset.show && imagen) document.getElementById(f.dataset.show).src = 'data:image;base64,' + imagen[1];
           if (f.dataset.next && /success\s*:\s*true/.test(t)) location.href = f.dataset.next;
         });
     };

@@ -219,6 +219,7 @@ Partial Public Class remote
                                         Exit For
                                     Else
                                         saldoNota2 = Monedas.convertirMonto(monedaNota, monedaFactura, Convert.ToDouble(arrayNotasCredito(1)), Convert.ToDouble(tipoCambio))
+                                        saldo2 = saldo2 + saldoNota2
                                     End If
                                 Else
                                     saldoNota2 = Convert.ToDouble(arrayNotasCredito(1))
@@ -267,6 +268,7 @@ Partial Public Class remote
                                         Else
                                             If (Not DataAccess.insNotasFactura(notaId, CDbl(saldoNota), facturaId, metodoPago, uuidPagada, nota, saldoNota, DateTime.Now.ToString("yyyyMMdd"), Session.Item("usuario"))) Then
                                                 resp = "{ success:true, msg1:'1',msg:'" + DataAccess._daError.Replace("'", "").Replace(vbCr, "").Replace(vbCrLf, "").Replace(vbLf, "") + "'}"
+                                                flagGenerarNueva = False
                                                 Exit For
                                             Else
                                                 flagGenerarNueva = True
@@ -339,6 +341,7 @@ Partial Public Class remote
                                         Exit For
                                     Else
                                         saldoNota2 = Monedas.convertirMonto(monedaFactura, monedaNota, Convert.ToDouble(arrayNotasCredito(1)), Convert.ToDouble(tipoCambio))
+                                        saldo2 = saldo2 + saldoNota2
                                     End If
                                 Else
                                     saldoNota2 = Convert.ToDouble(arrayNotasCredito(1))
@@ -394,7 +397,7 @@ Partial Public Class remote
                                 Next
                             End If
                             If (flagGenerarNueva) Then
-                                If (DataAccess.updNota(facturaId, New Decimal(saldo2), nota)) Then
+                                If (DataAccess.updNota(notaDatos, New Decimal(saldo2), nota2)) Then
                                     resp = "{ success:true, msg1:'1',msg:'Notas de credito aplicadas correctamente'}"
                                 Else
                                     resp = "{ success:false, msg:'0',msg:'" + DataAccess._daError.Replace("'", "").Replace(vbCr, "").Replace(vbCrLf, "").Replace(vbLf, "") + "'}"
