@@ -775,27 +775,27 @@ Public Class GeneraCFDI
                     ReDim xml.Complementos.Pagos.Pago(i).DoctoRelacionado(0)
                 End If
                 Dim dblImpPagado As Double
-                ' Related document columns are read from row ii, not row i. When each Pago has one
-                ' document, every Pago takes them from the first row.
+                ' Related document columns are read from row i + ii: each row of the one Pago of
+                ' "FACTURASaPAGO", or the Pago's own row when each Pago has one document.
                 For ii = 0 To xml.Complementos.Pagos.Pago(i).DoctoRelacionado.Length - 1
 
                     xml.Complementos.Pagos.Pago(i).DoctoRelacionado(ii) = New Comprobante33.ComprobanteComplementosPagosPagoDoctoRelacionado
 
-                    If dtPagos.Rows(ii)("SERIEDR") IsNot Nothing Then
-                        If Not String.IsNullOrEmpty(dtPagos.Rows(ii)("SERIEDR").ToString) Then xml.Complementos.Pagos.Pago(i).DoctoRelacionado(ii).serie = dtPagos.Rows(ii)("SERIEDR").ToString
+                    If dtPagos.Rows(i + ii)("SERIEDR") IsNot Nothing Then
+                        If Not String.IsNullOrEmpty(dtPagos.Rows(i + ii)("SERIEDR").ToString) Then xml.Complementos.Pagos.Pago(i).DoctoRelacionado(ii).serie = dtPagos.Rows(i + ii)("SERIEDR").ToString
                     End If
-                    If dtPagos.Rows(ii)("FOLIODR") IsNot Nothing Then
-                        If Not String.IsNullOrEmpty(dtPagos.Rows(ii)("FOLIODR").ToString) Then xml.Complementos.Pagos.Pago(i).DoctoRelacionado(ii).folio = dtPagos.Rows(ii)("FOLIODR").ToString
+                    If dtPagos.Rows(i + ii)("FOLIODR") IsNot Nothing Then
+                        If Not String.IsNullOrEmpty(dtPagos.Rows(i + ii)("FOLIODR").ToString) Then xml.Complementos.Pagos.Pago(i).DoctoRelacionado(ii).folio = dtPagos.Rows(i + ii)("FOLIODR").ToString
                     End If
-                    xml.Complementos.Pagos.Pago(i).DoctoRelacionado(ii).idDocumento = dtPagos.Rows(ii)("UUIDDR").ToString
+                    xml.Complementos.Pagos.Pago(i).DoctoRelacionado(ii).idDocumento = dtPagos.Rows(i + ii)("UUIDDR").ToString
                     ' This check runs on the raw cell text, before the catalog lookup.
-                    If dtPagos.Rows(ii)("MONEDADR").ToString.Equals("XXX") Then
+                    If dtPagos.Rows(i + ii)("MONEDADR").ToString.Equals("XXX") Then
                         _strError = "El atributo MonedaP debe ser diferente de XXX. Validación CRP217"
                         Return False
                     End If
 
                     Dim moneda As String
-                    moneda = dtPagos.Rows(ii)("MONEDADR").ToString
+                    moneda = dtPagos.Rows(i + ii)("MONEDADR").ToString
                     If Enums.GetEnum(Of c_Moneda)(moneda, EnumPagosMoneda) Then
                         xml.Complementos.Pagos.Pago(i).DoctoRelacionado(ii).monedaDR = EnumPagosMoneda
                     End If
@@ -809,7 +809,7 @@ Public Class GeneraCFDI
                             xml.Complementos.Pagos.Pago(i).DoctoRelacionado(ii).tipoCambioDR = 1
                             xml.Complementos.Pagos.Pago(i).DoctoRelacionado(ii).tipoCambioDRSpecified = True
                         Else
-                            _strTipoCambioDR = dtPagos.Rows(ii)("TIPOCAMBIODR").ToString
+                            _strTipoCambioDR = dtPagos.Rows(i + ii)("TIPOCAMBIODR").ToString
                             If String.IsNullOrEmpty(_strTipoCambioDR) Then
                                 _strError = "El campo TipoCambioDR se encuentra vacio."
                                 Return False
@@ -820,14 +820,14 @@ Public Class GeneraCFDI
                         End If
                     End If
                     Dim metodo As String
-                    metodo = dtPagos.Rows(ii)("METODOPAGODR").ToString
+                    metodo = dtPagos.Rows(i + ii)("METODOPAGODR").ToString
                     If Enums.GetEnum(Of c_MetodoPago)(metodo, EnumMetodoPago) Then
                         xml.Complementos.Pagos.Pago(i).DoctoRelacionado(ii).metodoDePagoDR = EnumMetodoPago
                     End If
 
 
-                    Double.TryParse(dtPagos.Rows(ii)("MONTOAPAGAR").ToString.Trim, dblImpPagado)
-                    dblImpPagado = Convert.ToDouble(dtPagos.Rows(ii)("MONTOAPAGAR").ToString.Trim)
+                    Double.TryParse(dtPagos.Rows(i + ii)("MONTOAPAGAR").ToString.Trim, dblImpPagado)
+                    dblImpPagado = Convert.ToDouble(dtPagos.Rows(i + ii)("MONTOAPAGAR").ToString.Trim)
                     ' This rounds to the decimals of the related document's currency, which may
                     ' differ from the payment currency used for Monto. Math.Round defaults to
                     ' banker's rounding: 0.125 at two decimals gives 0.12, and 0.375 gives 0.38.
@@ -842,18 +842,18 @@ Public Class GeneraCFDI
 
                     ' "0" or an empty cell becomes installment 1. Other values go through Int16,
                     ' so "007" becomes "7", and values above 32767 or non-numeric text throw.
-                    If dtPagos.Rows(ii)("PARCIALIDAD").ToString.Equals("0") Or String.IsNullOrEmpty(dtPagos.Rows(ii)("PARCIALIDAD").ToString) Then
+                    If dtPagos.Rows(i + ii)("PARCIALIDAD").ToString.Equals("0") Or String.IsNullOrEmpty(dtPagos.Rows(i + ii)("PARCIALIDAD").ToString) Then
                         xml.Complementos.Pagos.Pago(i).DoctoRelacionado(ii).numParcialidad = "1"
                     Else
                         Dim numParcialidad As Integer
-                        numParcialidad = Convert.ToInt16(dtPagos.Rows(ii)("PARCIALIDAD").ToString)
+                        numParcialidad = Convert.ToInt16(dtPagos.Rows(i + ii)("PARCIALIDAD").ToString)
                         xml.Complementos.Pagos.Pago(i).DoctoRelacionado(ii).numParcialidad = numParcialidad.ToString
                     End If
 
                     ' CDec throws on an empty or non-numeric IMPSALDOANT. The previous balance
                     ' must be above zero under CRP221. This runs after ImpPagado is set, so a
                     ' failure leaves this document partly filled in xml.
-                    xml.Complementos.Pagos.Pago(i).DoctoRelacionado(ii).impSaldoAnt = CDec(dtPagos.Rows(ii)("IMPSALDOANT").ToString)
+                    xml.Complementos.Pagos.Pago(i).DoctoRelacionado(ii).impSaldoAnt = CDec(dtPagos.Rows(i + ii)("IMPSALDOANT").ToString)
                     xml.Complementos.Pagos.Pago(i).DoctoRelacionado(ii).impSaldoAntSpecified = True
                     If xml.Complementos.Pagos.Pago(i).DoctoRelacionado(ii).impSaldoAnt <= 0 Then
                         _strError = "El campo ImpSaldoAnt debe mayor a cero. Validación: CRP221"

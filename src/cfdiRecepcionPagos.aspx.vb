@@ -438,6 +438,7 @@ Partial Public Class remote
         Dim ListaRFC() As String = {"emisor", "receptor"}
         Dim RFCValor As String = String.Empty
         For Each Itm As String In ListaRFC
+            ListaRes.Clear()
             If Me.DataAccess.getRFC(Itm, facturaid, ListaRes) Then
                 If ListaRes.Rows.Count > 0 Then
                     RFCValor = ListaRes.Rows(0)(0).ToString

@@ -341,6 +341,7 @@ Partial Public Class remote
                 .WriteStartArray()
 
                 For i = 0 To params.Length - 1
+                    dtConsulta.Clear()
                     If (DataAccess.getConsulta(params(i), dtConsulta)) Then
                         If dtConsulta.Rows.Count > 0 Then
                             Dim xml As String = String.Empty
