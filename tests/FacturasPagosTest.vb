@@ -8,20 +8,6 @@ Public Class FacturasPagosTest
     Private Const Spool As String = "/tmp/cfdiweb/spool/", MailLog As String = "/tmp/cfdiweb/mail.log"
     Private Shared ReadOnly Pdf As Byte() = Text.Encoding.ASCII.GetBytes("%PDF-1.4 pago")
 
-    ''' <summary>Runs SQL in the application's database through psql and returns what it prints.</summary>
-    Private Shared Function Sql(texto As String) As String
-        Dim psql = Process.Start(New ProcessStartInfo("psql", "-h 127.0.0.1 -p 5433 -U postgres -d cfdi -Atq -v ON_ERROR_STOP=1") With
-                                 {.UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True})
-        psql.StandardInput.Write(texto) : psql.StandardInput.Close()
-        Dim salida = psql.StandardOutput.ReadToEnd().Trim()
-        psql.WaitForExit()
-        Return salida
-    End Function
-
-    Private Shared Function Rfc() As String
-        Return "T" & Guid.NewGuid().ToString("N").Substring(0, 11).ToUpper()
-    End Function
-
     Private Shared Function J(texto As String) As String
         Return texto.Replace("'", """")
     End Function
@@ -38,32 +24,19 @@ Public Class FacturasPagosTest
     ''' <summary>Stores an invoice through sp_Facturas insCfd (no job stores one: the validation stand-in refuses every upload).</summary>
     Private Shared Function Factura(rfcE As String, rfcR As String, total As Decimal, Optional moneda As String = "MXN", Optional uuid As String = "",
                                     Optional estatus As String = "1") As String
-        Return Sql("begin; select ""sp_Facturas""(opcion => 'insCfd', xml => $x$" & Xml(rfcE, rfcR, total, moneda, uuid) & "$x$, estatus => '" & estatus &
+        Return Web.Sql("begin; select ""sp_Facturas""(opcion => 'insCfd', xml => $x$" & Xml(rfcE, rfcR, total, moneda, uuid) & "$x$, estatus => '" & estatus &
                    "', version => '3.3') c \gset" & vbLf & "fetch all from :""c""; commit;")
     End Function
 
     ''' <summary>A user of issuer rfcE with the issuer and its customer rfcR registered through their jobs.</summary>
     Private Shared Function Alta(ByRef rfcE As String, ByRef rfcR As String) As Web
-        rfcE = Rfc() : rfcR = Rfc()
+        rfcE = Web.Rfc() : rfcR = Web.Rfc()
         Dim sesion = Web.Usuario("1", rfcE)
         sesion.Envia("insEmisor", "rfc", rfcE, "razonS", "Emisor", "licencia", "LIC-" & rfcE, "smtpD", "", "smtpP", "", "mail", "", "mailP", "", "mailA", "",
                      "mailUser", "", "mailPass", "", "mailDominio", "", "serie", "P", "lugarExp", "64000", "regimenF", "601", "formatoPdf", "1")
         sesion.Envia("insCliente", "rfc", rfcR, "Nombre", "Receptor", "Correo", "r@localhost", "Inicio", "1", "Credito", "30", "Periodicidad", "1",
                      "CorreoC", "", "Telefono", "", "jsonClienteBancos", "{}", "Envio", "false", "TaxId", "")
         Return sesion
-    End Function
-
-    ''' <summary>Posts the fields and a file "archivo" as a browser sends what app.js gives it (disposition first, then application/octet-stream).</summary>
-    Private Shared Function EnviaArchivo(sesion As Web, op As String, archivo As Byte(), ParamArray campos As String()) As String
-        Dim datos As New MultipartFormDataContent()
-        For i As Integer = 0 To campos.Length - 1 Step 2
-            datos.Add(New StringContent(campos(i + 1)), campos(i))
-        Next
-        Dim contenido As New ByteArrayContent(archivo)
-        contenido.Headers.ContentDisposition = New Headers.ContentDispositionHeaderValue("form-data") With {.Name = "archivo", .FileName = """archivo.xml"""}
-        contenido.Headers.ContentType = New Headers.MediaTypeHeaderValue("application/octet-stream")
-        datos.Add(contenido)
-        Return sesion.Client.PostAsync(Web.Base & "remote.aspx?opcion=" & op, datos).Result.Content.ReadAsStringAsync().Result
     End Function
 
     ''' <summary>Confirms the rows LoadAsignarParcialidad shows, as the page sends them back.</summary>
@@ -79,7 +52,7 @@ Public Class FacturasPagosTest
     ''' <summary>One payment of 350 MXN over f1 (200 MXN, 150 applied) and f2 (30 USD, 10 applied at 0.05 USD per MXN); returns its id.</summary>
     Private Shared Function PagoSobreDosFacturas(sesion As Web, rfcE As String, rfcR As String, ByRef f1 As String, ByRef f2 As String) As String
         f1 = Factura(rfcE, rfcR, 200) : f2 = Factura(rfcE, rfcR, 30, "USD")
-        Assert.Contains("Pago Cargado Correctamente", EnviaArchivo(sesion, "aplicarFacturasAPago", Pdf, "LlavePago", "k1", "boolPagoCargaPDF", "true",
+        Assert.Contains("Pago Cargado Correctamente", sesion.EnviaArchivo("aplicarFacturasAPago", "archivo", "archivo.xml", Pdf, "LlavePago", "k1", "boolPagoCargaPDF", "true",
             "facturaId", J("{'detalles':{'ID':'" & f1 & "','SALDO':'200.00','APLICAMONTO':'150','MONEDADR':'MXN','TIPOCAMBIODR':''},{'ID':'" & f2 &
                            "','SALDO':'30.00','APLICAMONTO':'10','MONEDADR':'USD','TIPOCAMBIODR':'0.05'}}"),
             "json", J("{'noOperacion':'77','fecha':'2024/01/15','moneda':'MXN','tipoCambio':'','monto':'350','formaPago':'03','cuentaBeneficiario':'0123'}")))
@@ -91,7 +64,7 @@ Public Class FacturasPagosTest
     Private Shared Function DosPagosSobreFactura(sesion As Web, rfcE As String, rfcR As String, ByRef f As String) As String
         f = Factura(rfcE, rfcR, 200)
         For Each llave In {"k1", "k2"}
-            Assert.Contains("Registro Cargado", EnviaArchivo(sesion, "loadFilePagos", Pdf, "boolPagoCargaPDF", "true", "LlavePago", llave))
+            Assert.Contains("Registro Cargado", sesion.EnviaArchivo("loadFilePagos", "archivo", "archivo.xml", Pdf, "boolPagoCargaPDF", "true", "LlavePago", llave))
         Next
         Assert.Contains("correcto", sesion.Envia("aplicarPagosAFactura", "facturaId", f & "|200.00|MXN|A|1|2024/01/10|uuid&", "json",
             J("{'detalles':{'LlavePago':'k1','noOperacion':'1','fecha':'2024/02/01','moneda':'MXN','tipoCambio':'','monto':'50','formaPago':'03'}," &
@@ -116,7 +89,7 @@ Public Class FacturasPagosTest
 
     <Fact>
     Public Sub ListaFacturasConFiltroYPagina()
-        Dim rfcE = Rfc(), sesion = Web.Usuario("1", rfcE)
+        Dim rfcE = Web.Rfc(), sesion = Web.Usuario("1", rfcE)
         For Each total In {100D, 200D, 300D}
             Factura(rfcE, "REC010101AAA", total)
         Next
@@ -138,8 +111,8 @@ Public Class FacturasPagosTest
 
     <Fact>
     Public Sub FacturasRechazadas()
-        Dim rfcE = Rfc(), sesion = Web.Usuario("1", rfcE)
-        Sql("update dbo.""CO001_Principal"" set ""001motivoRechazo"" = 'Sello no valido', ""001archivo"" = 'f.xml' where ""001facturaId"" = " &
+        Dim rfcE = Web.Rfc(), sesion = Web.Usuario("1", rfcE)
+        Web.Sql("update dbo.""CO001_Principal"" set ""001motivoRechazo"" = 'Sello no valido', ""001archivo"" = 'f.xml' where ""001facturaId"" = " &
             Factura(rfcE, "REC010101AAA", 100, estatus:="7"))
         Dim lista = sesion.Envia("loadRechazo", "start", "0", "limit", "50", "sort", "ID", "dir", "ASC", "fecha1", "", "fecha2", "", "rfcE", rfcE, "rfcR", "",
                                  "estatus", "", "facturaId", "")
@@ -150,15 +123,15 @@ Public Class FacturasPagosTest
     <Fact>
     Public Sub CargaMasivaLlegaALaLicenciaOSeRechazaPorCliente()
         Dim rfcE As String = Nothing, rfcR As String = Nothing, sesion = Alta(rfcE, rfcR), uuid = Guid.NewGuid().ToString()
-        Assert.Contains("No se pudo verificar la licencia LIC-" & rfcE, EnviaArchivo(sesion, "cargaMasiva", Text.Encoding.UTF8.GetBytes(Xml(rfcE, rfcR, 116, "MXN", uuid))))
+        Assert.Contains("No se pudo verificar la licencia LIC-" & rfcE, sesion.EnviaArchivo("cargaMasiva", "archivo", "archivo.xml", Text.Encoding.UTF8.GetBytes(Xml(rfcE, rfcR, 116, "MXN", uuid))))
         Assert.Contains(rfcE & "_" & uuid & "_correo.pdf", IO.File.ReadAllText(MailLog))
-        Dim otro = Rfc()
-        Assert.Contains("No se tiene registrado el Cliente con el RFC: " & otro, EnviaArchivo(sesion, "cargaMasiva", Text.Encoding.UTF8.GetBytes(Xml(rfcE, otro, 1, "MXN", uuid))))
+        Dim otro = Web.Rfc()
+        Assert.Contains("No se tiene registrado el Cliente con el RFC: " & otro, sesion.EnviaArchivo("cargaMasiva", "archivo", "archivo.xml", Text.Encoding.UTF8.GetBytes(Xml(rfcE, otro, 1, "MXN", uuid))))
     End Sub
 
     <Fact>
     Public Sub ValidaWsSatGuardaElEstado()
-        Dim rfcE = Rfc(), sesion = Web.Usuario("1", rfcE), ids As New List(Of String)
+        Dim rfcE = Web.Rfc(), sesion = Web.Usuario("1", rfcE), ids As New List(Of String)
         For Each estado In {"Vigente", "Cancelado"}
             Dim uuid = Guid.NewGuid().ToString()
             sesion.Client.GetStringAsync("http://127.0.0.1:8091/registro?uuid=" & uuid & "&estado=" & estado).Wait()
@@ -207,7 +180,7 @@ Public Class FacturasPagosTest
     Public Sub PdfsRetenidosSeQuitan()
         Dim sesion = Web.Usuario("1"), json = J("{'detalles':{'LlavePago':'k1','monto':'1','moneda':'MXN','fecha':'20240101','facturaId':'1','APLICAMONTO':'1'}}")
         For Each quita In {"EliminaDetPagoPDF", "limpiarDiccionarioPDF"}
-            Assert.Contains("Registro Cargado", EnviaArchivo(sesion, "loadFilePagos", Pdf, "boolPagoCargaPDF", "true", "LlavePago", "k1"))
+            Assert.Contains("Registro Cargado", sesion.EnviaArchivo("loadFilePagos", "archivo", "archivo.xml", Pdf, "boolPagoCargaPDF", "true", "LlavePago", "k1"))
             Assert.Contains("success:true", sesion.Envia(quita, "LlavePago", "k1"))
             Assert.Contains("Error Interno", sesion.Envia("ConfirmaAplicarFacturasAPago", "json", json))
         Next
@@ -218,7 +191,7 @@ Public Class FacturasPagosTest
         Dim rfcE As String = Nothing, rfcR As String = Nothing, sesion = Alta(rfcE, rfcR), f1 As String = Nothing, f2 As String = Nothing
         Dim pago = PagoSobreDosFacturas(sesion, rfcE, rfcR, f1, f2)
         Assert.Contains("""IMPORTE"":""10.00"",""ESTATUSPAGO"":""Pendiente""", Pagos(sesion, f2))
-        Assert.Equal("%PDF-1.4 pago", Sql("select convert_from(""002archivo"", 'UTF8') from dbo.""CO002_Pagos"" where ""002pagoId"" = " & pago))
+        Assert.Equal("%PDF-1.4 pago", Web.Sql("select convert_from(""002archivo"", 'UTF8') from dbo.""CO002_Pagos"" where ""002pagoId"" = " & pago))
         Assert.Contains("facturas: '" & f1 & "," & f2 & "'", sesion.Envia("getPago", "facturaId", f1, "pagoId", pago))
     End Sub
 
@@ -278,9 +251,9 @@ Public Class FacturasPagosTest
     Public Sub MontosMayoresAlSaldoOAlPagoSeRechazan()
         Dim sesion = Web.Usuario("1"), pago = J("{'moneda':'MXN','tipoCambio':'','monto':'300'}")
         Dim factura = Function(aplica As String) J("{'ID':'1','SALDO':'200','APLICAMONTO':'" & aplica & "','MONEDADR':'MXN','TIPOCAMBIODR':''}")
-        Assert.Contains("no debe ser mayor al saldo", EnviaArchivo(sesion, "aplicarFacturasAPago", Pdf, "LlavePago", "k", "boolPagoCargaPDF", "true",
+        Assert.Contains("no debe ser mayor al saldo", sesion.EnviaArchivo("aplicarFacturasAPago", "archivo", "archivo.xml", Pdf, "LlavePago", "k", "boolPagoCargaPDF", "true",
             "facturaId", "{""detalles"":" & factura("250") & "}", "json", pago))
-        Assert.Contains("no debe ser mayor al monto del pago", EnviaArchivo(sesion, "aplicarFacturasAPago", Pdf, "LlavePago", "k", "boolPagoCargaPDF", "true",
+        Assert.Contains("no debe ser mayor al monto del pago", sesion.EnviaArchivo("aplicarFacturasAPago", "archivo", "archivo.xml", Pdf, "LlavePago", "k", "boolPagoCargaPDF", "true",
             "facturaId", "{""detalles"":" & factura("200") & "," & factura("150") & "}", "json", pago))
         Assert.Contains("no debe ser mayor al saldo de la factura", sesion.Envia("aplicarPagosAFactura", "facturaId", "1|200|MXN|A|1|2024/01/10|u&", "json",
             J("{'detalles':{'moneda':'MXN','monto':'150'},{'moneda':'MXN','monto':'60'}}")))

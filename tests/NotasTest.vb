@@ -3,20 +3,13 @@ Imports Xunit
 
 ''' <summary>Credit notes, invoices settled without a receipt, the welcome image and the encrypted link.</summary>
 Public Class NotasTest
-    ' SQL through psql: no job stores invoices here (cargaMasiva needs a licence).
-    Private Shared Function Sql(texto As String) As String
-        Dim p = Process.Start(New ProcessStartInfo("psql", "-h 127.0.0.1 -p 5433 -U postgres -d cfdi -Atq") With {.UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True})
-        p.StandardInput.Write(texto) : p.StandardInput.Close()
-        Return p.StandardOutput.ReadToEnd().Trim()
-    End Function
-
     ''' <summary>An invoice (status 1) or credit note (6) with the balance given; answers its id.</summary>
     Private Shared Function Documento(estatus As Integer, saldo As Integer, moneda As String) As String
-        Return Sql($"insert into dbo.""CO001_Principal"" (""001serie"", ""001estatusId"", ""001total"", ""001saldo"", ""001moneda"") values ('T', {estatus}, {saldo}, {saldo}, '{moneda}') returning ""001facturaId""")
+        Return Web.Sql($"insert into dbo.""CO001_Principal"" (""001serie"", ""001estatusId"", ""001total"", ""001saldo"", ""001moneda"") values ('T', {estatus}, {saldo}, {saldo}, '{moneda}') returning ""001facturaId""")
     End Function
 
     Private Shared Function Saldo(id As String) As String
-        Return Sql($"select ""001saldo"" from dbo.""CO001_Principal"" where ""001facturaId"" = {id}")
+        Return Web.Sql($"select ""001saldo"" from dbo.""CO001_Principal"" where ""001facturaId"" = {id}")
     End Function
 
     <Fact>
@@ -48,25 +41,19 @@ Public Class NotasTest
         Assert.Contains("""FECHASALDADA"":""2025/01/02""", sesion.Envia("loadFSaldada", "start", "0", "limit", "50", "sort", "ID", "dir", "ASC", "facId", factura))
     End Sub
 
-    Private Shared Function Sube(sesion As Web, archivo As String, datos As Byte()) As String
-        Dim forma As New MultipartFormDataContent()
-        forma.Add(New ByteArrayContent(datos), "imagen", archivo)
-        Return sesion.Client.PostAsync(Web.Base & "remote.aspx?opcion=uploadImgBienvenida", forma).Result.Content.ReadAsStringAsync().Result
-    End Function
-
     <Fact>
     Public Sub ImagenDeBienvenidaSeGuardaYSeLee()
         Dim sesion = Web.Usuario("1")
         Dim imagen As Byte() = Guid.NewGuid().ToByteArray()
-        Assert.Contains("success:true", Sube(sesion, "bienvenida.png", imagen))
+        Assert.Contains("success:true", sesion.EnviaArchivo("uploadImgBienvenida", "imagen", "bienvenida.png", imagen))
         Assert.Contains("bytes:'" & Convert.ToBase64String(imagen) & "'", sesion.Envia("loadImgBienvenida"))
     End Sub
 
     <Fact>
     Public Sub ImagenRechazaTamanioYExtension()
         Dim sesion As New Web()
-        Assert.Contains("excede el tama", Sube(sesion, "grande.png", New Byte(5 * 1048576 + 2048) {}))
-        Assert.Contains("extension incorrecta", Sube(sesion, "imagen.txt", {1}))
+        Assert.Contains("excede el tama", sesion.EnviaArchivo("uploadImgBienvenida", "imagen", "grande.png", New Byte(5 * 1048576 + 2048) {}))
+        Assert.Contains("extension incorrecta", sesion.EnviaArchivo("uploadImgBienvenida", "imagen", "imagen.txt", {1}))
     End Sub
 
     <Fact>

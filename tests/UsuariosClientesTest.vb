@@ -5,30 +5,10 @@ Imports Xunit
 
 ''' <summary>Jobs 1 to 6: sign-in, users, customers, issuers and bank accounts, through HTTP as the pages call them.</summary>
 Public Class UsuariosClientesTest
-    Private Shared ReadOnly Azar As New Random()
-
-    ''' <summary>A new RFC in the format the code checks (four letters, a date, three characters).</summary>
-    Private Shared Function Rfc() As String
-        SyncLock Azar
-            Return New String(Enumerable.Range(0, 4).Select(Function(i) ChrW(65 + Azar.Next(26))).ToArray()) & "010101AB1"
-        End SyncLock
-    End Function
 
     ''' <summary>The value of campoId in the row of a grid answer whose campo is valor.</summary>
     Private Shared Function IdDe(json As String, campo As String, valor As String, Optional campoId As String = "ID") As String
         Return JObject.Parse(json)("data").Children().First(Function(d) d(campo).ToString() = valor)(campoId).ToString()
-    End Function
-
-    Private Shared Sub Psql(sql As String)
-        Using p = Process.Start(New ProcessStartInfo("psql", "-h 127.0.0.1 -p 5433 -U postgres -d cfdi -c """ & sql.Replace("""", "\""") & """") With {.UseShellExecute = False})
-            p.WaitForExit()
-        End Using
-    End Sub
-
-    Private Shared Function Sube(w As Web, nombre As String, datos As Byte()) As String
-        Dim f As New MultipartFormDataContent()
-        f.Add(New ByteArrayContent(datos), "archivo", nombre)
-        Return w.Client.PostAsync(Web.Base & "remote.aspx?opcion=insClienteExcel", f).Result.Content.ReadAsStringAsync().Result
     End Function
 
     <Fact>
@@ -74,7 +54,7 @@ Public Class UsuariosClientesTest
     <Fact>
     Public Sub ReglasDeEntrada()
         Dim dos = Web.Usuario("1")
-        Psql("update ""CO401_Usuarios"" set ""401cuentasporcobrar"" = true where ""401usuario"" = '" & dos.Nombre & "'")
+        Web.Sql("update ""CO401_Usuarios"" set ""401cuentasporcobrar"" = true where ""401usuario"" = '" & dos.Nombre & "'")
         dos.Envia("login", "user", dos.Nombre, "pass", "secreta")
         Assert.Contains("mas de un permiso", dos.Texto("MainPage.aspx"))
         Assert.Contains("<span id=""pagina"">Usuarios.aspx</span>", dos.Texto("Usuarios.aspx"))
@@ -86,7 +66,7 @@ Public Class UsuariosClientesTest
 
     <Fact>
     Public Sub AdministraClientesYSusCuentas()
-        Dim emisor = Rfc(), receptor = Rfc(), w = Web.Usuario("1", emisor)
+        Dim emisor = Web.Rfc(), receptor = Web.Rfc(), w = Web.Usuario("1", emisor)
         Dim alta = {"rfc", receptor, "Nombre", "Cliente Uno", "Correo", "c@localhost", "Inicio", "5", "Credito", "30", "Periodicidad", "2", "CorreoC", "cc@localhost",
                     "Telefono", "555", "Envio", "true", "TaxId", "T9", "jsonClienteBancos", "{""BANCO"":[{""BANCO"":""Banco X"",""RFCBANCO"":""BBX010101AB1"",""NOCUENTA"":""1234""}]}"}
         Assert.Contains("success:true", w.Envia("insCliente", alta))
@@ -102,14 +82,14 @@ Public Class UsuariosClientesTest
                                                  "jsonClienteBancos", "{""BANCO"":{""BANCO"":""Banco Z"",""RFCBANCO"":""BBZ010101AB1"",""NOCUENTA"":""77""}}"))
         Assert.Contains("rfc:'XEXX010101000',  nombre:'Cliente Ext',  taxId:'T9'", w.Envia("getCliente", "id", id))
         Assert.Contains("Banco Z", w.Envia("loadBancosEditar", "clienteId", id, "start", "0", "limit", "50"))
-        Assert.DoesNotContain("Cliente Ext", Web.Usuario("1", Rfc()).Envia("loadClientes", "sort", "RFC", "dir", "ASC"))
+        Assert.DoesNotContain("Cliente Ext", Web.Usuario("1", Web.Rfc()).Envia("loadClientes", "sort", "RFC", "dir", "ASC"))
         Assert.Contains("success:true", w.Envia("delCliente", "id", id))
         Assert.Contains("""data"":[]", w.Envia("loadClientes", "sort", "RFC", "dir", "ASC"))
     End Sub
 
     <Fact>
     Public Sub ImportaClientesDeExcel()
-        Dim emisor = Rfc(), bueno = Rfc(), w = Web.Usuario("1", emisor)
+        Dim emisor = Web.Rfc(), bueno = Web.Rfc(), w = Web.Usuario("1", emisor)
         Dim libro As Byte()
         Using p As New ExcelPackage()
             p.Workbook.Worksheets.Add("Clientes").Cells("A1").LoadFromArrays(New Object()() {
@@ -118,18 +98,18 @@ Public Class UsuariosClientesTest
                 New Object() {"malo", "Sin RFC", "e@localhost", "30", "5", "2", "1", "", "555", "", "", "", "", emisor, ""}})
             libro = p.GetAsByteArray()
         End Using
-        Dim respuesta = Sube(w, "clientes.xlsx", libro)
+        Dim respuesta = w.EnviaArchivo("insClienteExcel", "archivo", "clientes.xlsx", libro)
         Assert.Contains("guardados correctamente: 1.", respuesta)
         Assert.Contains("no guardados: 1.", respuesta)
         Assert.Contains("El RFC (malo)", respuesta)
         Dim id As String = IdDe(w.Envia("loadClientes", "sort", "RFC", "dir", "ASC"), "RFC", bueno)
         Assert.Contains("Banco X", w.Envia("loadBancosEditar", "clienteId", id, "start", "0", "limit", "50"))
-        Assert.Contains("extension valida", Sube(w, "clientes.txt", libro))
+        Assert.Contains("extension valida", w.EnviaArchivo("insClienteExcel", "archivo", "clientes.txt", libro))
     End Sub
 
     <Fact>
     Public Sub AdministraEmisores()
-        Dim emisor = Rfc(), w = Web.Usuario("1")
+        Dim emisor = Web.Rfc(), w = Web.Usuario("1")
         Dim datos = {"rfc", emisor, "razonS", "Emisor", "licencia", "LIC1", "smtpD", "127.0.0.1", "smtpP", "2525", "mail", "e@localhost", "mailP", "x", "mailA", "false",
                      "mailUser", "e", "mailPass", "x", "mailDominio", "localhost", "serie", "A", "lugarExp", "01000", "regimenF", "601", "formatoPdf", "1"}
         Assert.Contains("success:true", w.Envia("insEmisor", datos))
@@ -143,9 +123,9 @@ Public Class UsuariosClientesTest
 
     <Fact>
     Public Sub AdministraBancos()
-        Dim emisor = Rfc(), w = Web.Usuario("1", emisor)
+        Dim emisor = Web.Rfc(), w = Web.Usuario("1", emisor)
         Assert.Contains("success:true", w.Envia("insBanco", "rfc", "BBX010101AB1", "Nombre", "Banco X", "Clabe", "012", "Cuenta", "1234", "SwiftID", "BX", "Moneda", "MXN", "rfcEmisores", emisor))
-        Assert.Contains("success:true", w.Envia("insBanco", "rfc", "BBY010101AB1", "Nombre", "Banco de otro", "Clabe", "", "Cuenta", "9", "SwiftID", "", "Moneda", "USD", "rfcEmisores", Rfc()))
+        Assert.Contains("success:true", w.Envia("insBanco", "rfc", "BBY010101AB1", "Nombre", "Banco de otro", "Clabe", "", "Cuenta", "9", "SwiftID", "", "Moneda", "USD", "rfcEmisores", Web.Rfc()))
         Dim lista = w.Envia("loadBancos"), id As String = IdDe(lista, "RFCEMISORES", emisor)
         Assert.DoesNotContain("Banco de otro", lista & w.Envia("loadBancosPagos"))
         Assert.Contains("{""Id"":""" & id & """,""descripcion"":""BBX010101AB1-Banco X""}", w.Envia("loadBancosPagos"))
