@@ -2,6 +2,7 @@
 <!DOCTYPE html>
 <html>
 <head id="Head1" runat="server">
+<meta charset="utf-8" />
 <title>Clientes</title>
 <link id="Link1" runat="server" rel="stylesheet" href="" />
 <link id="Link2" runat="server" rel="stylesheet" href="" />

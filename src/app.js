@@ -1,6 +1,7 @@
 // The pages' one shared script: builds each <form data-op> with an input per name in
 // data-fields ("name", "name=default", "name:type"), posts it to remote.aspx?opcion=<data-op>
-// and shows the answer as it comes back. Files go as application/octet-stream, as cargaMasiva reads them.
+// and shows the answer as it comes back; a form with data-show (the welcome image) is sent on
+// opening. Files go as application/octet-stream, as cargaMasiva reads them.
 document.addEventListener('DOMContentLoaded', function () {
   document.querySelectorAll('form[data-op]').forEach(function (f) {
     var html = '<fieldset><legend>' + (f.title || f.dataset.op) + '</legend>';
@@ -24,5 +25,6 @@ document.addEventListener('DOMContentLoaded', function () {
           if (f.dataset.next && /success\s*:\s*true/.test(t)) location.href = f.dataset.next;
         });
     };
+    if (f.dataset.show) f.onsubmit(new Event('submit'));
   });
 });
