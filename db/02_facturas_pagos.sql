@@ -195,11 +195,14 @@ create or replace function "UpdEstatusPago"(opcion text default null, relacion t
 declare d xml;
 begin
   if opcion = 'updEstatusPago' then
-    -- relacion: the invoices, id: the payments, saldos: each invoice's new balance (in the order of relacion).
+    -- relacion: the invoices, id: the payments, saldos: each related document's new balance in row order (in the order of
+    -- relacion; one invoice paid by several payments takes the last).
     update dbo."CO002_Pagos" set "002estatusId" = 2, "002motivo" = nullif(comentarios, '') where "002pagoId" = any(string_to_array(id, ',')::int[]);
     update dbo."CO001_Principal" set "001saldo" = s.saldo::numeric, "001estatusId" = case when s.saldo::numeric <= 0 then 3 else 2 end
-    from unnest(string_to_array(relacion, ','), string_to_array(saldos, ',')) s(factura, saldo)
-    where "001facturaId" = s.factura::int and nullif(s.saldo, '') is not null;
+    from (select distinct on (1) coalesce(f, split_part(relacion, ',', 1)) factura, saldo
+      from unnest(string_to_array(relacion, ','), string_to_array(saldos, ',')) with ordinality s(f, saldo, n)
+      where nullif(saldo, '') is not null order by 1, n desc) s
+    where "001facturaId" = s.factura::int;
   elsif opcion = 'updRechazoPago' then
     update dbo."CO002_Pagos" set "002estatusId" = 3, "002motivo" = comentarios where "002pagoId" = "pagoId"::int;
   elsif opcion = 'updEditPago' then

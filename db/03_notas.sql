@@ -15,8 +15,8 @@ create or replace function dbo.descuenta(id int, monto numeric) returns void lan
   where "001facturaId" = id $$;
 
 -- insNotaFactura charges a note (notaId) and insFacturasNota an invoice (facturaId) with totalNota, in that
--- document's currency; updFactura charges the document it names with the handler's sum. estatusFactura
--- carries the note's status in both inserts (DataAccess sends the two statuses crossed).
+-- document's currency; updFactura charges the document it names with the handler's sum. The applied row keeps
+-- the note's status (estatusNota).
 create or replace function "sp_insNotas"(opcion text default null, "notaId" text default null, "totalNota" numeric default null,
   "facturaId" text default null, comentario text default null, "estatusNota" text default null, "estatusFactura" text default null,
   importe text default null, "fechaAplicada" text default null, usuario text default null, "rfcEmisor" text default null,
@@ -27,7 +27,7 @@ declare c refcursor;
 begin
   if opcion in ('insNotaFactura', 'insFacturasNota') then
     insert into "NotasAplicadas" ("notaId", "facturaId", importe, comentario, estatus, fecha, usuario)
-    values ("notaId"::int, "facturaId"::int, importe::numeric, comentario, "estatusFactura", "fechaAplicada", usuario);
+    values ("notaId"::int, "facturaId"::int, importe::numeric, comentario, "estatusNota", "fechaAplicada", usuario);
     perform dbo.descuenta(case when opcion = 'insNotaFactura' then "notaId" else "facturaId" end::int, "totalNota");
   elsif opcion = 'updFactura' then
     perform dbo.descuenta("facturaId"::int, "totalNota");

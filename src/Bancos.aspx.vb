@@ -43,10 +43,10 @@ Partial Public Class Bancos
             strBuscarTodos = Session("usrVerTodos").ToString().Trim().ToLower
             usrTaxId = Session("usrTaxId").ToString().Trim()
 
-            ' This compares the raw session values, not the lowercased copies, so only exact "1"
-            ' or "true" send account and client users away.
-            If Session("usrCuentas").Equals("1") Or Session("usrCliente").Equals("1") Or _
-            Session("usrCuentas").Equals("true") Or Session("usrCliente").Equals("true") Then
+            ' This compares the lowercased copies, so "1" or "true" in any case send account and
+            ' client users away.
+            If usrCuentas.Equals("1") Or usrCliente.Equals("1") Or _
+            usrCuentas.Equals("true") Or usrCliente.Equals("true") Then
                 Server.Transfer("AccessDenied.aspx?mensaje=&usuario=" + usuario + "&pagina=Bancos.aspx", True)
             End If
 

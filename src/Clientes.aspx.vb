@@ -38,7 +38,7 @@ Public Class Clientes
                 usrCliente = Session.Item("usrCliente").ToString().Trim().ToLower()
                 usrTaxId = Session.Item("usrTaxId").ToString().Trim()
                 'Validar si es cliente
-                If (Session.Item("usrCliente").Equals("1") Or Session.Item("usrCliente").Equals("true")) Then
+                If (usrCliente.Equals("1") Or usrCliente.Equals("true")) Then
                     Server.Transfer("AccessDenied.aspx?mensaje=&usuario=" + usuario + "&pagina=Clientes.aspx", True)
                 End If
 

@@ -387,6 +387,7 @@ Public Class DataAccess
                         cmd.ExecuteNonQuery()
                         ejecutado = True
                     Catch exSql As SqlException
+                        _daError = exSql.Message.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace("""", "")
                         ejecutado = False
                     End Try
                 End Using
@@ -394,7 +395,7 @@ Public Class DataAccess
             If ejecutado Then
                 Return True
             Else
-                Return True
+                Return False
             End If
         Catch ex As Exception
             _daError = ex.Message.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace("""", "")
@@ -439,8 +440,8 @@ Public Class DataAccess
             sqlParameter(2) = New SqlParameter("@totalNota", totalNota)
             sqlParameter(3) = New SqlParameter("@facturaId", facturaId)
             sqlParameter(4) = New SqlParameter("@comentario", comentario)
-            sqlParameter(5) = New SqlParameter("@estatusNota", estatusFactura)
-            sqlParameter(6) = New SqlParameter("@estatusFactura", estatusNota)
+            sqlParameter(5) = New SqlParameter("@estatusNota", estatusNota)
+            sqlParameter(6) = New SqlParameter("@estatusFactura", estatusFactura)
             sqlParameter(7) = New SqlParameter("@importe", importe)
             sqlParameter(8) = New SqlParameter("@fechaAplicada", fecha)
             sqlParameter(9) = New SqlParameter("@usuario", usuario)
@@ -499,8 +500,8 @@ Public Class DataAccess
             sqlParameter(2) = New SqlParameter("@totalNota", totalNota)
             sqlParameter(3) = New SqlParameter("@facturaId", facturaId)
             sqlParameter(4) = New SqlParameter("@comentario", comentario)
-            sqlParameter(5) = New SqlParameter("@estatusNota", estatusFactura)
-            sqlParameter(6) = New SqlParameter("@estatusFactura", estatusNota)
+            sqlParameter(5) = New SqlParameter("@estatusNota", estatusNota)
+            sqlParameter(6) = New SqlParameter("@estatusFactura", estatusFactura)
             sqlParameter(7) = New SqlParameter("@importe", importe)
             sqlParameter(8) = New SqlParameter("@fechaAplicada", fecha)
             sqlParameter(9) = New SqlParameter("@usuario", usuario)

@@ -41,9 +41,9 @@ Public Class Emisores
                 strCantUsr = Session.Item("strCantUsr").ToString().Trim().ToLower()
                 strBuscarTodos = Session.Item("usrVerTodos").ToString().Trim().ToLower()
                 usrTaxId = Session.Item("usrTaxId").ToString().Trim()
-                ' Compares the raw session objects, so only exactly "1" or "true" deny here.
+                ' Compares the lowercased copies, so "1" or "true" in any case deny here.
                 ' Server.Transfer ends the request before the count runs.
-                If (Session.Item("usrCuentas").Equals("1") Or Session.Item("usrCliente").Equals("1") Or Session.Item("usrCuentas").Equals("true") Or Session.Item("usrCliente").Equals("true")) Then
+                If (usrCuentas.Equals("1") Or usrCliente.Equals("1") Or usrCuentas.Equals("true") Or usrCliente.Equals("true")) Then
                     Server.Transfer("AccessDenied.aspx?mensaje=&usuario=" + usuario + "&pagina=Emisores.aspx", True)
                 End If
 
@@ -62,11 +62,11 @@ Public Class Emisores
                 ' Example: admin "1" with the other two flags "0" counts 1, and the page loads.
                 If intPermisos > 1 Then 'Si es mayor a 1 mandar al usuario con una alerta
                     mensaje = "El usuario tiene asignado mas de un permiso favor de revisar en la seccion de usuarios"
-                    Server.Transfer("AccessDenied.aspx?mensaje=" + mensaje + "&usuario=" + usuario + "&pagina=Receptores.aspx", True)
+                    Server.Transfer("AccessDenied.aspx?mensaje=" + mensaje + "&usuario=" + usuario + "&pagina=Emisores.aspx", True)
                 ElseIf intPermisos <= 0 Then
                     'Si es menor o igual a cero mandar mandar al usuario con una alerta 
                     mensaje = "El usuario no tiene asignado ningun permiso favor de revisar en la seccion de usuarios"
-                    Server.Transfer("AccessDenied.aspx?mensaje=" + mensaje + "&usuario=" + usuario + "&pagina=Receptores.aspx", True)
+                    Server.Transfer("AccessDenied.aspx?mensaje=" + mensaje + "&usuario=" + usuario + "&pagina=Emisores.aspx", True)
                 End If
 
             End If

@@ -12,8 +12,7 @@ Public Class EncriptacionAES
     Public Shared sqlConexionEnc As String = String.Empty
     Public Shared sqlConexion As String = String.Empty
     ''' <summary>
-    ''' Each failed call appends the application name again and nothing resets it, so repeated
-    ''' failures make the message grow.
+    ''' A failed call appends the application name once.
     ''' </summary>
     Public Shared strResultado As String = "Error al desencriptar la conexion a la BD. tipo de aplicacion a usar "
 
@@ -32,7 +31,7 @@ Public Class EncriptacionAES
         bRegresa = desencriptar(sqlConexionEnc, strType, stringDESCIFRADO)
 
         If Not bRegresa Then
-            strResultado += strType
+            If Not strResultado.EndsWith(strType) Then strResultado += strType
             Return False
         Else
             sqlConexion = stringDESCIFRADO
@@ -109,6 +108,9 @@ Public Class EncriptacionAES
 
         Catch ex As Exception
             Return False
+        Finally
+            If objTransform IsNot Nothing Then objTransform.Dispose()
+            If objAes IsNot Nothing Then objAes.Dispose()
         End Try
     End Function
 

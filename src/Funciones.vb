@@ -16,11 +16,11 @@ Imports System.Text.RegularExpressions
 ''' </summary>
 Public Class Funciones
     ''' <summary>
-    ''' These back ErrorNumero and ErrorDescripcion with one value for the whole application. The
-    ''' JSON builders set them on failure.
+    ''' These back ErrorNumero and ErrorDescripcion with one value per thread, so each request reads
+    ''' its own. The JSON builders set them on failure.
     ''' </summary>
-    Private Shared strErrorNum As String = String.Empty
-    Private Shared strErrorDesc As String = String.Empty
+    <ThreadStatic> Private Shared strErrorNum As String = String.Empty
+    <ThreadStatic> Private Shared strErrorDesc As String = String.Empty
 
 
     Public Shared Property ErrorNumero As String
@@ -443,11 +443,10 @@ Public Class Funciones
                     Else
                         metaXml.Append(">")
                     End If
-                ' Text content is appended as the reader decoded it. Only attribute values pass
-                ' through limpiarAtributo here. As in limpiarXml, comments, CDATA and whitespace
-                ' nodes are dropped.
+                ' Text content is escaped again through limpiarAtributo, as attribute values are.
+                ' As in limpiarXml, comments, CDATA and whitespace nodes are dropped.
                 Case XmlNodeType.Text
-                    metaXml.Append(xmlReader.Value)
+                    metaXml.Append(limpiarAtributo(xmlReader.Value))
                 Case XmlNodeType.EndElement
                     metaXml.Append("</" & xmlReader.Name & ">")
             End Select
@@ -497,10 +496,9 @@ Public Class Funciones
             elements = xmlDocument.GetElementsByTagName(xmlDocument.LastChild.Name.ToString)
             For Each element As XmlNode In elements
                 System.Diagnostics.Debug.WriteLine("» Nodo" & vbTab & vbTab & element.Name)
-                ' String.Compare returns -1, 0 or 1, and Or combines the two results bitwise. No
-                ' name equals both strings, so this test is always true. Every element matched
-                ' must carry a lowercase "version" attribute, or the read below throws.
-                If (String.Compare(element.Name.ToString.ToLower, "version") Or String.Compare(element.Name.ToString.ToLower, "cfdi:version")) <> 0 Then
+                ' Only a lowercase "version" attribute is read; an element without one, such as a
+                ' root with "Version", leaves versionValue as it was.
+                If Not element.Attributes("version") Is Nothing Then
                     versionValue = element.Attributes("version").InnerXml
                 End If
                 nodeComprobante = CType(element, XmlNode)
@@ -616,13 +614,14 @@ Public Class Funciones
                 tagIni = "<detallista:detallista"
                 tagFin = "</detallista:detallista>"
                 [nameSpace] = " xmlns:detallista=""http://www.sat.gob.mx/detallista"" "
+                posInsert = 22
         End Select
 
         ' A tag found at index 0 counts as absent. For any other opcion tagIni stays empty,
         ' IndexOf("") returns 0, and the result is an empty string.
         If xmlDoc.IndexOf(tagIni) > 0 And xmlDoc.IndexOf(tagFin) > 0 Then
             tagIndexIni = xmlDoc.IndexOf(tagIni)
-            tagIndexFin = (xmlDoc.IndexOf(tagFin, tagIndexIni)) + 2
+            tagIndexFin = (xmlDoc.IndexOf(tagFin, tagIndexIni)) + tagFin.Length
             strComplemento = xmlDoc.Substring(tagIndexIni, tagIndexFin - tagIndexIni)
             ' For psgecfd the offset 36 is the length of "<psgecfd:PrestadoresDeServiciosDeCFD",
             ' so the namespace declaration lands right after the element name.
@@ -697,8 +696,6 @@ Public Class Funciones
         xmlDocument.XmlResolver = Nothing
         xmlDocument.Load(New StringReader(Funciones.limpiarXml(xmlDoc)))
 
-        xmlDocument.Load(New StringReader(xmlDoc))
-
         If Not xmlDocument Is Nothing Then
             ' A comment after the root would otherwise be LastChild. Its Name is "#comment", so
             ' trailing comments are removed until the root is last.
@@ -733,7 +730,7 @@ Public Class Funciones
                             End If
                         Case "timbrefiscaldigital"
                             If Not elementChildNode.Attributes("uuid") Is Nothing Then
-                                total = elementChildNode.Attributes("uuid").Value.ToString
+                                uuid = elementChildNode.Attributes("uuid").Value.ToString
                             End If
                         Case "complemento"
                             nodeComplemento = elementChildNode.ChildNodes
@@ -756,6 +753,10 @@ Public Class Funciones
     Public Shared Function removeAddendaString(ByVal strXmle As String, ByRef strXmls As String) As Boolean
 
         Try
+            If strXmle.IndexOf("<cfdi:Addenda") = -1 Then
+                strXmls = strXmle
+                Return True
+            End If
             ' Removes from the character after the opening "<" through one character past
             ' "</cfdi:Addenda>" (15 characters long). The "<" of the following tag is dropped, and
             ' the kept "<" takes its place. Example:
@@ -830,8 +831,8 @@ Public Class Funciones
         Catch ex As Exception
             ErrorNumero = "/001/EXCEP001"
             ' Quotes and line breaks are stripped so the message is a single line without quote
-            ' characters. ErrorNumero and ErrorDescripcion are Shared, so any later failure from
-            ' any caller overwrites them.
+            ' characters. ErrorNumero and ErrorDescripcion are per thread, so a later failure in
+            ' the same request overwrites them.
             ErrorDescripcion = ex.Message.ToString().Replace("'", "").Replace("""", "").Replace(vbCr, "").Replace(vbLf, "")
             Return False
         End Try
@@ -1154,24 +1155,24 @@ Public Class Funciones
             attrLeyendaFiscal.Value = infoLeyendasFiscales
         End If
 
-        ' Only the first Impuestos child of the root receives the attributes. Exit For stops the
-        ' search there.
+        ' Only the first Impuestos child of the root receives the attributes, as copies, since the
+        ' originals go to the new node below. Exit For stops the search there.
         For Each nodeImps As XmlElement In xmldoc.DocumentElement
             If nodeImps.LocalName.ToString.ToUpper = "IMPUESTOS" Then  'cambios cfdi33
-                nodeImps.Attributes.Append(attrImpTrasImpuesto)
-                nodeImps.Attributes.Append(attrImpTrasImporte)
-                nodeImps.Attributes.Append(attrImpRetImpuesto)
-                nodeImps.Attributes.Append(attrImpRetImporte)
-                nodeImps.Attributes.Append(attrImpLocTrasImpuesto)
-                nodeImps.Attributes.Append(attrImpLocTrasImporte)
-                nodeImps.Attributes.Append(attrImpLocRetImpuesto)
-                nodeImps.Attributes.Append(attrImpLocRetImporte)
-                nodeImps.Attributes.Append(attrLeyendaFiscal)
+                nodeImps.Attributes.Append(attrImpTrasImpuesto.Clone())
+                nodeImps.Attributes.Append(attrImpTrasImporte.Clone())
+                nodeImps.Attributes.Append(attrImpRetImpuesto.Clone())
+                nodeImps.Attributes.Append(attrImpRetImporte.Clone())
+                nodeImps.Attributes.Append(attrImpLocTrasImpuesto.Clone())
+                nodeImps.Attributes.Append(attrImpLocTrasImporte.Clone())
+                nodeImps.Attributes.Append(attrImpLocRetImpuesto.Clone())
+                nodeImps.Attributes.Append(attrImpLocRetImporte.Clone())
+                nodeImps.Attributes.Append(attrLeyendaFiscal.Clone())
                 Exit For
             End If
         Next
 
-        Dim nodeComprobante2 As XmlNode = xmldoc.CreateNode(XmlNodeType.Element, "cfdi:Impuestos", "cfdi")
+        Dim nodeComprobante2 As XmlNode = xmldoc.CreateNode(XmlNodeType.Element, "cfdi:Impuestos", "http://www.sat.gob.mx/cfd/3")
         nodeComprobante2.Prefix = "cfdi"
         ' timbrado is set False above and never changed, so this node is always built and
         ' inserted.

@@ -401,7 +401,7 @@ Public Class GeneraCFDI
             Dim dataXml As String
             ' The text round trip drops fractional seconds, so Fecha carries whole seconds of
             ' local time.
-            dataXml = System.DateTime.Now.ToString("yyyy-MM-dd") & "T" & System.DateTime.Now.ToString("HH:mm:ss")
+            dataXml = System.DateTime.Now.ToString("yyyy-MM-ddTHH:mm:ss")
             xml.fecha = CDate(dataXml)
             ' This marks a payment receipt. Its amounts go only in the payments complement, so the
             ' single concept and the totals below carry zero amounts and currency XXX.
@@ -864,12 +864,10 @@ Public Class GeneraCFDI
                     xml.Complementos.Pagos.Pago(i).DoctoRelacionado(ii).impSaldoInsoluto = xml.Complementos.Pagos.Pago(i).DoctoRelacionado(ii).impSaldoAnt - xml.Complementos.Pagos.Pago(i).DoctoRelacionado(ii).impPagado
 
                     xml.Complementos.Pagos.Pago(i).DoctoRelacionado(ii).impSaldoInsolutoSpecified = True
-                    ' _arrSaldos is indexed by related document position. With "FACTURASaPAGO"
-                    ' each row gets its own balance. With one document per Pago only index 0 is
-                    ' written, once per Pago, so it ends holding the last Pago's value and the
-                    ' other entries stay Nothing. The Decimal is stored as text in the current
-                    ' culture's format.
-                    _arrSaldos(ii) = xml.Complementos.Pagos.Pago(i).DoctoRelacionado(ii).impSaldoAnt - xml.Complementos.Pagos.Pago(i).DoctoRelacionado(ii).impPagado
+                    ' _arrSaldos is indexed by row, i + ii, like the columns above: each related
+                    ' document of "FACTURASaPAGO", or each Pago's own document. The Decimal is
+                    ' stored as text in the current culture's format.
+                    _arrSaldos(i + ii) = xml.Complementos.Pagos.Pago(i).DoctoRelacionado(ii).impSaldoAnt - xml.Complementos.Pagos.Pago(i).DoctoRelacionado(ii).impPagado
 
                     ' ordenador is the 1-based position inside its Pago, and ordenadorPago ties
                     ' the document to that Pago.

@@ -38,9 +38,8 @@ Partial Public Class Usuarios
                 strBuscarTodos = Session("usrVerTodos").ToString.Trim.ToLower
                 usrTaxId = Session("usrTaxId").ToString.Trim
 
-                ' This test uses the raw session values, case-sensitively, not the lowercased
-                ' copies.
-                If Session("usrCuentas").Equals("1") Or Session("usrCliente").Equals("1") Or Session("usrCuentas").Equals("true") Or Session("usrCliente").Equals("true") Then
+                ' This test uses the lowercased copies, so "True" counts as "true".
+                If usrCuentas.Equals("1") Or usrCliente.Equals("1") Or usrCuentas.Equals("true") Or usrCliente.Equals("true") Then
                     ' Server.Transfer ends this page's execution, so the role count below runs
                     ' only for users not sent away here.
                     Server.Transfer("AccessDenied.aspx?mensaje=" + "" + "&usuario=" + usuario + "&pagina=" + "Usuarios.aspx", True)

@@ -7,7 +7,7 @@ Imports System.Xml
 ''' </summary>
 Public Class ValidacionComercial
     Protected strTipoComprobante As String = String.Empty
-    Protected strComplemento As String = False
+    Protected strComplemento As String = String.Empty
     Protected strResultado As String = String.Empty
 
     ''' <summary>

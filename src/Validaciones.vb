@@ -135,6 +135,8 @@ Public Class Validaciones
                 pagoConvertido = 0.0
 
                 For l As Integer = 0 To dsDocRelacionado.Tables("DocRelacionado").Rows.Count - 1
+                    ' Only this payment's own documents are checked and summed.
+                    If Not Equals(dsPago.Tables("Pagos").Rows(k).Item("id"), dsDocRelacionado.Tables("DocRelacionado").Rows(l).Item("idPago")) Then Continue For
 
                     ' Every related document must report a positive paid amount, whatever its
                     ' payment method.
@@ -288,7 +290,7 @@ Public Class Validaciones
     Public Function validacionesRP() As Boolean
         If Not MonedaP = "MXN" Then
             'valida tipo de cambio
-            If TipoCambioP = 0 Then
+            If Val(TipoCambioP) = 0 Then
                 msg_Error = "El atributo TipoCambioP debe de exisitir"
                 Return False
             End If
@@ -303,6 +305,7 @@ Public Class Validaciones
             Else 'Moneda DR es <> del Resto de las Monedas , EntonCes TipoCambioDRes Obligatorio y Mayor que 0
                 If TipoCambioDR = 0 Then
                     msg_Error = "El atributo TipoCambioDR debe exisitir"
+                    Return False
                 Else 'deberia de trabajar con el siguiente tipo de cambio que es =implicitoDR = ImporteDR/ImpPagado
                     ' The given TipoCambioDR is replaced by the implicit rate ImporteDR /
                     ' ImpPagado, e.g. 2000 / 100 = 20.
@@ -331,8 +334,9 @@ Public Class Validaciones
         End If
         If MonedaP = "MXN" Then
             'valida tipo de cambio
-            If TipoCambioP > 0 Then
+            If Val(TipoCambioP) > 0 Then
                 msg_Error = "El atributo TipoCambioP no debe de exisitir"
+                Return False
             End If
         End If
         If MetodoPago = "PPD" Then
@@ -351,7 +355,7 @@ Public Class Validaciones
             ' instead. Monto is a string converted implicitly, e.g. 1000 - "250" = 750.
             ImpSaldoAnt = (ImpSaldoAnt - Monto)
         End If
-
+        Return True
 
     End Function
 

@@ -181,14 +181,14 @@ Public Class ValidarCFD
 
     ''' <summary>
     ''' True when the lookup succeeds and COUNTRFC is not "0", and also when the lookup returns no
-    ''' rows. An exception gives False without touching _resultado, so it keeps its earlier text.
+    ''' rows. An exception gives False with its message in _resultado.
     ''' </summary>
     Public Function validaRfcCliente()
         Try
             Dim tableCliente As New DataTable
 
             If Not DataAccess.getClienteByRfc(_strRfcReceptor, _strRfcEmisor, c.Session("usrTaxId"), tableCliente) Then
-                _resultado = _dbError.Replace("'", "").Replace(Chr(10), " ").Replace(Chr(13), " ")
+                _resultado = DataAccess._daError.Replace("'", "").Replace(Chr(10), " ").Replace(Chr(13), " ")
                 Return False
             End If
 
@@ -202,6 +202,7 @@ Public Class ValidarCFD
             End If
 
         Catch ex As Exception
+            _resultado = ex.Message.Replace("'", "").Replace(Chr(10), " ").Replace(Chr(13), " ")
             Return False
         End Try
 
@@ -301,7 +302,7 @@ Public Class ValidarCFD
             mStrXML.Append("<Archivo nombre=""" & Funciones.limpiarAtributo(_strFileName) & """ fechaRecepcion=""" & DateTime.Now.ToString("yyyy/MM/dd HH:mm:ss") & """ resultado=""" & Funciones.limpiarAtributo(resultado.Replace("<br>", "|")) & """/>")
             mStrXML.Append("<Emisor rfc=""" & Funciones.limpiarAtributo(_strRfcEmisor) & """ nombre=""" & Funciones.limpiarAtributo(_dllValidacion.NombreEmisor) & """/>")
             mStrXML.Append("<Receptor rfc=""" & Funciones.limpiarAtributo(_strRfcReceptor) & """ nombre=""" & Funciones.limpiarAtributo(_dllValidacion.NombreReceptor) & """/>")
-            mStrXML.Append("<Comprobante serie=""" & _dllValidacion.Serie & """ folio=""" & _dllValidacion.Folio & """ fecha=""" & _dllValidacion.Fecha & """")
+            mStrXML.Append("<Comprobante serie=""" & Funciones.limpiarAtributo(_dllValidacion.Serie) & """ folio=""" & Funciones.limpiarAtributo(_dllValidacion.Folio) & """ fecha=""" & _dllValidacion.Fecha & """")
             mStrXML.Append(" version=""" & _dllValidacion.Version & """ digestion=""" & _dllValidacion.TipoEncriptacion & """")
             mStrXML.Append(" noCertificado=""" & _dllValidacion.NoCertificado & """ cadenaOriginal=""" & Funciones.limpiarAtributo(_dllValidacion.CadenaOriginal) & """  sello=""" & Funciones.limpiarAtributo(_dllValidacion.Sello) & """")
             If _boolCfdi Then
@@ -330,12 +331,15 @@ Public Class ValidarCFD
                 rutaPdfCorreo = System.Configuration.ConfigurationManager.AppSettings("PathTemporal") & nombreArchivo(_strRfcEmisor) & "_" & nombreArchivo(_dllValidacion.Serie) & "_" & nombreArchivo(_dllValidacion.Folio) & "_correo.pdf"
             End If
 
-            _rdMailParam.Load(System.Configuration.ConfigurationManager.AppSettings("RptMail"))
-            _dsReportParam.ReadXml(_xmlMailParam)
-            _rdMailParam.SetDataSource(_dsReportParam)
-            _rdMailParam.ExportToDisk(CrystalDecisions.[Shared].ExportFormatType.PortableDocFormat, rutaPdfCorreo)
-            _rdMailParam.Close()
-            _rdMailParam.Dispose()
+            Try
+                _rdMailParam.Load(System.Configuration.ConfigurationManager.AppSettings("RptMail"))
+                _dsReportParam.ReadXml(_xmlMailParam)
+                _rdMailParam.SetDataSource(_dsReportParam)
+                _rdMailParam.ExportToDisk(CrystalDecisions.[Shared].ExportFormatType.PortableDocFormat, rutaPdfCorreo)
+            Finally
+                _rdMailParam.Close()
+                _rdMailParam.Dispose()
+            End Try
             _dsReportParam.Dispose()
             If Not Mail.sendMail(_strRfcEmisor, mStr.ToString(), strCorreo, strDestino, strCopia, strCopiaOculta, True, rutaPdfCorreo) Then
                 mStrBody.Append("Modulo:Envia Correo<br><br>")
@@ -384,24 +388,25 @@ Public Class ValidarCFD
             End If
 
 
-            Dim objWriter As New System.IO.StreamWriter(_strNombrearchivo)
+            Using objWriter As New System.IO.StreamWriter(_strNombrearchivo)
 
-            objWriter.WriteLine(vbLf & "--------------------------------------------------------------------")
-            objWriter.WriteLine(" Modulo:" & vbTab & modulo)
-            objWriter.WriteLine(" Emisor:" & vbTab & _strRfcEmisor)
-            objWriter.WriteLine(" Serie:" & vbTab & _dllValidacion.Serie)
-            objWriter.WriteLine(" Folio:" & vbTab & _dllValidacion.Folio)
-            objWriter.WriteLine(" Fecha:" & vbTab & DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss"))
-            objWriter.WriteLine(vbLf & "--------------------------------------------------------------------" & vbCrLf)
+                objWriter.WriteLine(vbLf & "--------------------------------------------------------------------")
+                objWriter.WriteLine(" Modulo:" & vbTab & modulo)
+                objWriter.WriteLine(" Emisor:" & vbTab & _strRfcEmisor)
+                objWriter.WriteLine(" Serie:" & vbTab & _dllValidacion.Serie)
+                objWriter.WriteLine(" Folio:" & vbTab & _dllValidacion.Folio)
+                objWriter.WriteLine(" Fecha:" & vbTab & DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss"))
+                objWriter.WriteLine(vbLf & "--------------------------------------------------------------------" & vbCrLf)
 
-            objWriter.Write(_resultado.Replace("<br>", vbCrLf) & vbCrLf)
+                objWriter.Write(_resultado.Replace("<br>", vbCrLf) & vbCrLf)
 
-            If _dbError.Trim.Length > 0 Then
-                objWriter.Write(_dbError)
-            End If
+                If _dbError.Trim.Length > 0 Then
+                    objWriter.Write(_dbError)
+                End If
 
-            objWriter.Flush()
-            objWriter.Close()
+                objWriter.Flush()
+                objWriter.Close()
+            End Using
 
 
             Return True

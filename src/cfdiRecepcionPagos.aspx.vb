@@ -49,7 +49,7 @@ Partial Public Class remote
                         writer.WriteMember("IMPORTE")
                         writer.WriteString(listaResult.Rows(i)("IMPORTE").ToString.Trim)
                         writer.WriteMember("FECHA")
-                        writer.WriteString(listaResult.Rows(i)("FECHA").ToString.Trim)
+                        writer.WriteString(fecha)
                         writer.WriteMember("USUARIO")
                         writer.WriteString(listaResult.Rows(i)("USUARIO").ToString.Trim)
                         writer.WriteEndObject()
@@ -87,9 +87,6 @@ Partial Public Class remote
             sw.WriteLine(" Fecha:" + vbTab + Date.Now.ToString("dd/MM/yyyy HH:mm:ss"))
             sw.WriteLine(vbLf + "--------------------------------------------------------------------" + vbCrLf)
             sw.Write(_resultado.Replace("<br>", vbCrLf) + vbCrLf)
-            If (_resultado.Trim.Length > 0) Then
-                sw.Write(_resultado)
-            End If
             sw.Flush()
             sw.Close()
             Return True

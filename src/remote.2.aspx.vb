@@ -101,13 +101,13 @@ Partial Public Class remote
         If DataAccess.getUsuario(usuario, dt) Then
             If dt.Rows.Count > 0 Then
                 sbMsg.Append("{ success:true, msg:'Correcto', ")
-                sbMsg.Append("usrUsuario:'" + dt.Rows(0)("usrUsuario") + "', ")
-                sbMsg.Append("usrNombre:'" + dt.Rows(0)("usrNombre") + "', ")
-                sbMsg.Append("usrCorreo:'" + dt.Rows(0)("usrCorreo") + "', ")
-                sbMsg.Append("usrCc:'" + dt.Rows(0)("usrCc") + "', ")
-                sbMsg.Append("usrCco:'" + dt.Rows(0)("usrCco") + "', ")
-                sbMsg.Append("usrRfc:'" + dt.Rows(0)("usrRfc") + "', ")
-                sbMsg.Append("usrRfc2:'" + dt.Rows(0)("usrRfc2") + "' ")
+                sbMsg.Append("usrUsuario:'" + HttpUtility.JavaScriptStringEncode(dt.Rows(0)("usrUsuario").ToString()) + "', ")
+                sbMsg.Append("usrNombre:'" + HttpUtility.JavaScriptStringEncode(dt.Rows(0)("usrNombre").ToString()) + "', ")
+                sbMsg.Append("usrCorreo:'" + HttpUtility.JavaScriptStringEncode(dt.Rows(0)("usrCorreo").ToString()) + "', ")
+                sbMsg.Append("usrCc:'" + HttpUtility.JavaScriptStringEncode(dt.Rows(0)("usrCc").ToString()) + "', ")
+                sbMsg.Append("usrCco:'" + HttpUtility.JavaScriptStringEncode(dt.Rows(0)("usrCco").ToString()) + "', ")
+                sbMsg.Append("usrRfc:'" + HttpUtility.JavaScriptStringEncode(dt.Rows(0)("usrRfc").ToString()) + "', ")
+                sbMsg.Append("usrRfc2:'" + HttpUtility.JavaScriptStringEncode(dt.Rows(0)("usrRfc2").ToString()) + "' ")
                 sbMsg.Append("}")
             End If
             msg = sbMsg.ToString
@@ -260,20 +260,20 @@ Partial Public Class remote
                     'Genera el cuerpo del correo
                     Dim sb As New System.Text.StringBuilder
                     sb.Append("<table style='FONT-SIZE: 8pt; WIDTH: 850px; FONT-FAMILY: Tahoma' cellpadding='1' cellspacing='1' border='0'>")
-                    sb.Append("<tr><td><b>El password del usuario " + nombre + " a sido cambiado</b></td></tr>")
+                    sb.Append("<tr><td><b>El password del usuario " + HttpUtility.HtmlEncode(nombre) + " a sido cambiado</b></td></tr>")
                     sb.Append("</table>")
                     sb.Append("<br />")
                     sb.Append("<table style='FONT-SIZE: 8pt; WIDTH: 850px; FONT-FAMILY: Tahoma' cellpadding='1' cellspacing='1' border='0'>")
                     sb.Append("<tr><td width='150'><b>Fecha</b></td><td>" + Date.Now.ToString("yyyy/MM/dd HH:mm:ss") + "</td></tr>")
-                    sb.Append("<tr><td width='150'><b>Nombre</b></td><td>" + nombre + "</td></tr>")
-                    sb.Append("<tr><td width='150'><b>Usuario</b></td><td>" + usuario + "</td></tr>")
-                    sb.Append("<tr><td width='150'><b>Nuevo Password</b></td><td>" + pass + "</td></tr>")
+                    sb.Append("<tr><td width='150'><b>Nombre</b></td><td>" + HttpUtility.HtmlEncode(nombre) + "</td></tr>")
+                    sb.Append("<tr><td width='150'><b>Usuario</b></td><td>" + HttpUtility.HtmlEncode(usuario) + "</td></tr>")
+                    sb.Append("<tr><td width='150'><b>Nuevo Password</b></td><td>********</td></tr>")
                     sb.Append("</table>")
 
                     'Encripta
                     pass = encryption.Encrypt(pass, "PASSPHRASE_PLACEHOLDER", "SALT_PLACEHOLDER", "SHA1", 2, "IV16_PLACEHOLDER", 256)
 
-                    If DataAccess.updPassword(id, pass) Then
+                    If DataAccess.updPassword(dtPass.Rows(0)("usrId").ToString(), pass) Then
                         msg = "{ success:true, msg:'Usuario actualizado correctamente'}"
 
                         If Not (Mail.sendMail(Session("usrRfc2"), sb.ToString(), "CFDI Manager Cóbrame - Cambio de contraseña", correo, "", "", False)) Then

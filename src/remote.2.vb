@@ -29,7 +29,7 @@ Partial Public Class remote
             With writer
                 .WriteStartObject()
                 .WriteMember("totalCount")
-                .WriteString(Factura.Count - 1)
+                .WriteString(Factura.Count)
                 .WriteMember("data")
                 .WriteStartArray()
 
@@ -140,9 +140,17 @@ Partial Public Class remote
                         Exit For
                     End If
                 Next
-                message = "{ success:true, msg1:'0',msg:'Pago Cargado Correctamente.'}"
-                If Data.d.ContainsKey(userId) Then
-                    Data.d.Remove(userId)
+                If flag Then
+                    message = "{ success:false, msg1:'0',msg:'No se pudo aplicar el pago, favor de validar, Error Interno de sistema, Favor de intentar mas tarde y/o contacte al equipo de soporte tecnico.'}"
+                    l.Clase = "DataAccess"
+                    l.MetodoFuncion = "updFacturasAPago"
+                    l.Error = DataAccess._daError
+                    l.LogTxt()
+                Else
+                    message = "{ success:true, msg1:'0',msg:'Pago Cargado Correctamente.'}"
+                    If Data.d.ContainsKey(userId) Then
+                        Data.d.Remove(userId)
+                    End If
                 End If
             Else
                 message = "{ success:false, msg1:'0',msg:'Error Interno de sistema, Favor de intentar mas tarde y/o contacte al equipo de soporte tecnico.'}"
@@ -259,7 +267,7 @@ Partial Public Class remote
             With writer
                 .WriteStartObject()
                 .WriteMember("totalCount")
-                .WriteString(pagos.Count - 1)
+                .WriteString(pagos.Count)
                 .WriteMember("data")
                 .WriteStartArray()
 

@@ -38,20 +38,20 @@ Partial Public Class remote
         If (Me.DataAccess.getCliente(CInt(id), dt)) Then
             If dt.Rows.Count > 0 Then
                 json.Append("{ success: true, msg:'Correcto', ")
-                json.Append(" rfc:'" + dt.Rows(0)("RFC") + "', ")
-                json.Append(" nombre:'" + dt.Rows(0)("NOMBRE") + "', ")
-                json.Append(" taxId:'" + dt.Rows(0)("TAXID") + "', ")
-                json.Append(" correo:'" + dt.Rows(0)("CORREO") + "', ")
-                json.Append(" credito:'" + dt.Rows(0)("CREDITO") + "', ")
-                json.Append(" inicio:'" + dt.Rows(0)("INICIO") + "', ")
-                json.Append(" periodicidad:'" + dt.Rows(0)("PERIODICIDAD") + "', ")
-                json.Append(" envio:'" + dt.Rows(0)("ENVIO").ToString().ToLower() + "', ")
-                json.Append(" correoC:'" + dt.Rows(0)("CORREOCONTACTO").ToString().ToLower() + "', ")
-                json.Append(" telefono:'" + dt.Rows(0)("TELEFONOCONTACTO").ToString().ToLower() + "', ")
-                json.Append(" banco:'" + dt.Rows(0)("BANCO").ToString() + "', ")
-                json.Append(" rfcBanco:'" + dt.Rows(0)("RFCBANCO").ToString() + "', ")
-                json.Append(" noCuenta:'" + dt.Rows(0)("NOCUENTA").ToString() + "', ")
-                json.Append(" correoCopia:'" + dt.Rows(0)("CORREOCOPIA").ToString().ToLower() + "', ")
+                json.Append(" rfc:'" + System.Web.HttpUtility.JavaScriptStringEncode(dt.Rows(0)("RFC").ToString()) + "', ")
+                json.Append(" nombre:'" + System.Web.HttpUtility.JavaScriptStringEncode(dt.Rows(0)("NOMBRE").ToString()) + "', ")
+                json.Append(" taxId:'" + System.Web.HttpUtility.JavaScriptStringEncode(dt.Rows(0)("TAXID").ToString()) + "', ")
+                json.Append(" correo:'" + System.Web.HttpUtility.JavaScriptStringEncode(dt.Rows(0)("CORREO").ToString()) + "', ")
+                json.Append(" credito:'" + System.Web.HttpUtility.JavaScriptStringEncode(dt.Rows(0)("CREDITO").ToString()) + "', ")
+                json.Append(" inicio:'" + System.Web.HttpUtility.JavaScriptStringEncode(dt.Rows(0)("INICIO").ToString()) + "', ")
+                json.Append(" periodicidad:'" + System.Web.HttpUtility.JavaScriptStringEncode(dt.Rows(0)("PERIODICIDAD").ToString()) + "', ")
+                json.Append(" envio:'" + System.Web.HttpUtility.JavaScriptStringEncode(dt.Rows(0)("ENVIO").ToString().ToLower()) + "', ")
+                json.Append(" correoC:'" + System.Web.HttpUtility.JavaScriptStringEncode(dt.Rows(0)("CORREOCONTACTO").ToString().ToLower()) + "', ")
+                json.Append(" telefono:'" + System.Web.HttpUtility.JavaScriptStringEncode(dt.Rows(0)("TELEFONOCONTACTO").ToString().ToLower()) + "', ")
+                json.Append(" banco:'" + System.Web.HttpUtility.JavaScriptStringEncode(dt.Rows(0)("BANCO").ToString()) + "', ")
+                json.Append(" rfcBanco:'" + System.Web.HttpUtility.JavaScriptStringEncode(dt.Rows(0)("RFCBANCO").ToString()) + "', ")
+                json.Append(" noCuenta:'" + System.Web.HttpUtility.JavaScriptStringEncode(dt.Rows(0)("NOCUENTA").ToString()) + "', ")
+                json.Append(" correoCopia:'" + System.Web.HttpUtility.JavaScriptStringEncode(dt.Rows(0)("CORREOCOPIA").ToString().ToLower()) + "', ")
                 json.Append("}")
                 Response.ContentType = "text/html"
                 Response.Write(json.ToString())
@@ -73,7 +73,7 @@ Partial Public Class remote
         Dim dtDatos As New DataTable
 
         If Not Me.DataAccess.getRfcCliente(rfcReceptor, rfcEmisor, taxId, dtDatos) Then
-            Me.ValidarCFD._resultado = Me.DataAccess._daError.Replace("'", "")
+            strError = Me.DataAccess._daError.Replace("'", "")
             Return False
         Else
             If dtDatos.Rows.Count > 0 Then
@@ -104,9 +104,9 @@ Partial Public Class remote
         If Me.DataAccess.getBancoCliente(user, dtDatos) Then
             If dtDatos.Rows.Count > 0 Then
                 json.Append("{ success: true, msg:'Correcto', ")
-                json.Append(" banco:'" + dtDatos.Rows(0)("BANCOEMISOR") + "', ")
-                json.Append(" rfcBanco:'" + dtDatos.Rows(0)("RFCBANCO") + "', ")
-                json.Append(" noCuenta:'" + dtDatos.Rows(0)("NOCUENTA").ToString() + "', ")
+                json.Append(" banco:'" + System.Web.HttpUtility.JavaScriptStringEncode(dtDatos.Rows(0)("BANCOEMISOR").ToString()) + "', ")
+                json.Append(" rfcBanco:'" + System.Web.HttpUtility.JavaScriptStringEncode(dtDatos.Rows(0)("RFCBANCO").ToString()) + "', ")
+                json.Append(" noCuenta:'" + System.Web.HttpUtility.JavaScriptStringEncode(dtDatos.Rows(0)("NOCUENTA").ToString()) + "', ")
                 json.Append("}")
                 Response.ContentType = "text/html"
                 Response.Write(json.ToString())
@@ -223,7 +223,7 @@ Partial Public Class remote
                                     cLibroError = cLibroError + 1
                                 End If
                             Else
-                                resultado = "<br>*Ya existe un registro con el rfc:" + row(0) + "."
+                                resultado = "<br>*RFC: " + row(0).ToString() + ". " + res
                                 sbError.AppendLine(resultado)
                                 cLibroError = cLibroError + 1
                             End If

@@ -170,7 +170,9 @@ Partial Public Class remote
                 Response.Write(strWriter.ToString)
                 Response.End()
             Else
-
+                Response.ContentType = "text/html"
+                Response.Write("{""totalCount"":""0"",""data"":[]}")
+                Response.End()
             End If
 
         End If
@@ -252,9 +254,9 @@ Partial Public Class remote
                                         totalNotas = CType(Decimal.Parse(arrayNotasCredito(4)), String)
                                         facturaId = arrayDecimalesMonedas(0)
                                         metodoPago = String.Empty
-                                        If saldoNota2 < saldo Then
+                                        If saldo2 < saldo Then
                                             uuidPagada = 3
-                                        ElseIf (saldoNota2 = saldo) Then
+                                        ElseIf (saldo2 = saldo) Then
                                             uuidPagada = 2
                                         End If
                                         If CDbl(saldoNota) < CDbl(totalNotas) Then
@@ -267,7 +269,7 @@ Partial Public Class remote
                                             Exit For
                                         Else
                                             If (Not DataAccess.insNotasFactura(notaId, CDbl(saldoNota), facturaId, metodoPago, uuidPagada, nota, saldoNota, DateTime.Now.ToString("yyyyMMdd"), Session.Item("usuario"))) Then
-                                                resp = "{ success:true, msg1:'1',msg:'" + DataAccess._daError.Replace("'", "").Replace(vbCr, "").Replace(vbCrLf, "").Replace(vbLf, "") + "'}"
+                                                resp = "{ success:false, msg1:'1',msg:'" + DataAccess._daError.Replace("'", "").Replace(vbCr, "").Replace(vbCrLf, "").Replace(vbLf, "") + "'}"
                                                 flagGenerarNueva = False
                                                 Exit For
                                             Else
@@ -291,7 +293,7 @@ Partial Public Class remote
                 End If
             End If
         Catch ex As Exception
-            resp = "{ success:true, msg1:'1',msg:'Exception " + ex.Message.Replace("'", "").Replace(vbCr, "").Replace(vbCrLf, "").Replace(vbLf, "") + "'}"
+            resp = "{ success:false, msg1:'1',msg:'Exception " + ex.Message.Replace("'", "").Replace(vbCr, "").Replace(vbCrLf, "").Replace(vbLf, "") + "'}"
         End Try
         Response.ContentType = "text/html"
         Response.Write(resp)
@@ -410,7 +412,7 @@ Partial Public Class remote
                 End If
             End If
         Catch ex As Exception
-            resp = "{ success:true, msg1:'1',msg:'Exception " + ex.Message.Replace("'", "").Replace(vbCr, "").Replace(vbCrLf, "").Replace(vbLf, "") + "'}"
+            resp = "{ success:false, msg1:'1',msg:'Exception " + ex.Message.Replace("'", "").Replace(vbCr, "").Replace(vbCrLf, "").Replace(vbLf, "") + "'}"
         End Try
         Response.ContentType = "text/html"
         Response.Write(resp)

@@ -11,7 +11,7 @@ Partial Public Class remote
 
     Public Function ValidaInsClienteExcel(values As String(), ByRef respuesta As String) As Boolean
         ' Aquí se hacen las validaciones
-        Dim regexLetrasRfc As New Regex("[A-Z&Ñ]{3,4}[0-9]{2}(0[1-9]|1[012])(0[1-9]|[12][0-9]|3[01])[A-Z0-9]{2}[0-9A]")
+        Dim regexLetrasRfc As New Regex("^[A-Z&Ñ]{3,4}[0-9]{2}(0[1-9]|1[012])(0[1-9]|[12][0-9]|3[01])[A-Z0-9]{2}[0-9A]$")
         Dim matchLetrasRfc As Match = regexLetrasRfc.Match(values(0))
 
         If Not matchLetrasRfc.Success Then
@@ -99,7 +99,7 @@ Partial Public Class remote
         ' Si venía el RFC_Banco
         If Not String.IsNullOrEmpty(values(9)) Then ' values(9) = RFCBanco
             If Not String.IsNullOrEmpty(values(10)) Then
-                Dim regexLetrasRfcBanco As New Regex("[A-Z&Ñ]{3,4}[0-9]{2}(0[1-9]|1[012])(0[1-9]|[12][0-9]|3[01])[A-Z0-9]{2}[0-9A]")
+                Dim regexLetrasRfcBanco As New Regex("^[A-Z&Ñ]{3,4}[0-9]{2}(0[1-9]|1[012])(0[1-9]|[12][0-9]|3[01])[A-Z0-9]{2}[0-9A]$")
                 Dim matchLetrasRfcBanco As Match = regexLetrasRfcBanco.Match(values(10))
 
                 If Not matchLetrasRfcBanco.Success Then
@@ -126,7 +126,7 @@ Partial Public Class remote
             End If
         End If
 
-        Dim regexLetrasRfcEmisor As New Regex("[A-Z&Ñ]{3,4}[0-9]{2}(0[1-9]|1[012])(0[1-9]|[12][0-9]|3[01])[A-Z0-9]{2}[0-9A]")
+        Dim regexLetrasRfcEmisor As New Regex("^[A-Z&Ñ]{3,4}[0-9]{2}(0[1-9]|1[012])(0[1-9]|[12][0-9]|3[01])[A-Z0-9]{2}[0-9A]$")
         Dim matchLetrasRfcEmisor As Match = regexLetrasRfcEmisor.Match(values(13))
         If Not matchLetrasRfcEmisor.Success Then ' values(13) = Rfc_Emisor
             respuesta = "El RFC Emisor (" + values(13) + "), No tiene el formato de RFC correcto."

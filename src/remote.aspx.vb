@@ -240,13 +240,13 @@ Partial Public Class remote
 
         Dim msg As New StringBuilder
         msg.Append("<table style='FONT-SIZE: 8pt; WIDTH: 850px; FONT-FAMILY: Tahoma' cellpadding='1' cellspacing='1' border='0'>")
-        msg.Append("<tr><td><b>El password del usuario " + nombre + " a sido cambiado</b></td></tr>")
+        msg.Append("<tr><td><b>El password del usuario " + HttpUtility.HtmlEncode(nombre) + " a sido cambiado</b></td></tr>")
         msg.Append("</table>")
         msg.Append("<br />")
         msg.Append("<table style='FONT-SIZE: 8pt; WIDTH: 850px; FONT-FAMILY: Tahoma' cellpadding='1' cellspacing='1' border='0'>")
         msg.Append("<tr><td width='150'><b>Fecha</b></td><td>" + DateTime.Now.ToString("yyyy/MM/dd HH:mm:ss") + "</td></tr>")
-        msg.Append("<tr><td width='150'><b>Nombre</b></td><td>" + nombre + "</td></tr>")
-        msg.Append("<tr><td width='150'><b>Usuario</b></td><td>" + usuario + "</td></tr>")
+        msg.Append("<tr><td width='150'><b>Nombre</b></td><td>" + HttpUtility.HtmlEncode(nombre) + "</td></tr>")
+        msg.Append("<tr><td width='150'><b>Usuario</b></td><td>" + HttpUtility.HtmlEncode(usuario) + "</td></tr>")
         msg.Append("</table>")
 
         Dim success As String = String.Empty

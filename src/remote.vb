@@ -22,7 +22,7 @@ Partial Public Class remote
                 With writer
                     .WriteStartObject()
                     .WriteMember("totalCount")
-                    .WriteString(dt.Rows.Count.ToString())
+                    .WriteString(dt.Select("estatusId <> '7'").Length.ToString())
                     .WriteMember("data")
                     .WriteStartArray()
 
@@ -215,7 +215,7 @@ Partial Public Class remote
                 Dim validXSD As New ValidarXSD
                 validXSD.XmlCFDI = result32
                 If validXSD.validaXsd Then
-                    pathSpoolPagos &= DateTime.Now.ToString("yyyy-MM-ddTHH.mm.ss") & "_" & ds.Tables(0).Rows(0).Item("RFCEMISOR").ToString & "_" & ds.Tables(0).Rows(0).Item("RFCRECEPTORDR").ToString & "_" & folio & ".xml"
+                    pathSpoolPagos &= DateTime.Now.ToString("yyyy-MM-ddTHH.mm.ss") & "_" & ds.Tables(0).Rows(0).Item("RFCEMISOR").ToString & "_" & ds.Tables(0).Rows(0).Item("RFCRECEPTORDR").ToString & "_" & folio.Replace("/", "_").Replace("\", "_") & ".xml"
                     Dim swArchivo As IO.StreamWriter = New IO.StreamWriter(pathSpoolPagos)
                     swArchivo.WriteLine(result32)
                     swArchivo.Flush()
@@ -278,10 +278,12 @@ Partial Public Class remote
 
         Dim ds As New System.Data.DataSet
         result = "{ success:true, msg:'Pago Actualizado Correctamente' }"
-        If DataAccess.getPago(facturaId, pagoId, ds) Then
+        If DataAccess.getPago(facturaId, pagoId, ds) AndAlso ds.Tables.Count > 0 Then
             For i As Integer = 0 To ds.Tables(ds.Tables.Count - 1).Columns.Count - 1
                 ds.Tables(i).TableName = ds.Tables(ds.Tables.Count - 1).Rows(0)(i).ToString
             Next
+        Else
+            ds.Tables.Add()
         End If
         If ds.Tables(0).TableName.Equals("FACTURASaPAGO") Then
             Dim plist As String() = New String(ds.Tables(0).Rows.Count - 1) {}
@@ -396,7 +398,7 @@ Partial Public Class remote
     Sub loadValidacionWsSat()
         Dim msg As String = String.Empty
         Dim Start As New Start
-        msg = Start.Session.Item("resultado").ToString
+        msg = Convert.ToString(Start.Session.Item("resultado"))
 
         Response.ContentType = "text/html"
         Response.Write(msg)

@@ -164,6 +164,23 @@ Public Class FacturasPagosTest
         Funciones.getValuesXML(texto, version, rfcE, rfcR, total, uuid)
         Assert.Equal({"3.2", "EMI", "REC", "116.00", "U-1"}, {version, rfcE, rfcR, total, uuid})
         Assert.Equal(texto.Substring(21).Replace("<!-- nota -->", "").Replace("Ñ", "&#209;"), Funciones.limpiarXml(texto))
+        Funciones.getValuesXML(vbLf & texto.Replace("U-1", "U-2"), version, rfcE, rfcR, total, uuid)
+        Assert.Equal("U-2", uuid)
+        Assert.Equal("<a>x &amp; y</a>", Funciones.limpiarXml("<a>x &amp; y</a>"))
+    End Sub
+
+    <Fact>
+    Public Sub QuitaAddendaYComplementoYDesglosaImpuestos()
+        Dim comprobante = "<cfdi:Comprobante xmlns:cfdi=""http://www.sat.gob.mx/cfd/3"" Version=""3.3""><cfdi:Impuestos/><cfdi:Complemento/></cfdi:Comprobante>"
+        Dim sinAddenda As String = Nothing
+        Assert.True(Funciones.removeAddendaString(comprobante, sinAddenda))
+        Assert.Equal(comprobante, sinAddenda)
+        Assert.Contains("<cfdi:Impuestos />", Funciones.removeComplemento(comprobante))
+        Assert.Equal("<detallista:detallista xmlns:detallista=""http://www.sat.gob.mx/detallista"" >d</detallista:detallista>",
+                     Funciones.getComplemento("<a><detallista:detallista>d</detallista:detallista></a>", "detallista"))
+        Dim impuestos = New Funciones().DesgloceImpuestos(comprobante).DocumentElement.ChildNodes
+        Assert.Equal(9, impuestos(0).Attributes.Count)
+        Assert.Equal(11, impuestos(1).Attributes.Count)
     End Sub
 
     <Fact>
@@ -193,6 +210,10 @@ Public Class FacturasPagosTest
         Assert.Contains("""IMPORTE"":""10.00"",""ESTATUSPAGO"":""Pendiente""", Pagos(sesion, f2))
         Assert.Equal("%PDF-1.4 pago", Web.Sql("select convert_from(""002archivo"", 'UTF8') from dbo.""CO002_Pagos"" where ""002pagoId"" = " & pago))
         Assert.Contains("facturas: '" & f1 & "," & f2 & "'", sesion.Envia("getPago", "facturaId", f1, "pagoId", pago))
+        Assert.Contains("Pago Cargado Correctamente", sesion.EnviaArchivo("aplicarFacturasAPago", "archivo", "archivo.xml", Pdf, "LlavePago", "k1", "boolPagoCargaPDF", "true",
+            "facturaId", J("{'detalles':{'ID':'" & f1 & "','SALDO':'50.00','APLICAMONTO':'10','MONEDADR':'MXN','TIPOCAMBIODR':''},{'ID':'0','SALDO':'10.00','APLICAMONTO':'10','MONEDADR':'MXN','TIPOCAMBIODR':''}}"),
+            "json", J("{'noOperacion':'78','fecha':'2024/01/16','moneda':'MXN','tipoCambio':'','monto':'20','formaPago':'03','cuentaBeneficiario':'0123'}")))
+        Assert.Contains("No se pudo aplicar el pago", Confirma(sesion, "ConfirmaAplicarFacturasAPago"))
     End Sub
 
     <Fact>
@@ -210,8 +231,8 @@ Public Class FacturasPagosTest
         Dim comprobantes As New List(Of XElement)
         For i = 0 To 1
             Assert.Contains("Pago Actualizado Correctamente", sesion.Envia("updEstatusPago", "facturaId", If(i = 0, f1, f3), "pagoId", ids(i), "motivo", "ok",
-                "folio", "F" & i, "nombreEmisor", "Emisor", "nombreReceptor", "Receptor", "rfcReceptor", rfcR, "UUIDRel", ""))
-            comprobantes.Add(XElement.Load(IO.Directory.GetFiles(Spool, "*_" & rfcE & "_" & rfcR & "_F" & i & ".xml").Single()))
+                "folio", "F/" & i, "nombreEmisor", "Emisor", "nombreReceptor", "Receptor", "rfcReceptor", rfcR, "UUIDRel", ""))
+            comprobantes.Add(XElement.Load(IO.Directory.GetFiles(Spool, "*_" & rfcE & "_" & rfcR & "_F_" & i & ".xml").Single()))
         Next
         Dim uno = comprobantes(0).<Complementos>.<Pagos>.<Pago>.Single()
         Assert.Equal("350 MXN", Atributos(uno, "monto", "monedaP"))
@@ -270,20 +291,77 @@ Public Class FacturasPagosTest
     <InlineData("MONEDADR", "USD", "TipoCambioDR se encuentra vacio")>
     <InlineData("IMPSALDOANT", "0", "CRP221")>
     Public Sub MapeoRechaza(columna As String, valor As String, motivo As String)
-        Ajuste("pathSpoolPagos", Spool) : Ajuste("ExtraEstatusPago", "extra1") : Ajuste("ExtraIdPago", "extra2") : Ajuste("ambientePruebas", "false")
-        Dim fila As New Dictionary(Of String, String) From {{"SERIE", "P"}, {"LUGAREXP", "64000"}, {"RFCEMISOR", "EMI"}, {"REGIMENF", "601"}, {"FORMATOPDF", "1"},
-            {"CORREO", ""}, {"METODODEPAGO", "03"}, {"MONEDA", "MXN"}, {"TIPODECAMBIO", ""}, {"IMPORTEPAGO", "100"}, {"NOOPERACION", "1"}, {"RFCBANCOE", ""},
-            {"BANCOEMISOR", ""}, {"CUENTAORDENANTE", ""}, {"RFCBEN", ""}, {"CUENTABEN", ""}, {"SERIEDR", "A"}, {"FOLIODR", "1"}, {"UUIDDR", "U"},
-            {"MONEDADR", "MXN"}, {"TIPOCAMBIODR", ""}, {"METODOPAGODR", "PPD"}, {"MONTOAPAGAR", "100"}, {"PARCIALIDAD", "1"}, {"IMPSALDOANT", "200"}}
-        fila(columna) = valor
-        Dim tabla As New DataTable("FACTURASaPAGO")
-        For Each nombre In fila.Keys
-            tabla.Columns.Add(nombre)
-        Next
-        tabla.Rows.Add(fila.Values.ToArray())
-        Dim generador As New GeneraCFDI With {.Pagos = tabla}
+        Dim generador As New GeneraCFDI With {.Pagos = TablaDePagos("FACTURASaPAGO", {columna, valor})}
         Assert.False(generador.Mapeo(Nothing, "1"))
         Assert.Contains(motivo, generador._strError)
+    End Sub
+
+    ''' <summary>A table of payment rows as getPago gives them to Mapeo, one row per list of changes (column, value, column, value ...).</summary>
+    Private Shared Function TablaDePagos(nombre As String, ParamArray cambios As String()()) As DataTable
+        Ajuste("pathSpoolPagos", Spool) : Ajuste("ExtraEstatusPago", "extra1") : Ajuste("ExtraIdPago", "extra2") : Ajuste("ambientePruebas", "false")
+        Dim tabla As New DataTable(nombre)
+        For Each cambio In cambios
+            Dim fila As New Dictionary(Of String, String) From {{"SERIE", "P"}, {"LUGAREXP", "64000"}, {"RFCEMISOR", "EMI"}, {"REGIMENF", "601"}, {"FORMATOPDF", "1"},
+                {"CORREO", ""}, {"METODODEPAGO", "03"}, {"MONEDA", "MXN"}, {"TIPODECAMBIO", ""}, {"IMPORTEPAGO", "100"}, {"NOOPERACION", "1"}, {"RFCBANCOE", ""},
+                {"BANCOEMISOR", ""}, {"CUENTAORDENANTE", ""}, {"RFCBEN", ""}, {"CUENTABEN", ""}, {"SERIEDR", "A"}, {"FOLIODR", "1"}, {"UUIDDR", "U"},
+                {"MONEDADR", "MXN"}, {"TIPOCAMBIODR", ""}, {"METODOPAGODR", "PPD"}, {"MONTOAPAGAR", "100"}, {"PARCIALIDAD", "1"}, {"IMPSALDOANT", "200"}}
+            For i = 0 To cambio.Length - 1 Step 2
+                fila(cambio(i)) = cambio(i + 1)
+            Next
+            If tabla.Columns.Count = 0 Then
+                For Each columna In fila.Keys
+                    tabla.Columns.Add(columna)
+                Next
+            End If
+            tabla.Rows.Add(fila.Values.ToArray())
+        Next
+        Return tabla
+    End Function
+
+    <Fact>
+    Public Sub MapeoDaElSaldoDeCadaPago()
+        Dim generador As New GeneraCFDI With {.Pagos = TablaDePagos("PAGOSaFACTURA", {"UUIDDR", "U1"}, {"IMPORTEPAGO", "50", "MONTOAPAGAR", "50", "IMPSALDOANT", "100"})}
+        Assert.True(generador.Mapeo(New SerializacionCfdi33.Comprobante33.Comprobante, "1"), generador._strError)
+        Assert.Equal({"100", "50"}, CType(generador.ArrSaldos, String()))
+    End Sub
+
+    <Fact>
+    Public Sub EstatusSatQueNoSeGuardaSeReporta()
+        Dim datos As New DataAccess With {._sqlConexion = "Data Source=127.0.0.1,14330;User ID=sa;Password=x"}
+        Assert.False(datos.updateEstatusSAT("x", "Vigente"))
+        Assert.NotEmpty(datos._daError)
+    End Sub
+
+    ''' <summary>Payments (id, currency, rate, amount) and their related documents (payment id, paid amount), as validacionCRP reads them.</summary>
+    Private Shared Function Validar(pagos As String()(), documentos As String()(), ByRef mensaje As String) As Boolean
+        Dim dsPago As New DataSet, dsDoc As New DataSet
+        Dim tPagos = dsPago.Tables.Add("Pagos"), tDocs = dsDoc.Tables.Add("DocRelacionado")
+        For Each columna In "id FechaPago FormaPago Moneda TipoCambio Monto rfcOperador CtaBeneficiario TipoCadPago CerPago CadPago SelloPago".Split(" "c)
+            tPagos.Columns.Add(columna)
+        Next
+        For Each columna In "idPago idDoc impPagado metodoPagoDr numParcial impSaldoAnt monedaDr tipoCambioDr".Split(" "c)
+            tDocs.Columns.Add(columna)
+        Next
+        For Each p In pagos
+            tPagos.Rows.Add(p(0), "2024-01-10", "03", p(1), p(2), p(3), "BBX010101AB1", "0123", "", "", "", "")
+        Next
+        For Each documento In documentos
+            tDocs.Rows.Add(documento(0), "D" & documento(0), documento(1), "PUE", "", "", "MXN", "")
+        Next
+        Return Validaciones.validacionCRP(dsPago, dsDoc, mensaje)
+    End Function
+
+    <Fact>
+    Public Sub ValidacionesDePago()
+        Dim mensaje As String = Nothing
+        Assert.True(Validar({({"1", "MXN", "", "100"}), ({"2", "MXN", "", "50"})}, {({"1", "100"}), ({"2", "50"})}, mensaje), mensaje)
+        Assert.False(Validar({({"1", "MXN", "", "100"})}, {({"1", "60"}), ({"1", "50"})}, mensaje))
+        Assert.Contains("acumulado del importe pagado", mensaje)
+        Dim valido As New Validaciones With {.MonedaP = "MXN", .MonedaDR = "MXN", .ImpPagado = 100, .ImpSaldoAnt = 200, .MetodoPago = "PUE", .Monto = "100", .countDR = 1}
+        Assert.True(valido.validacionesRP())
+        Dim sinTipoDeCambio As New Validaciones With {.MonedaP = "USD", .MonedaDR = "USD", .ImpPagado = 100, .Monto = "100"}
+        Assert.False(sinTipoDeCambio.validacionesRP())
+        Assert.Contains("TipoCambioP debe de exisitir", sinTipoDeCambio.msg_Error)
     End Sub
 
     <Fact>

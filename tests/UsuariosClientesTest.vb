@@ -35,6 +35,13 @@ Public Class UsuariosClientesTest
         cambio(9) = "secreta"
         Assert.Contains("success:true", w.Envia("updPassword", cambio))
         Assert.Contains("success:true", New Web().Envia("login", "user", otro.Nombre, "pass", "otra"))
+        Dim nueva = "p" & Guid.NewGuid().ToString("N"), idPropio As String = IdDe(w.Envia("loadUsr"), "usrUsuario", w.Nombre, "usrId")
+        Assert.Contains("success:true", w.Envia("updPassword", "id", idPropio, "usuario", otro.Nombre, "nombre", "N & Hijos", "correo", "n@localhost", "passOrig", "otra", "pass", nueva))
+        Assert.Contains("success:true", New Web().Envia("login", "user", w.Nombre, "pass", "secreta"))
+        Assert.Contains("success:true", New Web().Envia("login", "user", otro.Nombre, "pass", nueva))
+        Dim correos = IO.File.ReadAllText("/tmp/cfdiweb/mail.log")
+        Assert.Contains("N &amp; Hijos", correos)
+        Assert.DoesNotContain(nueva, correos)
         Assert.Contains("success:true", w.Envia("delUsuario", "usrId", id))
         Assert.DoesNotContain(otro.Nombre, w.Envia("loadUsr"))
     End Sub
@@ -67,12 +74,12 @@ Public Class UsuariosClientesTest
     <Fact>
     Public Sub AdministraClientesYSusCuentas()
         Dim emisor = Web.Rfc(), receptor = Web.Rfc(), w = Web.Usuario("1", emisor)
-        Dim alta = {"rfc", receptor, "Nombre", "Cliente Uno", "Correo", "c@localhost", "Inicio", "5", "Credito", "30", "Periodicidad", "2", "CorreoC", "cc@localhost",
+        Dim alta = {"rfc", receptor, "Nombre", "Cliente O'Uno", "Correo", "c@localhost", "Inicio", "5", "Credito", "30", "Periodicidad", "2", "CorreoC", "cc@localhost",
                     "Telefono", "555", "Envio", "true", "TaxId", "T9", "jsonClienteBancos", "{""BANCO"":[{""BANCO"":""Banco X"",""RFCBANCO"":""BBX010101AB1"",""NOCUENTA"":""1234""}]}"}
         Assert.Contains("success:true", w.Envia("insCliente", alta))
         Assert.Contains("Ya existe un cliente", w.Envia("insCliente", alta))
         Dim id As String = IdDe(w.Envia("loadClientes", "sort", "RFC", "dir", "ASC"), "RFC", receptor)
-        Assert.Contains("taxId:'',", w.Envia("getCliente", "id", id))
+        Assert.Contains("nombre:'Cliente O\u0027Uno',  taxId:'',", w.Envia("getCliente", "id", id))
         Assert.Contains("""BANCO"":""Banco X"",""RFCBANCO"":""BBX010101AB1"",""NOCUENTA"":""1234""", w.Envia("loadBancosEditar", "clienteId", id, "start", "0", "limit", "50"))
         Dim cliente = Web.Usuario("2", emisor, receptor)
         Assert.Contains("banco:'Banco X',  rfcBanco:'BBX010101AB1',  noCuenta:'1234'", cliente.Envia("getBancoCliente"))
@@ -89,19 +96,23 @@ Public Class UsuariosClientesTest
 
     <Fact>
     Public Sub ImportaClientesDeExcel()
-        Dim emisor = Web.Rfc(), bueno = Web.Rfc(), w = Web.Usuario("1", emisor)
+        Dim emisor = Web.Rfc(), bueno = Web.Rfc(), otro = Web.Rfc(), w = Web.Usuario("1", emisor)
         Dim libro As Byte()
         Using p As New ExcelPackage()
             p.Workbook.Worksheets.Add("Clientes").Cells("A1").LoadFromArrays(New Object()() {
                 "RFC Nombre Correo Credito Inicio Periodicidad Envio CorreoC Telefono Banco RfcBanco Cuenta Clabe RfcEmisor TaxId".Split(" "c),
                 New Object() {bueno, "Cliente Excel", "e@localhost", "30", "5", "2", "1", "ce@localhost", "555", "Banco X", "BBX010101AB1", "1234", "", emisor, ""},
-                New Object() {"malo", "Sin RFC", "e@localhost", "30", "5", "2", "1", "", "555", "", "", "", "", emisor, ""}})
+                New Object() {"malo", "Sin RFC", "e@localhost", "30", "5", "2", "1", "", "555", "", "", "", "", emisor, ""},
+                New Object() {"X" & otro & "Z", "Con RFC largo", "e@localhost", "30", "5", "2", "1", "", "555", "", "", "", "", emisor, ""},
+                New Object() {otro, "Emisor largo", "e@localhost", "30", "5", "2", "1", "", "555", "", "", "", "", emisor & "Z", ""}})
             libro = p.GetAsByteArray()
         End Using
         Dim respuesta = w.EnviaArchivo("insClienteExcel", "archivo", "clientes.xlsx", libro)
         Assert.Contains("guardados correctamente: 1.", respuesta)
-        Assert.Contains("no guardados: 1.", respuesta)
+        Assert.Contains("no guardados: 3.", respuesta)
         Assert.Contains("El RFC (malo)", respuesta)
+        Assert.Contains("El RFC (X" & otro & "Z)", respuesta)
+        Assert.Contains("El RFC Emisor (" & emisor & "Z)", respuesta)
         Dim id As String = IdDe(w.Envia("loadClientes", "sort", "RFC", "dir", "ASC"), "RFC", bueno)
         Assert.Contains("Banco X", w.Envia("loadBancosEditar", "clienteId", id, "start", "0", "limit", "50"))
         Assert.Contains("extension valida", w.EnviaArchivo("insClienteExcel", "archivo", "clientes.txt", libro))
