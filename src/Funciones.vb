@@ -80,7 +80,7 @@ Public Class Funciones
                         metaXml.Append("<" & xmlReader.Name)
                         If xmlReader.HasAttributes Then
                             While xmlReader.MoveToNextAttribute()
-                                metaXml.Append(" " & xmlReader.Name & "=""" & limpiarAtributo(xmlReader.Value.ToString()) & """")
+                                metaXml.Append(" " & xmlReader.Name & "=""" & limpiarAtributo(xmlReader.Value) & """")
                             End While
                         End If
                         If salto = True Then
@@ -91,7 +91,7 @@ Public Class Funciones
                     Case XmlNodeType.Text
                         ' Text is trimmed before escaping, so leading and trailing spaces in
                         ' element content are lost.
-                        metaXml.Append(limpiarAtributo(xmlReader.Value.ToString().Trim()))
+                        metaXml.Append(limpiarAtributo(xmlReader.Value.Trim()))
                     Case XmlNodeType.EndElement
                         metaXml.Append("</" & xmlReader.Name & ">")
                 End Select
@@ -111,10 +111,10 @@ Public Class Funciones
         For i As Integer = 0 To cadena.Split("|").Length - 1
             ' String.Trim also strips the non-breaking space Chr(160). Fields that begin or end
             ' with one are therefore kept untouched, including any other surrounding whitespace.
-            If cadena.Split("|")(i).ToString.StartsWith(Chr(160)) Or cadena.Split("|")(i).ToString.EndsWith(Chr(160)) Then
-                cadenaFormada.Append(cadena.Split("|")(i).ToString())
+            If cadena.Split("|")(i).StartsWith(Chr(160)) Or cadena.Split("|")(i).EndsWith(Chr(160)) Then
+                cadenaFormada.Append(cadena.Split("|")(i))
             Else
-                cadenaFormada.Append(cadena.Split("|")(i).ToString().Trim())
+                cadenaFormada.Append(cadena.Split("|")(i).Trim())
             End If
             If i <> cadena.Split("|").Length - 1 Then
                 cadenaFormada.Append("|")
@@ -309,7 +309,7 @@ Public Class Funciones
 
             Select Case xmlReader.NodeType
                 Case XmlNodeType.Element
-                    System.Diagnostics.Debug.WriteLine(xmlReader.Name.ToString())
+                    System.Diagnostics.Debug.WriteLine(xmlReader.Name)
                     salto = False
                     ' IsEmptyElement must be read before MoveToNextAttribute moves the reader onto
                     ' an attribute, where it reports False.
@@ -429,12 +429,12 @@ Public Class Funciones
                     metaXml.Append(" " & nameSpaceSchemaLocation)
                     If xmlReader.HasAttributes Then
                         While xmlReader.MoveToNextAttribute()
-                            System.Diagnostics.Debug.WriteLine(xmlReader.Name.ToString() & "|" & xmlReader.Value.ToString())
+                            System.Diagnostics.Debug.WriteLine(xmlReader.Name & "|" & xmlReader.Value)
                             ' This is a case-sensitive substring test. Any attribute whose name
                             ' contains "xmlns" or "xsi", such as xsi:schemaLocation, is dropped,
                             ' so the only declarations left are the ones written above.
-                            If xmlReader.Name.ToString().IndexOf("xmlns") = -1 And xmlReader.Name.ToString.IndexOf("xsi") = -1 Then
-                                metaXml.Append(" " & xmlReader.Name & "=""" & limpiarAtributo(xmlReader.Value.ToString()) & """")
+                            If xmlReader.Name.IndexOf("xmlns") = -1 And xmlReader.Name.IndexOf("xsi") = -1 Then
+                                metaXml.Append(" " & xmlReader.Name & "=""" & limpiarAtributo(xmlReader.Value) & """")
                             End If
                         End While
                     End If
@@ -465,9 +465,9 @@ Public Class Funciones
             ' any case and with any prefix. The returned InnerXml includes the XML declaration if
             ' present.
             For Each element As XmlNode In xmlDocument.ChildNodes
-                If element.LocalName.ToString.ToLower.Equals("comprobante") Then
+                If element.LocalName.ToLower.Equals("comprobante") Then
                     For Each elementChildNode As XmlNode In element.ChildNodes
-                        Dim nodeName As String = elementChildNode.LocalName.ToString.ToLower
+                        Dim nodeName As String = elementChildNode.LocalName.ToLower
                         Select Case nodeName
                             Case "addenda"
                                 elementChildNode.ParentNode.RemoveChild(elementChildNode)
@@ -493,7 +493,7 @@ Public Class Funciones
         If Not xmlDocument Is Nothing Then
             ' The root is taken as the document's last child. A trailing comment would make this
             ' search by "#comment" instead.
-            elements = xmlDocument.GetElementsByTagName(xmlDocument.LastChild.Name.ToString)
+            elements = xmlDocument.GetElementsByTagName(xmlDocument.LastChild.Name)
             For Each element As XmlNode In elements
                 System.Diagnostics.Debug.WriteLine("» Nodo" & vbTab & vbTab & element.Name)
                 ' Only a lowercase "version" attribute is read; an element without one, such as a
@@ -501,7 +501,7 @@ Public Class Funciones
                 If Not element.Attributes("version") Is Nothing Then
                     versionValue = element.Attributes("version").InnerXml
                 End If
-                nodeComprobante = CType(element, XmlNode)
+                nodeComprobante = element
                 Dim nodeChildList As XmlNodeList = nodeComprobante.ChildNodes
                 For Each nodeChild As XmlNode In nodeChildList
                     System.Diagnostics.Debug.WriteLine("» Nodo hijo" & vbTab & nodeChild.Name)
@@ -520,8 +520,8 @@ Public Class Funciones
                 Next
             Next
         End If
-        System.Diagnostics.Debug.WriteLine("» " & xmlDocument.InnerXml.ToString)
-        Return (xmlDocument.InnerXml.ToString)
+        System.Diagnostics.Debug.WriteLine("» " & xmlDocument.InnerXml)
+        Return (xmlDocument.InnerXml)
     End Function
 
     Public Shared Function removeComplementoConcepto(ByVal xmlDoc As String) As String
@@ -534,9 +534,9 @@ Public Class Funciones
         xmlDocument.Load(New StringReader(xmlDoc))
 
         If Not xmlDocument Is Nothing Then
-            elements = xmlDocument.GetElementsByTagName(xmlDocument.LastChild.Name.ToString)
+            elements = xmlDocument.GetElementsByTagName(xmlDocument.LastChild.Name)
             For Each element As XmlNode In elements
-                nodeComprobante = CType(element, XmlNode)
+                nodeComprobante = element
                 Dim nodeChildList As XmlNodeList = nodeComprobante.ChildNodes
                 For Each nodeChild As XmlNode In nodeChildList
                     If nodeChild.LocalName.Equals("Conceptos") Then
@@ -561,8 +561,8 @@ Public Class Funciones
                 Next
             Next
         End If
-        System.Diagnostics.Debug.WriteLine("» " & xmlDocument.InnerXml.ToString)
-        Return (xmlDocument.InnerXml.ToString)
+        System.Diagnostics.Debug.WriteLine("» " & xmlDocument.InnerXml)
+        Return (xmlDocument.InnerXml)
     End Function
 
     Public Shared Function removeComplementoEstadoDeCuentaCombustible(ByVal paramXMLDocComprobante As String) As String
@@ -571,13 +571,13 @@ Public Class Funciones
         xmlDocumentComprobante.InnerXml = paramXMLDocComprobante.ToString
         If xmlDocumentComprobante.HasChildNodes Then
             For Each xmlNodeComprobante As XmlNode In xmlDocumentComprobante.DocumentElement.ChildNodes
-                If xmlNodeComprobante.LocalName.ToUpper().ToString().Equals("COMPLEMENTO") Then
+                If xmlNodeComprobante.LocalName.ToUpper().Equals("COMPLEMENTO") Then
                     If xmlNodeComprobante.HasChildNodes Then
                         For Each xmlNodeComplemento As XmlNode In xmlNodeComprobante.ChildNodes
                             ' Only EstadoDeCuentaCombustible elements that have children are
                             ' removed, matched by local name in any case.
                             If xmlNodeComplemento.HasChildNodes Then
-                                If xmlNodeComplemento.LocalName.ToUpper().ToString.Equals("ESTADODECUENTACOMBUSTIBLE") Then
+                                If xmlNodeComplemento.LocalName.ToUpper().Equals("ESTADODECUENTACOMBUSTIBLE") Then
                                     xmlNodeComplemento.ParentNode.RemoveChild(xmlNodeComplemento)
                                 End If
                             End If
@@ -690,7 +690,7 @@ Public Class Funciones
     Public Shared Function getValuesXML(ByRef xmlDoc As String, ByRef version As String, ByRef rfcEmisor As String, ByRef rfcReceptor As String, ByRef total As String, ByRef uuid As String)
         Dim xmlDocument As New XmlDocument
         Dim elements As XmlNodeList
-        Dim nodeVersion As XmlNodeList
+        Dim nodeChildList As XmlNodeList
         Dim nodeComplemento As XmlNodeList
 
         xmlDocument.XmlResolver = Nothing
@@ -699,47 +699,47 @@ Public Class Funciones
         If Not xmlDocument Is Nothing Then
             ' A comment after the root would otherwise be LastChild. Its Name is "#comment", so
             ' trailing comments are removed until the root is last.
-            While xmlDocument.LastChild.Name.ToString.Contains("comment")
+            While xmlDocument.LastChild.Name.Contains("comment")
                 xmlDocument.RemoveChild(xmlDocument.LastChild)
             End While
-            elements = xmlDocument.GetElementsByTagName(xmlDocument.LastChild.Name.ToString)
+            elements = xmlDocument.GetElementsByTagName(xmlDocument.LastChild.Name)
             For Each element As XmlNode In elements
                 ' XML names are case-sensitive, so only lowercase "version", "total" and "rfc" are
                 ' read here, while the UUID is read as "UUID". Outputs that are not found keep the
                 ' value the caller passed in.
-                If String.Equals(element.LocalName.ToString.ToLower, "comprobante") Then
+                If String.Equals(element.LocalName.ToLower, "comprobante") Then
                     If Not element.Attributes("version") Is Nothing Then
-                        version = element.Attributes("version").Value.ToString
+                        version = element.Attributes("version").Value
                     End If
                     If Not element.Attributes("total") Is Nothing Then
-                        total = element.Attributes("total").Value.ToString
+                        total = element.Attributes("total").Value
                     End If
                 End If
 
-                nodeVersion = element.ChildNodes
-                For Each elementChildNode As XmlNode In nodeVersion
-                    Dim nodeName As String = elementChildNode.LocalName.ToString.ToLower
+                nodeChildList = element.ChildNodes
+                For Each elementChildNode As XmlNode In nodeChildList
+                    Dim nodeName As String = elementChildNode.LocalName.ToLower
                     Select Case nodeName
                         Case "emisor"
                             If Not elementChildNode.Attributes("rfc") Is Nothing Then
-                                rfcEmisor = elementChildNode.Attributes("rfc").Value.ToString
+                                rfcEmisor = elementChildNode.Attributes("rfc").Value
                             End If
                         Case "receptor"
                             If Not elementChildNode.Attributes("rfc") Is Nothing Then
-                                rfcReceptor = elementChildNode.Attributes("rfc").Value.ToString
+                                rfcReceptor = elementChildNode.Attributes("rfc").Value
                             End If
                         Case "timbrefiscaldigital"
                             If Not elementChildNode.Attributes("uuid") Is Nothing Then
-                                uuid = elementChildNode.Attributes("uuid").Value.ToString
+                                uuid = elementChildNode.Attributes("uuid").Value
                             End If
                         Case "complemento"
                             nodeComplemento = elementChildNode.ChildNodes
                             For Each elementChildComplemento As XmlNode In nodeComplemento
-                                Dim nodeComplemetoName As String = elementChildComplemento.LocalName.ToString.ToLower
+                                Dim nodeComplemetoName As String = elementChildComplemento.LocalName.ToLower
                                 Select Case nodeComplemetoName
                                     Case "timbrefiscaldigital"
                                         If Not elementChildComplemento.Attributes("UUID") Is Nothing Then
-                                            uuid = elementChildComplemento.Attributes("UUID").Value.ToString
+                                            uuid = elementChildComplemento.Attributes("UUID").Value
                                         End If
                                 End Select
                             Next
@@ -833,7 +833,7 @@ Public Class Funciones
             ' Quotes and line breaks are stripped so the message is a single line without quote
             ' characters. ErrorNumero and ErrorDescripcion are per thread, so a later failure in
             ' the same request overwrites them.
-            ErrorDescripcion = ex.Message.ToString().Replace("'", "").Replace("""", "").Replace(vbCr, "").Replace(vbLf, "")
+            ErrorDescripcion = ex.Message.Replace("'", "").Replace("""", "").Replace(vbCr, "").Replace(vbLf, "")
             Return False
         End Try
     End Function
@@ -882,7 +882,7 @@ Public Class Funciones
             Return True
         Catch ex As Exception
             ErrorNumero = "/002/EXCEP001"
-            ErrorDescripcion = ex.Message.ToString().Replace("'", "").Replace("""", "").Replace(vbCr, "").Replace(vbLf, "")
+            ErrorDescripcion = ex.Message.Replace("'", "").Replace("""", "").Replace(vbCr, "").Replace(vbLf, "")
             Return False
         End Try
     End Function
@@ -901,22 +901,22 @@ Public Class Funciones
                 arrayEliminar(indiceEliminar) = (dt.Columns(i).ColumnName)
                 indiceEliminar += 1
             Next
-            Dim contdorRecorre0s As Boolean
+            Dim soloCeros As Boolean
             'Asumiendo que seran puros ceros, cuando se encuentre diferente se seran columnas con datos
-            For contElimMort As Integer = 0 To arrayEliminar.Length - 1
-                contdorRecorre0s = True  'Asumiendo que seran puros ceros, cuando se encuentre un valor diferente se movera a falso
+            For indiceColumna As Integer = 0 To arrayEliminar.Length - 1
+                soloCeros = True  'Asumiendo que seran puros ceros, cuando se encuentre un valor diferente se movera a falso
                 For i As Integer = 0 To dt.Rows.Count - 1
                     ' A cell counts as blank when its text trims to "0" or the cell itself equals
                     ' "". A DBNull cell keeps the column. With no rows the check never fails, and
                     ' every column from index 3 is removed.
-                    If Not (dt.Rows(i)(arrayEliminar(contElimMort)).ToString().Trim().Equals("0") Or _
-                       dt.Rows(i)(arrayEliminar(contElimMort).ToString().Trim()).Equals(String.Empty)) Then
-                        contdorRecorre0s = False
+                    If Not (dt.Rows(i)(arrayEliminar(indiceColumna)).ToString().Trim().Equals("0") Or _
+                       dt.Rows(i)(arrayEliminar(indiceColumna).Trim()).Equals(String.Empty)) Then
+                        soloCeros = False
                         Exit For
                     End If
                 Next
-                If contdorRecorre0s Then 'Si es true se podra eliminar esa columna
-                    dt.Columns.Remove(arrayEliminar(contElimMort).ToString().Trim())
+                If soloCeros Then 'Si es true se podra eliminar esa columna
+                    dt.Columns.Remove(arrayEliminar(indiceColumna).Trim())
                 End If
             Next
             Return True
@@ -973,8 +973,8 @@ Public Class Funciones
         Dim impNombreImp As String = ""
         Dim strXMLtemp2 As New System.Text.StringBuilder
 
-        Dim infoIEPS As String = ""
-        Dim infoIEPSImporte As String = ""
+        Dim infoNombreImpTrasladado As String = ""
+        Dim infoImporteTrasladado As String = ""
 
         Dim infoImporteLocalRetenido As String = ""
         Dim infoNombreImpLocalRetenido As String = ""
@@ -998,95 +998,95 @@ Public Class Funciones
         ' Each child of the root is cast to XmlElement, so a comment directly under the root makes
         ' this loop throw.
         For Each nodeRoot1 As XmlElement In xmldoc.DocumentElement
-            If nodeRoot1.LocalName.ToString.ToUpper = "IMPUESTOS" Then 'cambios cfdi33
+            If nodeRoot1.LocalName.ToUpper = "IMPUESTOS" Then 'cambios cfdi33
 
                 elements = nodeRoot1.ChildNodes
                 For Each element1 As XmlNode In elements
                     If element1.LocalName.ToUpper.Equals("RETENCIONES") Then
-                        For Each tfdNode1 As XmlNode In element1.ChildNodes
+                        For Each nodeRetencion As XmlNode In element1.ChildNodes
                             ' A lowercase "impuesto" attribute selects the name-as-text form.
                             ' Otherwise the code "001", "002" or "003" in "Impuesto" is mapped to
                             ' a label. A node with neither attribute throws, and any other code
                             ' adds an amount with no name.
-                            If Not tfdNode1.Attributes("impuesto") Is Nothing Then
-                                impNombreImp += (tfdNode1.Attributes("impuesto").Value.ToString.ToUpper).PadLeft(10, CChar(" ")) + "<br>"
+                            If Not nodeRetencion.Attributes("impuesto") Is Nothing Then
+                                impNombreImp += (nodeRetencion.Attributes("impuesto").Value.ToUpper).PadLeft(10, CChar(" ")) + "<br>"
                             Else
-                                If tfdNode1.Attributes("Impuesto").Value.ToString.Equals("001") Then
-                                    impNombreImp += ("001-ISR").ToString.PadLeft(10, CChar(" ")) + "<br>"
+                                If nodeRetencion.Attributes("Impuesto").Value.Equals("001") Then
+                                    impNombreImp += "001-ISR".PadLeft(10, CChar(" ")) + "<br>"
                                 Else
-                                    If tfdNode1.Attributes("Impuesto").Value.ToString.Equals("002") Then
-                                        impNombreImp += ("002-IVA").ToString.PadLeft(10, CChar(" ")) + "<br>"
+                                    If nodeRetencion.Attributes("Impuesto").Value.Equals("002") Then
+                                        impNombreImp += "002-IVA".PadLeft(10, CChar(" ")) + "<br>"
                                     Else
-                                        If tfdNode1.Attributes("Impuesto").Value.ToString.Equals("003") Then
-                                            impNombreImp += ("003-IEPS").ToString.PadLeft(10, CChar(" ")) + "<br>"
+                                        If nodeRetencion.Attributes("Impuesto").Value.Equals("003") Then
+                                            impNombreImp += "003-IEPS".PadLeft(10, CChar(" ")) + "<br>"
                                         End If
                                     End If
                                 End If
                             End If
-                            If Not tfdNode1.Attributes("impuesto") Is Nothing Then
+                            If Not nodeRetencion.Attributes("impuesto") Is Nothing Then
                                 ' FormatNumber uses 2 decimals, a leading digit, parentheses for
                                 ' negatives and digit grouping, then PadLeft right-aligns the
                                 ' result. Example: "1234.5" gives "1,234.50" padded to 12
                                 ' characters, and "-5" gives "(5.00)". The group separator follows
                                 ' the current culture.
-                                impImporte += (FormatNumber(tfdNode1.Attributes("importe").Value, 2, True, True, True)).ToString.PadLeft(12, CChar(" ")) + "<br>"
+                                impImporte += (FormatNumber(nodeRetencion.Attributes("importe").Value, 2, True, True, True)).PadLeft(12, CChar(" ")) + "<br>"
                             Else
-                                impImporte += (FormatNumber(tfdNode1.Attributes("Importe").Value, 2, True, True, True)).ToString.PadLeft(12, CChar(" ")) + "<br>"
+                                impImporte += (FormatNumber(nodeRetencion.Attributes("Importe").Value, 2, True, True, True)).PadLeft(12, CChar(" ")) + "<br>"
                             End If
                         Next
 
                     End If
                     If element1.LocalName.ToUpper.Equals("TRASLADOS") Then
-                        For Each tfdNode1 As XmlNode In element1.ChildNodes
-                            If Not tfdNode1.Attributes("impuesto") Is Nothing Then
-                                infoIEPS += (tfdNode1.Attributes("impuesto").Value.ToString.ToUpper + "(" + tfdNode1.Attributes("tasa").Value + ")").ToString.PadLeft(10, CChar(" ")) + "<br>"
+                        For Each nodeTraslado As XmlNode In element1.ChildNodes
+                            If Not nodeTraslado.Attributes("impuesto") Is Nothing Then
+                                infoNombreImpTrasladado += (nodeTraslado.Attributes("impuesto").Value.ToUpper + "(" + nodeTraslado.Attributes("tasa").Value + ")").PadLeft(10, CChar(" ")) + "<br>"
                             Else
-                                If tfdNode1.Attributes("Impuesto").Value.ToString.Equals("001") Then
+                                If nodeTraslado.Attributes("Impuesto").Value.Equals("001") Then
                                     ' Here PadLeft wraps the whole accumulated string rather than
                                     ' the single entry. The padding only has an effect while that
                                     ' text is shorter than 10 characters.
-                                    infoIEPS = (infoIEPS + ("001-ISR").ToString + "(" + tfdNode1.Attributes("TasaOCuota").Value + ")").ToString.PadLeft(10, CChar(" ")) + "<br>"
+                                    infoNombreImpTrasladado = (infoNombreImpTrasladado + "001-ISR" + "(" + nodeTraslado.Attributes("TasaOCuota").Value + ")").PadLeft(10, CChar(" ")) + "<br>"
                                 Else
-                                    If tfdNode1.Attributes("Impuesto").Value.ToString.Equals("002") Then
-                                        infoIEPS = (infoIEPS + ("002-IVA").ToString + "(" + tfdNode1.Attributes("TasaOCuota").Value + ")").ToString.PadLeft(10, CChar(" ")) + "<br>"
+                                    If nodeTraslado.Attributes("Impuesto").Value.Equals("002") Then
+                                        infoNombreImpTrasladado = (infoNombreImpTrasladado + "002-IVA" + "(" + nodeTraslado.Attributes("TasaOCuota").Value + ")").PadLeft(10, CChar(" ")) + "<br>"
                                     Else
-                                        If tfdNode1.Attributes("Impuesto").Value.ToString.Equals("003") Then
-                                            infoIEPS = (infoIEPS + ("003-IEPS").ToString + "(" + tfdNode1.Attributes("TasaOCuota").Value + ")").ToString.PadLeft(10, CChar(" ")) + "<br>"
+                                        If nodeTraslado.Attributes("Impuesto").Value.Equals("003") Then
+                                            infoNombreImpTrasladado = (infoNombreImpTrasladado + "003-IEPS" + "(" + nodeTraslado.Attributes("TasaOCuota").Value + ")").PadLeft(10, CChar(" ")) + "<br>"
                                         End If
                                     End If
                                 End If
                             End If
 
 
-                            If Not tfdNode1.Attributes("importe") Is Nothing Then
-                                infoIEPSImporte += (FormatNumber(tfdNode1.Attributes("importe").Value, 2, True, True, True)).ToString.PadLeft(20, CChar(" ")) + "<br>"
+                            If Not nodeTraslado.Attributes("importe") Is Nothing Then
+                                infoImporteTrasladado += (FormatNumber(nodeTraslado.Attributes("importe").Value, 2, True, True, True)).PadLeft(20, CChar(" ")) + "<br>"
                             Else
-                                infoIEPSImporte += (FormatNumber(tfdNode1.Attributes("Importe").Value, 2, True, True, True)).ToString.PadLeft(20, CChar(" ")) + "<br>"
+                                infoImporteTrasladado += (FormatNumber(nodeTraslado.Attributes("Importe").Value, 2, True, True, True)).PadLeft(20, CChar(" ")) + "<br>"
                             End If
                         Next
                     End If
                 Next
             End If
-            If nodeRoot1.LocalName.ToString.ToUpper = "COMPLEMENTO" Then 'cambios cfdi33
+            If nodeRoot1.LocalName.ToUpper = "COMPLEMENTO" Then 'cambios cfdi33
 
                 elements = nodeRoot1.ChildNodes
                 For Each element1 As XmlNode In elements
                     If element1.LocalName.ToUpper.Equals("IMPUESTOSLOCALES") Then
-                        For Each tfdNode1 As XmlNode In element1.ChildNodes
-                            If tfdNode1.LocalName.ToUpper.Equals("RETENCIONESLOCALES") Then
-                                infoNombreImpLocalRetenido += tfdNode1.Attributes("ImpLocRetenido").Value.ToString.ToUpper.PadLeft(22, CChar(" ")) + "<br>"
-                                infoImporteLocalRetenido += (FormatNumber(tfdNode1.Attributes("Importe").Value, 2, True, True, True)).ToString.PadLeft(12, CChar(" ")) + "<br>"
+                        For Each nodeImpLocal As XmlNode In element1.ChildNodes
+                            If nodeImpLocal.LocalName.ToUpper.Equals("RETENCIONESLOCALES") Then
+                                infoNombreImpLocalRetenido += nodeImpLocal.Attributes("ImpLocRetenido").Value.ToUpper.PadLeft(22, CChar(" ")) + "<br>"
+                                infoImporteLocalRetenido += (FormatNumber(nodeImpLocal.Attributes("Importe").Value, 2, True, True, True)).PadLeft(12, CChar(" ")) + "<br>"
                             End If
-                            If tfdNode1.LocalName.ToUpper.Equals("TRASLADOSLOCALES") Then
-                                infoNombreImpLocalTrasladado += (tfdNode1.Attributes("ImpLocTrasladado").Value.ToString.ToUpper + "(" + tfdNode1.Attributes("TasadeTraslado").Value + ")").ToString.PadLeft(22, CChar(" ")) + "<br>"
-                                infoImporteLocalTrasladado += (FormatNumber(tfdNode1.Attributes("Importe").Value, 2, True, True, True)).ToString.PadLeft(12, CChar(" ")) + "<br>"
+                            If nodeImpLocal.LocalName.ToUpper.Equals("TRASLADOSLOCALES") Then
+                                infoNombreImpLocalTrasladado += (nodeImpLocal.Attributes("ImpLocTrasladado").Value.ToUpper + "(" + nodeImpLocal.Attributes("TasadeTraslado").Value + ")").PadLeft(22, CChar(" ")) + "<br>"
+                                infoImporteLocalTrasladado += (FormatNumber(nodeImpLocal.Attributes("Importe").Value, 2, True, True, True)).PadLeft(12, CChar(" ")) + "<br>"
                             End If
                         Next
                     End If
                     If element1.LocalName.ToUpper.Equals("LEYENDASFISCALES") Then
-                        For Each tfdNode1 As XmlNode In element1.ChildNodes
-                            If tfdNode1.LocalName.ToUpper.Equals("LEYENDA") Then
-                                infoLeyendasFiscales += tfdNode1.Attributes("textoLeyenda").Value.ToString.ToUpper + "<br>" 'cambios cfdi33
+                        For Each nodeLeyenda As XmlNode In element1.ChildNodes
+                            If nodeLeyenda.LocalName.ToUpper.Equals("LEYENDA") Then
+                                infoLeyendasFiscales += nodeLeyenda.Attributes("textoLeyenda").Value.ToUpper + "<br>" 'cambios cfdi33
                             End If
                         Next
                     End If
@@ -1094,21 +1094,19 @@ Public Class Funciones
             End If
         Next
 
-        ' The variable names are crossed with the attribute names. attrImpTras* carry the
-        ' DesgloceImpRet* attributes filled from Retenciones, and attrImpRet* carry the
-        ' DesgloceImpTras* ones filled from Traslados. The local-tax pairs are crossed the same
-        ' way.
-        Dim attrImpTrasImpuesto As XmlAttribute = xmldoc.CreateAttribute("DesgloceImpRetImpuesto")
-        Dim attrImpTrasImporte As XmlAttribute = xmldoc.CreateAttribute("DesgloceImpRetImporte")
+        ' Each attrImp* and attrImpLoc* variable is named after the attribute it creates. The Ret
+        ' ones are filled from Retenciones and the Tras ones from Traslados.
+        Dim attrImpRetImpuesto As XmlAttribute = xmldoc.CreateAttribute("DesgloceImpRetImpuesto")
+        Dim attrImpRetImporte As XmlAttribute = xmldoc.CreateAttribute("DesgloceImpRetImporte")
 
-        Dim attrImpRetImpuesto As XmlAttribute = xmldoc.CreateAttribute("DesgloceImpTrasImpuesto")
-        Dim attrImpRetImporte As XmlAttribute = xmldoc.CreateAttribute("DesgloceImpTrasImporte")
+        Dim attrImpTrasImpuesto As XmlAttribute = xmldoc.CreateAttribute("DesgloceImpTrasImpuesto")
+        Dim attrImpTrasImporte As XmlAttribute = xmldoc.CreateAttribute("DesgloceImpTrasImporte")
 
-        Dim attrImpLocTrasImpuesto As XmlAttribute = xmldoc.CreateAttribute("DesgloceImpLocRetImpuesto")
-        Dim attrImpLocTrasImporte As XmlAttribute = xmldoc.CreateAttribute("DesgloceImpLocRetImporte")
+        Dim attrImpLocRetImpuesto As XmlAttribute = xmldoc.CreateAttribute("DesgloceImpLocRetImpuesto")
+        Dim attrImpLocRetImporte As XmlAttribute = xmldoc.CreateAttribute("DesgloceImpLocRetImporte")
 
-        Dim attrImpLocRetImpuesto As XmlAttribute = xmldoc.CreateAttribute("DesgloceImpLocTrasImpuesto")
-        Dim attrImpLocRetImporte As XmlAttribute = xmldoc.CreateAttribute("DesgloceImpLocTrasImporte")
+        Dim attrImpLocTrasImpuesto As XmlAttribute = xmldoc.CreateAttribute("DesgloceImpLocTrasImpuesto")
+        Dim attrImpLocTrasImporte As XmlAttribute = xmldoc.CreateAttribute("DesgloceImpLocTrasImporte")
 
         Dim attrLeyendaFiscal As XmlAttribute = xmldoc.CreateAttribute("TextLeyendaFiscal")
 
@@ -1121,32 +1119,32 @@ Public Class Funciones
             ' Every entry ends in "<br>", so dropping the last 4 characters removes only the final
             ' one. Example: "IVA<br>ISR<br>" becomes "IVA<br>ISR". The amount list is trimmed
             ' based on the name list's length.
-            attrImpTrasImpuesto.Value = impNombreImp.Substring(0, impNombreImp.Length - 4) 'Desgloce_ImpRet_Impuesto
-            attrImpTrasImporte.Value = impImporte.Substring(0, impImporte.Length - 4) 'Desgloce_ImpRet_Importe
+            attrImpRetImpuesto.Value = impNombreImp.Substring(0, impNombreImp.Length - 4) 'Desgloce_ImpRet_Impuesto
+            attrImpRetImporte.Value = impImporte.Substring(0, impImporte.Length - 4) 'Desgloce_ImpRet_Importe
         Else
-            attrImpTrasImpuesto.Value = impNombreImp 'Desgloce_ImpRet_Impuesto
-            attrImpTrasImporte.Value = impImporte 'Desgloce_ImpRet_Importe
+            attrImpRetImpuesto.Value = impNombreImp 'Desgloce_ImpRet_Impuesto
+            attrImpRetImporte.Value = impImporte 'Desgloce_ImpRet_Importe
         End If
-        If infoIEPS.Length > 0 Then 'cambios cfdi33
-            attrImpRetImpuesto.Value = infoIEPS.Substring(0, infoIEPS.Length - 4) 'Desgloce_ImpTras_Impuesto
-            attrImpRetImporte.Value = infoIEPSImporte.Substring(0, infoIEPSImporte.Length - 4) 'Desgloce_ImpTras_Importe
+        If infoNombreImpTrasladado.Length > 0 Then 'cambios cfdi33
+            attrImpTrasImpuesto.Value = infoNombreImpTrasladado.Substring(0, infoNombreImpTrasladado.Length - 4) 'Desgloce_ImpTras_Impuesto
+            attrImpTrasImporte.Value = infoImporteTrasladado.Substring(0, infoImporteTrasladado.Length - 4) 'Desgloce_ImpTras_Importe
         Else
-            attrImpRetImpuesto.Value = infoIEPS 'Desgloce_ImpTras_Impuesto
-            attrImpRetImporte.Value = infoIEPSImporte 'Desgloce_ImpTras_Importe
+            attrImpTrasImpuesto.Value = infoNombreImpTrasladado 'Desgloce_ImpTras_Impuesto
+            attrImpTrasImporte.Value = infoImporteTrasladado 'Desgloce_ImpTras_Importe
         End If
         If infoNombreImpLocalRetenido.Length > 0 Then 'cambios cfdi33
-            attrImpLocTrasImpuesto.Value = infoNombreImpLocalRetenido.Substring(0, infoNombreImpLocalRetenido.Length - 4)
-            attrImpLocTrasImporte.Value = infoImporteLocalRetenido.Substring(0, infoImporteLocalRetenido.Length - 4)
+            attrImpLocRetImpuesto.Value = infoNombreImpLocalRetenido.Substring(0, infoNombreImpLocalRetenido.Length - 4)
+            attrImpLocRetImporte.Value = infoImporteLocalRetenido.Substring(0, infoImporteLocalRetenido.Length - 4)
         Else
-            attrImpLocTrasImpuesto.Value = infoNombreImpLocalRetenido
-            attrImpLocTrasImporte.Value = infoImporteLocalRetenido
+            attrImpLocRetImpuesto.Value = infoNombreImpLocalRetenido
+            attrImpLocRetImporte.Value = infoImporteLocalRetenido
         End If
         If infoNombreImpLocalTrasladado.Length > 0 Then 'cambios cfdi33
-            attrImpLocRetImpuesto.Value = infoNombreImpLocalTrasladado.Substring(0, infoNombreImpLocalTrasladado.Length - 4)
-            attrImpLocRetImporte.Value = infoImporteLocalTrasladado.Substring(0, infoImporteLocalTrasladado.Length - 4)
+            attrImpLocTrasImpuesto.Value = infoNombreImpLocalTrasladado.Substring(0, infoNombreImpLocalTrasladado.Length - 4)
+            attrImpLocTrasImporte.Value = infoImporteLocalTrasladado.Substring(0, infoImporteLocalTrasladado.Length - 4)
         Else
-            attrImpLocRetImpuesto.Value = infoNombreImpLocalTrasladado
-            attrImpLocRetImporte.Value = infoImporteLocalTrasladado
+            attrImpLocTrasImpuesto.Value = infoNombreImpLocalTrasladado
+            attrImpLocTrasImporte.Value = infoImporteLocalTrasladado
         End If
 
         If infoLeyendasFiscales.Length > 0 Then 'cambios cfdi33
@@ -1158,40 +1156,40 @@ Public Class Funciones
         ' Only the first Impuestos child of the root receives the attributes, as copies, since the
         ' originals go to the new node below. Exit For stops the search there.
         For Each nodeImps As XmlElement In xmldoc.DocumentElement
-            If nodeImps.LocalName.ToString.ToUpper = "IMPUESTOS" Then  'cambios cfdi33
-                nodeImps.Attributes.Append(attrImpTrasImpuesto.Clone())
-                nodeImps.Attributes.Append(attrImpTrasImporte.Clone())
+            If nodeImps.LocalName.ToUpper = "IMPUESTOS" Then  'cambios cfdi33
                 nodeImps.Attributes.Append(attrImpRetImpuesto.Clone())
                 nodeImps.Attributes.Append(attrImpRetImporte.Clone())
-                nodeImps.Attributes.Append(attrImpLocTrasImpuesto.Clone())
-                nodeImps.Attributes.Append(attrImpLocTrasImporte.Clone())
+                nodeImps.Attributes.Append(attrImpTrasImpuesto.Clone())
+                nodeImps.Attributes.Append(attrImpTrasImporte.Clone())
                 nodeImps.Attributes.Append(attrImpLocRetImpuesto.Clone())
                 nodeImps.Attributes.Append(attrImpLocRetImporte.Clone())
+                nodeImps.Attributes.Append(attrImpLocTrasImpuesto.Clone())
+                nodeImps.Attributes.Append(attrImpLocTrasImporte.Clone())
                 nodeImps.Attributes.Append(attrLeyendaFiscal.Clone())
                 Exit For
             End If
         Next
 
-        Dim nodeComprobante2 As XmlNode = xmldoc.CreateNode(XmlNodeType.Element, "cfdi:Impuestos", "http://www.sat.gob.mx/cfd/3")
-        nodeComprobante2.Prefix = "cfdi"
+        Dim nodeImpuestos As XmlNode = xmldoc.CreateNode(XmlNodeType.Element, "cfdi:Impuestos", "http://www.sat.gob.mx/cfd/3")
+        nodeImpuestos.Prefix = "cfdi"
         ' timbrado is set False above and never changed, so this node is always built and
         ' inserted.
         If Not timbrado Then
 
-            nodeComprobante2.Attributes.Append(attrImpTrasImpuesto)
-            nodeComprobante2.Attributes.Append(attrImpTrasImporte)
-            nodeComprobante2.Attributes.Append(attrImpRetImpuesto)
-            nodeComprobante2.Attributes.Append(attrImpRetImporte)
-            nodeComprobante2.Attributes.Append(attrImpLocTrasImpuesto)
-            nodeComprobante2.Attributes.Append(attrImpLocTrasImporte)
-            nodeComprobante2.Attributes.Append(attrImpLocRetImpuesto)
-            nodeComprobante2.Attributes.Append(attrImpLocRetImporte)
-            nodeComprobante2.Attributes.Append(attrLeyendaFiscal)
-            nodeComprobante2.Attributes.Append(attrTotalImpuestosRetenidos)
-            nodeComprobante2.Attributes.Append(attrTotalImpuestosTrasladados)
+            nodeImpuestos.Attributes.Append(attrImpRetImpuesto)
+            nodeImpuestos.Attributes.Append(attrImpRetImporte)
+            nodeImpuestos.Attributes.Append(attrImpTrasImpuesto)
+            nodeImpuestos.Attributes.Append(attrImpTrasImporte)
+            nodeImpuestos.Attributes.Append(attrImpLocRetImpuesto)
+            nodeImpuestos.Attributes.Append(attrImpLocRetImporte)
+            nodeImpuestos.Attributes.Append(attrImpLocTrasImpuesto)
+            nodeImpuestos.Attributes.Append(attrImpLocTrasImporte)
+            nodeImpuestos.Attributes.Append(attrLeyendaFiscal)
+            nodeImpuestos.Attributes.Append(attrTotalImpuestosRetenidos)
+            nodeImpuestos.Attributes.Append(attrTotalImpuestosTrasladados)
 
             ' Inserting before the root's last child makes the new node the second-to-last child.
-            xmldoc.DocumentElement.InsertBefore(nodeComprobante2, xmldoc.DocumentElement.LastChild)
+            xmldoc.DocumentElement.InsertBefore(nodeImpuestos, xmldoc.DocumentElement.LastChild)
         End If
 
         Return xmldoc
