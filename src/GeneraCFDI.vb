@@ -369,7 +369,7 @@ Public Class GeneraCFDI
         Dim blnRespuesta As Boolean
         ' These three keys must exist. They are read before the Try, so a missing key throws a
         ' NullReferenceException to the caller instead of setting _strError.
-        Dim spoolPagos As String = ConfigurationManager.AppSettings("pathSpoolPagos").ToString.Trim
+        Dim spoolPagos As String = ConfigurationManager.AppSettings("pathSpoolPagos").Trim
         Dim estatusPago As String = ConfigurationManager.AppSettings("ExtraEstatusPago").ToLower
         Dim idPago As String = ConfigurationManager.AppSettings("ExtraIdPago").ToLower
         Dim Enums As New Enumeraciones
@@ -398,11 +398,9 @@ Public Class GeneraCFDI
             'Datos generales
             If Not String.IsNullOrEmpty(dtPagos.Rows(0)("SERIE").ToString.Trim) Then xml.serie = dtPagos.Rows(0)("SERIE").ToString.Trim
             If Not String.IsNullOrEmpty(_strFolio) Then xml.folio = _strFolio
-            Dim dataXml As String
             ' The text round trip drops fractional seconds, so Fecha carries whole seconds of
             ' local time.
-            dataXml = System.DateTime.Now.ToString("yyyy-MM-ddTHH:mm:ss")
-            xml.fecha = CDate(dataXml)
+            xml.fecha = CDate(System.DateTime.Now.ToString("yyyy-MM-ddTHH:mm:ss"))
             ' This marks a payment receipt. Its amounts go only in the payments complement, so the
             ' single concept and the totals below carry zero amounts and currency XXX.
             xml.tipoDeComprobante = c_TipoDeComprobante.P
@@ -695,7 +693,7 @@ Public Class GeneraCFDI
                 xml.Complementos.Pagos.Pago(i) = New Comprobante33.ComprobanteComplementosPagosPago
                 ' Every Pago gets the same date from PFechaPago. If that property was never set,
                 ' this is the default Date, 0001-01-01.
-                xml.Complementos.Pagos.Pago(i).fechaPago = CDate(_dtPFechaPago)
+                xml.Complementos.Pagos.Pago(i).fechaPago = _dtPFechaPago
                 Dim totalImpuestosRetenidos As Double = 0
                 ' METODODEPAGO holds the form of payment code, and PorDefinir is rejected under
                 ' CRP201. A code outside the catalog skips this check and leaves formaDePagoP at
@@ -881,7 +879,7 @@ Public Class GeneraCFDI
 
             blnRespuesta = True
         Catch ex As Exception
-            _strError = ex.Message.ToString
+            _strError = ex.Message
             blnRespuesta = False
         End Try
 

@@ -55,7 +55,7 @@ Public Class ValidacionComercial
                 If nodeComplemento.HasChildNodes Then
                     listNode = nodeComplemento.ChildNodes
                     For Each node In listNode
-                        Dim nameComplemento As String = node.LocalName.ToString.ToLower
+                        Dim nameComplemento As String = node.LocalName.ToLower
                         If nameComplemento = "nomina" Then
                             strResultado = "El sistema no acepta comprobantes tipo egreso con Complemento de Nomina"
                             Return False
@@ -87,7 +87,7 @@ Public Class ValidacionComercial
             ' Any exception ends here and returns False with its message as Resultado. This
             ' includes malformed XML, a missing cfdi:Complemento root, or a TipoComprobante set to
             ' Nothing.
-            strResultado = ex.Message.ToString.Trim()
+            strResultado = ex.Message.Trim()
             Return False
         End Try
     End Function

@@ -213,7 +213,7 @@ Public Class Validaciones
                             " , El importe pagado del documento relacionado es mayor que el monto de pago " & "<br />"
                             Return False
                         Else
-                            pagoConvertido += CDbl(importePagado / tipoCambioSeccionPago)
+                            pagoConvertido += importePagado / tipoCambioSeccionPago
                         End If
                     Else
                         'Si cambio de tipo de moneda y cambiamos a moneda extranjera, tipo de cambio es tipo de moneda extranjera
@@ -227,7 +227,7 @@ Public Class Validaciones
                             " , El importe pagado del documento relacionado es mayor que el monto de pago " & "<br />"
                             Return False
                         Else
-                            pagoConvertido += CDbl(montoPagado / tipoCambioPagado)
+                            pagoConvertido += montoPagado / tipoCambioPagado
                         End If
                     End If
                     ' Checked after each row, so the message names the document where the running
