@@ -225,11 +225,11 @@ Public Class DataAccess
                 ' Trim runs before the replacements. For example, Error plus a trailing CrLf
                 ' becomes Error with no trailing spaces, unlike the untrimmed paths in the
                 ' user methods.
-                _daError = db._dbError.ToString.Trim.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace("""", "")
+                _daError = db._dbError.Trim.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace("""", "")
                 Return False
             End If
         Catch ex As Exception
-            _daError = ex.Message.ToString.Trim.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace("""", "")
+            _daError = ex.Message.Trim.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace("""", "")
             Return False
         End Try
 
@@ -250,11 +250,11 @@ Public Class DataAccess
             If db.SqlExecuteSp(_sqlConexion, "sp_Clientes", sqlParameter, 30) Then
                 Return True
             Else
-                _daError = db._dbError.ToString.Trim.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace("""", "")
+                _daError = db._dbError.Trim.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace("""", "")
                 Return False
             End If
         Catch ex As Exception
-            _daError = ex.Message.ToString.Trim.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace("""", "")
+            _daError = ex.Message.Trim.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace("""", "")
             Return False
         End Try
 
@@ -286,11 +286,11 @@ Public Class DataAccess
             If db.SqlExecuteSp(_sqlConexion, "sp_Clientes", sqlParameter, 30) Then
                 Return True
             Else
-                _daError = db._dbError.ToString.Trim.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace("""", "")
+                _daError = db._dbError.Trim.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace("""", "")
                 Return False
             End If
         Catch ex As Exception
-            _daError = ex.Message.ToString.Trim.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace("""", "")
+            _daError = ex.Message.Trim.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace("""", "")
             Return False
         End Try
 
@@ -317,11 +317,11 @@ Public Class DataAccess
             If db.SqlExecuteSp(_sqlConexion, "sp_Bancos", sqlParameter, 30) Then
                 Return True
             Else
-                _daError = db._dbError.ToString.Trim.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace("""", "")
+                _daError = db._dbError.Trim.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace("""", "")
                 Return False
             End If
         Catch ex As Exception
-            _daError = ex.Message.ToString.Trim.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace("""", "")
+            _daError = ex.Message.Trim.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace("""", "")
             Return False
         End Try
 
@@ -348,11 +348,11 @@ Public Class DataAccess
             If db.SqlExecuteSp(_sqlConexion, "sp_Bancos", sqlParameter, 30) Then
                 Return True
             Else
-                _daError = db._dbError.ToString.Trim.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace("""", "")
+                _daError = db._dbError.Trim.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace("""", "")
                 Return False
             End If
         Catch ex As Exception
-            _daError = ex.Message.ToString.Trim.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace("""", "")
+            _daError = ex.Message.Trim.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace("""", "")
             Return False
         End Try
 
@@ -416,11 +416,11 @@ Public Class DataAccess
             If db.SqlExecuteSp(_sqlConexion, "UpdEstatusPago", sqlParameter, 30) Then
                 Return True
             Else
-                _daError = db._dbError.ToString.Trim.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace("""", "")
+                _daError = db._dbError.Trim.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace("""", "")
                 Return False
             End If
         Catch ex As Exception
-            _daError = ex.Message.ToString.Trim.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace("""", "")
+            _daError = ex.Message.Trim.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace("""", "")
             Return False
         End Try
     End Function
@@ -453,7 +453,7 @@ Public Class DataAccess
                 Return False
             End If
         Catch ex As Exception
-            _daError = ex.Message.ToString.Trim.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace("""", "")
+            _daError = ex.Message.Trim.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace("""", "")
             Return False
         End Try
 
@@ -480,7 +480,7 @@ Public Class DataAccess
                 Return False
             End If
         Catch ex As Exception
-            _daError = ex.Message.ToString.Trim.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace("""", "")
+            _daError = ex.Message.Trim.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace("""", "")
 
             Return False
         End Try
@@ -513,7 +513,7 @@ Public Class DataAccess
                 Return False
             End If
         Catch ex As Exception
-            _daError = ex.Message.ToString.Trim.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace("""", "")
+            _daError = ex.Message.Trim.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace("""", "")
             Return False
         End Try
 
@@ -538,7 +538,7 @@ Public Class DataAccess
                 Return False
             End If
         Catch ex As Exception
-            _daError = ex.Message.ToString.Trim.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace("""", "")
+            _daError = ex.Message.Trim.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace("""", "")
             Return False
         End Try
 
@@ -560,10 +560,10 @@ Public Class DataAccess
             Else
                 ok = db.SqlExecuteSp(_sqlConexion, sp, sqlParameter, 30)
             End If
-            If Not ok Then _daError = db._dbError.ToString.Trim.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace("""", "")
+            If Not ok Then _daError = db._dbError.Trim.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace("""", "")
             Return ok
         Catch ex As Exception
-            _daError = ex.Message.ToString.Trim.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace("""", "")
+            _daError = ex.Message.Trim.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace("""", "")
             Return False
         End Try
     End Function

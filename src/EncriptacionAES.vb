@@ -46,7 +46,7 @@ Public Class EncriptacionAES
     ''' </summary>
     Private Shared Function desencriptar(ByVal cadena, ByVal aplicacion, ByRef desCadena) As Boolean
         Dim Key As Byte()
-        Dim PASS As Byte()
+        Dim iv As Byte()
 
         Dim objAes As AesCryptoServiceProvider
         Dim objTransform As ICryptoTransform
@@ -87,7 +87,7 @@ Public Class EncriptacionAES
             Key = System.Text.Encoding.UTF8.GetBytes(aplicacion.PadRight(32, relleno))
 
             ' Sixteen parts give the 16-byte IV that the AES block size requires.
-            PASS = toByteArray("00-00-00-00-00-00-00-00-00-00-00-00-00-00-00-00")
+            iv = toByteArray("00-00-00-00-00-00-00-00-00-00-00-00-00-00-00-00")
 
             objAes = New System.Security.Cryptography.AesCryptoServiceProvider()
             objAes.Mode = System.Security.Cryptography.CipherMode.CBC
@@ -96,7 +96,7 @@ Public Class EncriptacionAES
             ' assigned.
             objAes.KeySize = 256
             objAes.Key = Key
-            objAes.IV = PASS
+            objAes.IV = iv
 
             objTransform = objAes.CreateDecryptor()
 

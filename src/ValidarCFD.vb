@@ -38,13 +38,13 @@ Public Class ValidarCFD
     Public _dbError As String = String.Empty
 
 	''' <summary>
-	''' These are read when the object is created. A missing key throws from ToString, so New fails.
+	''' These are read when the object is created. A missing key throws from ToString or Trim, so New fails.
 	''' </summary>
 	Public _strAppId = System.Configuration.ConfigurationManager.AppSettings("idApp").ToString().Trim()
-	Public _strPathEsquema = System.Configuration.ConfigurationManager.AppSettings("PathEsquema").ToString().Trim()
-	Public _strPathEstilos = System.Configuration.ConfigurationManager.AppSettings("PathEstilos").ToString().Trim()
+	Public _strPathEsquema = System.Configuration.ConfigurationManager.AppSettings("PathEsquema").Trim()
+	Public _strPathEstilos = System.Configuration.ConfigurationManager.AppSettings("PathEstilos").Trim()
 	Public _strSqlConexion = EncriptacionAES.sqlConexion
-	Public _strSqlTimeOut = System.Configuration.ConfigurationManager.AppSettings("TimeOut").ToString().Trim()
+	Public _strSqlTimeOut = System.Configuration.ConfigurationManager.AppSettings("TimeOut").Trim()
     Private _strVersionCFDI = String.Empty
     Private strRfcLicencia As String = String.Empty
     Public _strRechazoId As String = String.Empty
@@ -253,46 +253,45 @@ Public Class ValidarCFD
     ''' </summary>
     Function enviaCorreo(resultado As String) As Boolean
 
-        Dim oStart As New Start
         Dim strDestino, strCopia, strCopiaOculta As String
-        Dim strCorreo As String = String.Empty
+        Dim strAsunto As String = String.Empty
 
         strDestino = String.Empty
         strCopia = String.Empty
         strCopiaOculta = String.Empty
 
-        Dim mStr As New System.Text.StringBuilder
-        Dim mStrBody As New System.Text.StringBuilder
+        Dim mStrCuerpo As New System.Text.StringBuilder
+        Dim mStrError As New System.Text.StringBuilder
         Dim mStrXML As New System.Text.StringBuilder
 
-        strDestino = oStart.Session("correo")
-        strCopia = oStart.Session("cc")
-        strCopiaOculta = oStart.Session("cco")
+        strDestino = c.Session("correo")
+        strCopia = c.Session("cc")
+        strCopiaOculta = c.Session("cco")
 
         If _boolCfdi Then
-            strCorreo = "CFDI Web Fenbevia " & _strRfcEmisor & " " & _dllValidacion.Uuid
+            strAsunto = "CFDI Web Fenbevia " & _strRfcEmisor & " " & _dllValidacion.Uuid
         Else
-            strCorreo = "CFDI Web Fenbevia " & _strRfcEmisor & " " & _dllValidacion.Serie & " " & _dllValidacion.Folio
+            strAsunto = "CFDI Web Fenbevia " & _strRfcEmisor & " " & _dllValidacion.Serie & " " & _dllValidacion.Folio
         End If
 
         Try
 
             ''''''' Estado de Cuenta '''''''''''''''''
 
-            mStr.Append("<table style='FONT-SIZE: 8pt; WIDTH: 850px; FONT-FAMILY: Tahoma' cellpadding='1' cellspacing='1' border='0'>")
-            mStr.Append("<tr><td width='150'><b>Nombre del Archivo</b></td><td>" & _strFileName & "</td></tr>")
-            mStr.Append("<tr><td width='150'><b>Fecha Recepcion</b></td><td>" & DateTime.Now.ToString("yyyy/MM/dd HH:mm:ss") & "</td></tr>")
-            mStr.Append("</table>")
-            mStr.Append("<br />")
+            mStrCuerpo.Append("<table style='FONT-SIZE: 8pt; WIDTH: 850px; FONT-FAMILY: Tahoma' cellpadding='1' cellspacing='1' border='0'>")
+            mStrCuerpo.Append("<tr><td width='150'><b>Nombre del Archivo</b></td><td>" & _strFileName & "</td></tr>")
+            mStrCuerpo.Append("<tr><td width='150'><b>Fecha Recepcion</b></td><td>" & DateTime.Now.ToString("yyyy/MM/dd HH:mm:ss") & "</td></tr>")
+            mStrCuerpo.Append("</table>")
+            mStrCuerpo.Append("<br />")
 
             ''''''''''' Resultado '''''''''''''''''''
-            mStr.Append("<table style='FONT-SIZE: 8pt; WIDTH: 850px; FONT-FAMILY: Tahoma' cellpadding='1' cellspacing='1' border='0'>")
-            mStr.Append("<tr><td align='center' style='FONT-WEIGHT: bold; FONT-SIZE: 11px; COLOR: white; BACKGROUND-COLOR: brown; TEXT-ALIGN: left'><b>Resultado</b></td></tr>")
+            mStrCuerpo.Append("<table style='FONT-SIZE: 8pt; WIDTH: 850px; FONT-FAMILY: Tahoma' cellpadding='1' cellspacing='1' border='0'>")
+            mStrCuerpo.Append("<tr><td align='center' style='FONT-WEIGHT: bold; FONT-SIZE: 11px; COLOR: white; BACKGROUND-COLOR: brown; TEXT-ALIGN: left'><b>Resultado</b></td></tr>")
 
-            mStr.Append("<tr><td>" & resultado & "</td></tr>")
+            mStrCuerpo.Append("<tr><td>" & resultado & "</td></tr>")
 
-            mStr.Append("</table>")
-            mStr.Append("<br />")
+            mStrCuerpo.Append("</table>")
+            mStrCuerpo.Append("<br />")
 
             '''''''''''''''' XML PDF '''''
             mStrXML.Append("<?xml version=""1.0"" encoding=""UTF-8""?>")
@@ -341,10 +340,10 @@ Public Class ValidarCFD
                 _rdMailParam.Dispose()
             End Try
             _dsReportParam.Dispose()
-            If Not Mail.sendMail(_strRfcEmisor, mStr.ToString(), strCorreo, strDestino, strCopia, strCopiaOculta, True, rutaPdfCorreo) Then
-                mStrBody.Append("Modulo:Envia Correo<br><br>")
-                mStrBody.Append("Descripcion:<br>" & Mail._mailError & "<br>")
-                _resultado = "Clase Correo " & mStrBody.ToString()
+            If Not Mail.sendMail(_strRfcEmisor, mStrCuerpo.ToString(), strAsunto, strDestino, strCopia, strCopiaOculta, True, rutaPdfCorreo) Then
+                mStrError.Append("Modulo:Envia Correo<br><br>")
+                mStrError.Append("Descripcion:<br>" & Mail._mailError & "<br>")
+                _resultado = "Clase Correo " & mStrError.ToString()
                 escribirLog(2)
             End If
 
@@ -563,7 +562,7 @@ Public Class ValidarCFD
             If String.IsNullOrEmpty(_dllValidacion.FiltrorfcEmisor) Then
                 _dllValidacion.ValidaEmisor = False
             Else
-                _dllValidacion.ValidaEmisor = System.Configuration.ConfigurationManager.AppSettings("validaEmisor").ToString().Trim().ToLower.Equals("true")
+                _dllValidacion.ValidaEmisor = System.Configuration.ConfigurationManager.AppSettings("validaEmisor").Trim().ToLower.Equals("true")
             End If
 
 
@@ -574,11 +573,11 @@ Public Class ValidarCFD
             End If
 
 
-            ' A missing key makes ToString throw, which ends CargaVariables with the exception
+            ' A missing key makes Trim throw, which ends CargaVariables with the exception
             ' text.
-            _dllValidacion.ValidaDuplicados = System.Configuration.ConfigurationManager.AppSettings("validaDuplicados").ToString().Trim().ToLower.Equals("true")
-            _dllValidacion.ValidaCertificados = System.Configuration.ConfigurationManager.AppSettings("validaCertificados").ToString().Trim().ToLower.Equals("true")
-            _dllValidacion.ValidaWsSat = System.Configuration.ConfigurationManager.AppSettings("validaWsSat").ToString().Trim().ToLower.Equals("true")
+            _dllValidacion.ValidaDuplicados = System.Configuration.ConfigurationManager.AppSettings("validaDuplicados").Trim().ToLower.Equals("true")
+            _dllValidacion.ValidaCertificados = System.Configuration.ConfigurationManager.AppSettings("validaCertificados").Trim().ToLower.Equals("true")
+            _dllValidacion.ValidaWsSat = System.Configuration.ConfigurationManager.AppSettings("validaWsSat").Trim().ToLower.Equals("true")
             _dllValidacion.ValidaListaNegraSat = False
 
             escribirLog("1", "_strPathEsquema")
