@@ -571,15 +571,14 @@ Partial Public Class remote
 
     Public Sub loadClientes()
 
-        Dim Master As New Start
         Dim direction As String = String.Empty
         Dim sort As String = String.Empty
         Dim dt As New DataTable
 
-        sort = Request.Params.Item("sort").ToString().Trim
-        direction = Request.Params.Item("dir").ToString().Trim
+        sort = Request.Params.Item("sort").Trim
+        direction = Request.Params.Item("dir").Trim
 
-        If DataAccess.loadClientes(Master.Session("usrRfc").ToString().Trim, Master.Session("usrRfc2").ToString().Trim, sort, direction, dt) Then
+        If DataAccess.loadClientes(Session("usrRfc").ToString().Trim, Session("usrRfc2").ToString().Trim, sort, direction, dt) Then
 
             Dim sw As New System.IO.StringWriter
             'Genera el reader
@@ -661,8 +660,6 @@ Partial Public Class remote
     End Sub
 
     Public Sub insCliente()
-        'Master
-        Dim Master As New Start
 
         'Declara variables
         Dim lresp As Boolean = False
@@ -685,11 +682,11 @@ Partial Public Class remote
         End If
 
         'Indica que hay Rfc Existente
-        If buscaCliente(Master.Session("usrRfc").ToString(), rfc, taxId, msgV) Then lresp = True
+        If buscaCliente(Session("usrRfc").ToString(), rfc, taxId, msgV) Then lresp = True
 
         If (lresp = True) Then
             'Realiza el insert
-            If DataAccess.insClientes(rfc, nombre, correo, inc, credito, per, corrC, tel, envio, Master.Session("usrRfc").ToString().Trim(), xmlClienteBancos, taxId) Then
+            If DataAccess.insClientes(rfc, nombre, correo, inc, credito, per, corrC, tel, envio, Session("usrRfc").ToString().Trim(), xmlClienteBancos, taxId) Then
                 msg = "{ success:true, msg:'Usuario actualizado correctamente'}"
             Else
                 msg = "{ success:false, msg:'" + DataAccess._daError.Replace("'", "").Replace(vbCr, "").Replace(vbCrLf, "").Replace(Chr(10), "") + "'}"

@@ -91,17 +91,16 @@ Partial Public Class remote
     End Function
 
     Public Function getBancoCliente() As Boolean
-        Dim slc As Start = New Start
         Dim res As Boolean
         Dim msg As String
         Dim rfc As String
-        Dim user As String = slc.Session("usrRfc2").ToString()
-        rfc = slc.Session("usrRfc").ToString()
+        Dim rfcReceptor As String = Session("usrRfc2").ToString()
+        rfc = Session("usrRfc").ToString()
         msg = String.Empty
         Dim dtDatos As New DataTable
         Dim json As New System.Text.StringBuilder
 
-        If Me.DataAccess.getBancoCliente(user, dtDatos) Then
+        If Me.DataAccess.getBancoCliente(rfcReceptor, dtDatos) Then
             If dtDatos.Rows.Count > 0 Then
                 json.Append("{ success: true, msg:'Correcto', ")
                 json.Append(" banco:'" + System.Web.HttpUtility.JavaScriptStringEncode(dtDatos.Rows(0)("BANCOEMISOR").ToString()) + "', ")
@@ -124,14 +123,12 @@ Partial Public Class remote
 
 
     Public Sub loadBancoEmisorPago()
-        Dim slc As Start = New Start
-        Dim user As String = slc.Session("usrRfc2").ToString()
+        Dim rfcReceptor As String = Session("usrRfc2").ToString()
 
         Dim dt As New DataTable
         Dim stw As New StringWriter()
-        Dim res As Boolean = Me.DataAccess.loadBancoEmisorPago(user, dt)
 
-        If Not res Then
+        If Not Me.DataAccess.loadBancoEmisorPago(rfcReceptor, dt) Then
             Exit Sub
         End If
 
@@ -170,7 +167,7 @@ Partial Public Class remote
     Public Sub insClienteExcel()
         Dim resultado As String = String.Empty
         Dim file As System.Web.HttpPostedFile
-        Dim flag As Boolean = False
+        Dim rfcNoDuplicado As Boolean = False
         file = Request.Files()(0)
         Dim Extension As String = System.IO.Path.GetExtension(file.FileName).Replace(".", "")
 
@@ -206,19 +203,19 @@ Partial Public Class remote
                         'Validar que los datos del cliente que se esta tratando de ingresar sean validos
                         If ValidaInsClienteExcel(row, resultado) Then
                             ' Verificamos que el rfc no se duplique en la base de datos
-                            flag = False
+                            rfcNoDuplicado = False
                             Dim res As String = String.Empty
 
                             If buscaCliente(row(13), row(0), row(14), res) Then
-                                flag = True
+                                rfcNoDuplicado = True
                             End If
 
-                            If flag Then
+                            If rfcNoDuplicado Then
                                 If Me.DataAccess.insClientes(row) Then
                                     cLibro += 1
                                 Else
                                     ' Si no se pudo guardar el registro, registramos el error en la descripcion
-                                    resultado = "<br>*RFC: " + row(0).ToString() + ". " + Me.DataAccess._daError.ToString().Trim().Replace("'", " ").Replace("\", "").Replace(Environment.NewLine, " ")
+                                    resultado = "<br>*RFC: " + row(0).ToString() + ". " + Me.DataAccess._daError.Trim().Replace("'", " ").Replace("\", "").Replace(Environment.NewLine, " ")
                                     sbError.AppendLine(resultado)
                                     cLibroError = cLibroError + 1
                                 End If
@@ -449,20 +446,20 @@ Partial Public Class remote
 #Region "Facturas"
     Public Sub loadFacturas()
 
-        Dim start As String = Me.Request.Params("start").ToString().Trim()
-        Dim limit As String = Me.Request.Params("limit").ToString().Trim()
-        Dim sort As String = Me.Request.Params("sort").ToString().Trim()
-        Dim dir As String = Me.Request.Params("dir").ToString().Trim()
-        Dim fecha1 As String = Me.Request.Params("fecha1").ToString().Trim().Replace("/", "")
-        Dim fecha2 As String = Me.Request.Params("fecha2").ToString().Trim().Replace("/", "")
-        Dim serie As String = Me.Request.Params("serie").ToString().ToUpper().Trim()
-        Dim folio As String = Me.Request.Params("folio").ToString().ToUpper().Trim()
-        Dim rfcE As String = Me.Request.Params("rfcE").ToString().ToUpper().Trim()
-        Dim rfcR As String = Me.Request.Params("rfcR").ToString().ToUpper().Trim()
-        Dim estatus As String = Me.Request.Params("estatus").ToString().ToUpper().Trim()
+        Dim start As String = Me.Request.Params("start").Trim()
+        Dim limit As String = Me.Request.Params("limit").Trim()
+        Dim sort As String = Me.Request.Params("sort").Trim()
+        Dim dir As String = Me.Request.Params("dir").Trim()
+        Dim fecha1 As String = Me.Request.Params("fecha1").Trim().Replace("/", "")
+        Dim fecha2 As String = Me.Request.Params("fecha2").Trim().Replace("/", "")
+        Dim serie As String = Me.Request.Params("serie").ToUpper().Trim()
+        Dim folio As String = Me.Request.Params("folio").ToUpper().Trim()
+        Dim rfcE As String = Me.Request.Params("rfcE").ToUpper().Trim()
+        Dim rfcR As String = Me.Request.Params("rfcR").ToUpper().Trim()
+        Dim estatus As String = Me.Request.Params("estatus").ToUpper().Trim()
         Dim facturaId As String = String.Empty
         If (Not IsNothing(Me.Request.Params("facturaId"))) Then
-            facturaId = Me.Request.Params("facturaId").ToString().Trim()
+            facturaId = Me.Request.Params("facturaId").Trim()
         End If
         Dim data As New DataTable
         Dim slc As Start = New Start

@@ -187,22 +187,21 @@ Partial Public Class remote
             Dim user As String = Request.Params("user").Trim
             Dim pass As String = Request.Params("pass").Trim
             Dim dt As New DataTable
-            Dim s As New Start
             Dim v As New Version
             If DataAccess.login(user, dt) Then
                 If dt.Rows.Count > 0 Then
                     If String.Compare(pass, encrypt.encryption.Decrypt(CStr(dt.Rows(0).Item("401password")), "PASSPHRASE_PLACEHOLDER", "SALT_PLACEHOLDER", "SHA1", 2, "IV16_PLACEHOLDER", 256)) = 0 Then
-                        s.Session("usrId") = dt.Rows(0).Item("401id").ToString.Trim
-                        s.Session("usuario") = dt.Rows(0).Item("401usuario").ToString.Trim
-                        s.Session("nombre") = dt.Rows(0).Item("401nombre").ToString.Trim
-                        s.Session("correo") = dt.Rows(0).Item("401correo").ToString.Trim
-                        s.Session("usrAdmin") = dt.Rows(0).Item("401administrador").ToString.Trim.ToLower
-                        s.Session("usrCuentas") = dt.Rows(0).Item("401cuentasporcobrar").ToString.Trim.ToLower
-                        s.Session("usrCliente") = dt.Rows(0).Item("401cliente").ToString.Trim.ToLower
-                        s.Session("usrRfc") = dt.Rows(0).Item("401rfcE").ToString.Trim
-                        s.Session("usrRfc2") = dt.Rows(0).Item("401rfcR").ToString.Trim
-                        s.Session("usrTaxId") = dt.Rows(0).Item("401taxId").ToString.Trim
-                        s.Session("version") = v.h
+                        Session("usrId") = dt.Rows(0).Item("401id").ToString.Trim
+                        Session("usuario") = dt.Rows(0).Item("401usuario").ToString.Trim
+                        Session("nombre") = dt.Rows(0).Item("401nombre").ToString.Trim
+                        Session("correo") = dt.Rows(0).Item("401correo").ToString.Trim
+                        Session("usrAdmin") = dt.Rows(0).Item("401administrador").ToString.Trim.ToLower
+                        Session("usrCuentas") = dt.Rows(0).Item("401cuentasporcobrar").ToString.Trim.ToLower
+                        Session("usrCliente") = dt.Rows(0).Item("401cliente").ToString.Trim.ToLower
+                        Session("usrRfc") = dt.Rows(0).Item("401rfcE").ToString.Trim
+                        Session("usrRfc2") = dt.Rows(0).Item("401rfcR").ToString.Trim
+                        Session("usrTaxId") = dt.Rows(0).Item("401taxId").ToString.Trim
+                        Session("version") = v.h
                         success = "{ success:true, msg:'Correcto'}"
                     Else
                         success = "{ success:false, msg:' Usuario y/o contraseña incorrectos'}"
@@ -229,14 +228,13 @@ Partial Public Class remote
     End Sub
     Sub updPassMenu()
         Dim pass As String = Request.Params("pass").Trim()
-        Dim s As New Start
         Dim id, usuario, nombre, correo, cc, cco As String
-        id = s.Session("usrId")
-        usuario = s.Session("usuario")
-        nombre = s.Session("nombre")
-        correo = s.Session("correo")
-        cc = s.Session("cc")
-        cco = s.Session("cco")
+        id = Session("usrId")
+        usuario = Session("usuario")
+        nombre = Session("nombre")
+        correo = Session("correo")
+        cc = Session("cc")
+        cco = Session("cco")
 
         Dim msg As New StringBuilder
         msg.Append("<table style='FONT-SIZE: 8pt; WIDTH: 850px; FONT-FAMILY: Tahoma' cellpadding='1' cellspacing='1' border='0'>")
@@ -266,9 +264,8 @@ Partial Public Class remote
         Response.End()
     End Sub
     Sub logout()
-        Dim s As New Start
         Dim success As String = String.Empty
-        s.Session("usuario") = String.Empty
+        Session("usuario") = String.Empty
         success = "{ success:true, msg:'Correcto'}"
         Response.ContentType = "text/html"
         Response.Write(success)
