@@ -106,11 +106,10 @@ Partial Public Class remote
         Thread.CurrentThread.CurrentCulture.NumberFormat.NumberDecimalSeparator = "."
         Thread.CurrentThread.CurrentCulture.NumberFormat.NumberGroupSeparator = ","
         Try
-            Dim json As String = Request.Params("json").ToString().Trim
+            Dim json As String = Request.Params("json").Trim
             Dim indexLlave As Integer = json.IndexOf("{")
             Dim indexLlave2 As Integer = json.LastIndexOf("}")
-            Dim nparm As Integer = indexLlave2 - 1
-            json = json.Substring(indexLlave + 1, nparm)
+            json = json.Substring(indexLlave + 1, indexLlave2 - 1)
             json = json.Replace(Chr(34) & "detalles" & Chr(34) & ":", "").Replace("facturaId", "ID")
             json = "[" & json & "]"
             Dim ListPagos As New List(Of Pagos)
@@ -164,7 +163,7 @@ Partial Public Class remote
             message = "{ success:false, msg1:'0',msg:'Error Interno de sistema, Favor de intentar mas tarde y/o contacte al equipo de soporte tecnico.'}"
             l.Clase = "remote"
             l.MetodoFuncion = "ConfirmaAplicarFacturasAPago"
-            l.Error = ex.Message.ToString().Replace("'", "").Replace(Chr(10), " ").Replace(Chr(13), " ").Replace(Chr(34), "")
+            l.Error = ex.Message.Replace("'", "").Replace(Chr(10), " ").Replace(Chr(13), " ").Replace(Chr(34), "")
             l.LogTxt()
         End Try
         Response.ContentType = "text/html"
@@ -181,19 +180,18 @@ Partial Public Class remote
             Thread.CurrentThread.CurrentCulture.NumberFormat.NumberDecimalSeparator = "."
             Thread.CurrentThread.CurrentCulture.NumberFormat.NumberGroupSeparator = ","
             Try
-                Dim facturaId As String = Request.Params("facturaId").ToString().Trim.Replace("&", "").Split("|")(0)
-                Dim saldoFactura As String = Request.Params("facturaId").ToString().Trim.Replace("&", "").Split("|")(1)
-                Dim monedaFactura As String = Request.Params("facturaId").ToString().Trim.Replace("&", "").Split("|")(2)
-                Dim serie As String = Request.Params("facturaId").ToString().Trim.Replace("&", "").Split("|")(3)
-                Dim folio As String = Request.Params("facturaId").ToString().Trim.Replace("&", "").Split("|")(4)
-                Dim fechaEmision As String = Request.Params("facturaId").ToString().Trim.Replace("&", "").Split("|")(5)
-                Dim uuid As String = Request.Params("facturaId").ToString().Trim.Replace("&", "").Split("|")(6)
+                Dim facturaId As String = Request.Params("facturaId").Trim.Replace("&", "").Split("|")(0)
+                Dim saldoFactura As String = Request.Params("facturaId").Trim.Replace("&", "").Split("|")(1)
+                Dim monedaFactura As String = Request.Params("facturaId").Trim.Replace("&", "").Split("|")(2)
+                Dim serie As String = Request.Params("facturaId").Trim.Replace("&", "").Split("|")(3)
+                Dim folio As String = Request.Params("facturaId").Trim.Replace("&", "").Split("|")(4)
+                Dim fechaEmision As String = Request.Params("facturaId").Trim.Replace("&", "").Split("|")(5)
+                Dim uuid As String = Request.Params("facturaId").Trim.Replace("&", "").Split("|")(6)
                 Dim cadena As String
-                cadena = Request.Params("json").ToString().Trim
+                cadena = Request.Params("json").Trim
                 Dim indexLlave As Integer = cadena.IndexOf("{")
                 Dim indexLlave2 As Integer = cadena.LastIndexOf("}")
-                Dim nparm As Integer = indexLlave2 - 1
-                cadena = cadena.Substring(indexLlave + 1, nparm)
+                cadena = cadena.Substring(indexLlave + 1, indexLlave2 - 1)
                 cadena = cadena.Replace(Chr(34) & "detalles" & Chr(34) & ":", "")
                 cadena = "[" & cadena & "]"
                 Dim ListPagos As New List(Of Pagos)
@@ -204,7 +202,7 @@ Partial Public Class remote
                 stream.Dispose()
 
                 Dim montofinal As Double
-                Dim montoAplica As String = String.Empty
+                Dim tipoCambio As String = String.Empty
                 Dim montos As List(Of String) = New List(Of String)
                 montofinal = 0
                 Dim decimales As Integer = 0
@@ -216,12 +214,12 @@ Partial Public Class remote
                     If ListPagos(i).moneda <> monedaFactura Then
                         If monedaFactura = "MXN" Then
                             ListPagos(i).tipoCambioDR = 1
-                            montoAplica = ListPagos(i).tipoCambio
+                            tipoCambio = ListPagos(i).tipoCambio
                         Else
-                            montoAplica = ListPagos(i).tipoCambioDR
+                            tipoCambio = ListPagos(i).tipoCambioDR
                         End If
-                        If Not String.IsNullOrEmpty(montoAplica.ToString()) Then
-                            montofinal = Monedas.convertirMontoFinal("Pagos", Convert.ToDouble(ListPagos(i).monto), Convert.ToDouble(montoAplica))
+                        If Not String.IsNullOrEmpty(tipoCambio.ToString()) Then
+                            montofinal = Monedas.convertirMontoFinal("Pagos", Convert.ToDouble(ListPagos(i).monto), Convert.ToDouble(tipoCambio))
                         Else
                             message = "{ success:false, msg1:'1',msg:'Es necesario capturar el <b>Tipo de Cambio DR</b> del pago numero " & i + 1 & "'}"
                             Exit For
@@ -251,7 +249,7 @@ Partial Public Class remote
                 message = "{ success:false, msg1:'0',msg:'Error Interno de sistema, Favor de intentar mas tarde y/o contacte al equipo de soporte tecnico.'}"
                 l.Clase = "remote"
                 l.MetodoFuncion = "aplicarPagosAFactura"
-                l.Error = ex.Message.ToString().Replace("'", "").Replace(Chr(10), " ").Replace(Chr(13), " ").Replace(Chr(34), "")
+                l.Error = ex.Message.Replace("'", "").Replace(Chr(10), " ").Replace(Chr(13), " ").Replace(Chr(34), "")
                 l.LogTxt()
             End Try
         Else
@@ -338,11 +336,10 @@ Partial Public Class remote
     Public Sub ConfirmaAplicarPagosAFactura()
         Dim message As String = String.Empty
         Try
-            Dim json As String = Request.Params("json").ToString().Trim
+            Dim json As String = Request.Params("json").Trim
             Dim indexLlave As Integer = json.IndexOf("{")
             Dim indexLlave2 As Integer = json.LastIndexOf("}")
-            Dim nparm As Integer = indexLlave2 - 1
-            json = json.Substring(indexLlave + 1, nparm)
+            json = json.Substring(indexLlave + 1, indexLlave2 - 1)
             json = json.Replace(Chr(34) & "detalles" & Chr(34) & ":", "").Replace("facturaId", "ID")
             json = "[" & json & "]"
             Dim ListPagos As New List(Of Pagos)
@@ -366,7 +363,7 @@ Partial Public Class remote
                     message = "{ success:false, msg1:'0',msg:'No se pudo aplicar el pago, favor de validar, Error Interno de sistema, Favor de intentar mas tarde y/o contacte al equipo de soporte tecnico.'}"
                     l.Clase = "DataAccess"
                     l.MetodoFuncion = "insFacturaAPagos"
-                    l.Error = DataAccess._daError.ToString().Replace("'", "").Replace(Chr(13), "").Replace(Chr(13) & Chr(10), "").Replace(Chr(10), "")
+                    l.Error = DataAccess._daError.Replace("'", "").Replace(Chr(13), "").Replace(Chr(13) & Chr(10), "").Replace(Chr(10), "")
                     l.LogTxt()
                     flag = False
                     Exit For
@@ -384,7 +381,7 @@ Partial Public Class remote
             message = "{ success:false, msg1:'0',msg:'Error Interno de sistema, Favor de intentar mas tarde y/o contacte al equipo de soporte tecnico.'}"
             l.Clase = "remote"
             l.MetodoFuncion = "ConfirmaAplicarPagosAFactura"
-            l.Error = ex.Message.ToString().Replace("'", "").Replace(Chr(10), " ").Replace(Chr(13), " ").Replace(Chr(34), "")
+            l.Error = ex.Message.Replace("'", "").Replace(Chr(10), " ").Replace(Chr(13), " ").Replace(Chr(34), "")
             l.LogTxt()
         End Try
         Response.ContentType = "text/html"

@@ -91,8 +91,8 @@ Partial Public Class remote
     Public Sub updRechazoPago()
         Dim result As String = String.Empty
         Try
-            Dim pagoId As String = Request.Params("pagoId").ToString.Trim
-            Dim motivo As String = Request.Params("motivo").ToString.Trim
+            Dim pagoId As String = Request.Params("pagoId").Trim
+            Dim motivo As String = Request.Params("motivo").Trim
             If (DataAccess.updRechazoPago(pagoId, motivo)) Then
                 result = "{ success:true, msg1:'0',msg:'Pago Rechazado Correctamente.'}"
             Else
@@ -106,7 +106,7 @@ Partial Public Class remote
             result = "{ success:false, msg1:'0',msg:'Error Interno de sistema, Favor de intentar mas tarde y/o contacte al equipo de soporte tecnico.'}"
             l.Clase = "remote"
             l.MetodoFuncion = "updRechazoPago"
-            l.Error = ex.Message.ToString.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace(Chr(34), "")
+            l.Error = ex.Message.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace(Chr(34), "")
             l.LogTxt()
         End Try
         Response.ContentType = "text/html"
@@ -181,50 +181,50 @@ Partial Public Class remote
     Public Sub aplicarNotasFactura()
 
         Dim resp As String = String.Empty
-        Dim arrayNotasCredito As String()
-        Dim arrayDecimalesMonedas As String()
+        Dim datosNota As String()
+        Dim datosFactura As String()
         Dim facturaId As String
-        Dim notaCredito As String = Request.Params("notaCredito").ToString.Trim
-        Dim factura As String = Request.Params("factura").ToString.Trim
-        Dim arrayRfc As String()
+        Dim notaCredito As String = Request.Params("notaCredito").Trim
+        Dim factura As String = Request.Params("factura").Trim
+        Dim listaNotas As String()
         Dim saldo As Double = 0
         Dim saldoNota As String
         Dim saldo2 As Double = 0
         Dim saldoNota2 As Double = 0
         facturaId = String.Empty
         Dim totalNotas As String = String.Empty
-        Dim uuidPagada As String = 0
-        Dim nota As String = 0
+        Dim estatusFactura As String = 0
+        Dim estatusNota As String = 0
         Dim flagGenerarNueva As Boolean = True
         Dim notaId As String
         Dim metodoPago As String
         Try
             If (String.IsNullOrEmpty(resp)) Then
-                arrayDecimalesMonedas = factura.Split("&")
-                If (Not String.IsNullOrEmpty(arrayDecimalesMonedas(1).Replace("|", ""))) Then
-                    saldo = CType(Decimal.Parse(arrayDecimalesMonedas(1).Replace("|", "")), Double)
-                    arrayRfc = notaCredito.Split("|")
-                    For i = 0 To arrayRfc.Length - 1
-                        If (Not String.IsNullOrEmpty(arrayRfc(i))) Then
-                            arrayNotasCredito = arrayRfc(i).Split("&")
-                            If Not String.IsNullOrEmpty(arrayNotasCredito(1)) Then
+                datosFactura = factura.Split("&")
+                If (Not String.IsNullOrEmpty(datosFactura(1).Replace("|", ""))) Then
+                    saldo = CType(Decimal.Parse(datosFactura(1).Replace("|", "")), Double)
+                    listaNotas = notaCredito.Split("|")
+                    For i = 0 To listaNotas.Length - 1
+                        If (Not String.IsNullOrEmpty(listaNotas(i))) Then
+                            datosNota = listaNotas(i).Split("&")
+                            If Not String.IsNullOrEmpty(datosNota(1)) Then
                                 Dim monedaNota As String = String.Empty
                                 Dim monedaFactura As String = String.Empty
                                 Dim tipoCambio As String = String.Empty
-                                monedaNota = arrayNotasCredito(6).ToString
-                                monedaFactura = arrayDecimalesMonedas(4).Replace("|", "")
-                                tipoCambio = arrayNotasCredito(5)
+                                monedaNota = datosNota(6)
+                                monedaFactura = datosFactura(4).Replace("|", "")
+                                tipoCambio = datosNota(5)
                                 If Not (monedaNota.Equals(monedaFactura)) Then
                                     If (tipoCambio.Equals(String.Empty)) Then
                                         flagGenerarNueva = False
-                                        resp = "{ success:false, msg1:'0',msg:'Es necesario capturar el tipo de cambio de la nota con Id: " + System.Web.HttpUtility.JavaScriptStringEncode(arrayNotasCredito(0)) + " '}"
+                                        resp = "{ success:false, msg1:'0',msg:'Es necesario capturar el tipo de cambio de la nota con Id: " + System.Web.HttpUtility.JavaScriptStringEncode(datosNota(0)) + " '}"
                                         Exit For
                                     Else
-                                        saldoNota2 = Monedas.convertirMonto(monedaNota, monedaFactura, Convert.ToDouble(arrayNotasCredito(1)), Convert.ToDouble(tipoCambio))
+                                        saldoNota2 = Monedas.convertirMonto(monedaNota, monedaFactura, Convert.ToDouble(datosNota(1)), Convert.ToDouble(tipoCambio))
                                         saldo2 = saldo2 + saldoNota2
                                     End If
                                 Else
-                                    saldoNota2 = Convert.ToDouble(arrayNotasCredito(1))
+                                    saldoNota2 = Convert.ToDouble(datosNota(1))
                                     saldo2 = saldo2 + saldoNota2
                                 End If
                             End If
@@ -235,40 +235,40 @@ Partial Public Class remote
                             resp = "{ success:false, msg1:'0',msg:'El total de las Notas no puede ser mayor al Saldo de la Factura. '}"
                         Else
                             If (flagGenerarNueva) Then
-                                For i = 0 To arrayRfc.Length - 1
-                                    If Not (arrayRfc(i).Equals(String.Empty)) Then
-                                        If Convert.ToDouble(arrayRfc(i).Split("&")(1)) > Convert.ToDouble(arrayRfc(i).Split("&")(4)) Then
+                                For i = 0 To listaNotas.Length - 1
+                                    If Not (listaNotas(i).Equals(String.Empty)) Then
+                                        If Convert.ToDouble(listaNotas(i).Split("&")(1)) > Convert.ToDouble(listaNotas(i).Split("&")(4)) Then
                                             flagGenerarNueva = False
-                                            resp = "{ success:false, msg1:'1',msg:'El monto a aplicar de la nota de crédito con Id: " + System.Web.HttpUtility.JavaScriptStringEncode(arrayRfc(i).Split("&")(0)) + " es mayor al saldo de la misma.'}"
+                                            resp = "{ success:false, msg1:'1',msg:'El monto a aplicar de la nota de crédito con Id: " + System.Web.HttpUtility.JavaScriptStringEncode(listaNotas(i).Split("&")(0)) + " es mayor al saldo de la misma.'}"
                                             Exit For
                                         End If
                                     End If
                                 Next
                             End If
                             If (flagGenerarNueva) Then
-                                For i = 0 To arrayRfc.Length - 1
-                                    arrayNotasCredito = arrayRfc(i).Split("&")
-                                    If (Not String.IsNullOrEmpty(arrayRfc(i))) Then
-                                        notaId = arrayNotasCredito(0)
-                                        saldoNota = Convert.ToDouble(arrayNotasCredito(1))
-                                        totalNotas = CType(Decimal.Parse(arrayNotasCredito(4)), String)
-                                        facturaId = arrayDecimalesMonedas(0)
+                                For i = 0 To listaNotas.Length - 1
+                                    datosNota = listaNotas(i).Split("&")
+                                    If (Not String.IsNullOrEmpty(listaNotas(i))) Then
+                                        notaId = datosNota(0)
+                                        saldoNota = Convert.ToDouble(datosNota(1))
+                                        totalNotas = CType(Decimal.Parse(datosNota(4)), String)
+                                        facturaId = datosFactura(0)
                                         metodoPago = String.Empty
                                         If saldo2 < saldo Then
-                                            uuidPagada = 3
+                                            estatusFactura = 3
                                         ElseIf (saldo2 = saldo) Then
-                                            uuidPagada = 2
+                                            estatusFactura = 2
                                         End If
                                         If CDbl(saldoNota) < CDbl(totalNotas) Then
-                                            nota = 2
+                                            estatusNota = 2
                                         ElseIf (CDbl(saldoNota) = CDbl(totalNotas)) Then
-                                            nota = 3
+                                            estatusNota = 3
                                         End If
                                         If (CDbl(saldoNota) > CDbl(totalNotas)) Then
                                             resp = "{ success:false, msg1:'0',msg:'El total de la Nota con facturaId: " + System.Web.HttpUtility.JavaScriptStringEncode(notaId) + ", no puede ser mayor al Saldo de la misma '}"
                                             Exit For
                                         Else
-                                            If (Not DataAccess.insNotasFactura(notaId, CDbl(saldoNota), facturaId, metodoPago, uuidPagada, nota, saldoNota, DateTime.Now.ToString("yyyyMMdd"), Session.Item("usuario"))) Then
+                                            If (Not DataAccess.insNotasFactura(notaId, CDbl(saldoNota), facturaId, metodoPago, estatusFactura, estatusNota, saldoNota, DateTime.Now.ToString("yyyyMMdd"), Session.Item("usuario"))) Then
                                                 resp = "{ success:false, msg1:'1',msg:'" + DataAccess._daError.Replace("'", "").Replace(vbCr, "").Replace(vbCrLf, "").Replace(vbLf, "") + "'}"
                                                 flagGenerarNueva = False
                                                 Exit For
@@ -280,7 +280,7 @@ Partial Public Class remote
                                 Next
                             End If
                             If (flagGenerarNueva) Then
-                                If (DataAccess.updNotasFactura(facturaId, New Decimal(saldo2), uuidPagada)) Then
+                                If (DataAccess.updNotasFactura(facturaId, New Decimal(saldo2), estatusFactura)) Then
                                     resp = "{ success:true, msg1:'1',msg:'Notas de credito aplicadas correctamente'}"
                                 Else
                                     resp = "{ success:false, msg:'0',msg:'" + DataAccess._daError.Replace("'", "").Replace(vbCr, "").Replace(vbCrLf, "").Replace(vbLf, "") + "'}"
@@ -303,50 +303,50 @@ Partial Public Class remote
     Public Sub aplicarFacturasNota()
 
         Dim resp As String = String.Empty
-        Dim arrayNotasCredito As String()
-        Dim arrayDecimalesMonedas As String()
+        Dim datosFactura As String()
+        Dim datosNota As String()
         Dim facturaId As String = String.Empty
-        Dim factura As String = Request.Params("factura").ToString.Trim
-        Dim notaCredito As String = Request.Params("nota").ToString.Trim
-        Dim notaDatos As String = String.Empty
+        Dim factura As String = Request.Params("factura").Trim
+        Dim notaCredito As String = Request.Params("nota").Trim
+        Dim notaId As String = String.Empty
         Dim saldoNotaGuardar As String = String.Empty
-        Dim metodoPagoNota As Decimal
+        Dim saldoFactura As Decimal
         Dim metodoPagoFactura As String = String.Empty
-        Dim arrayRfc As String()
+        Dim listaFacturas As String()
         Dim saldoNota As Double = 0
         Dim saldo2 As Double = 0
         Dim saldoNota2 As Double = 0
-        Dim nota As String = String.Empty
-        Dim nota2 As String = ""
+        Dim estatusFactura As String = String.Empty
+        Dim estatusNota As String = ""
         Dim flagGenerarNueva As Boolean = True
         Try
             If (String.IsNullOrEmpty(resp)) Then
-                arrayDecimalesMonedas = notaCredito.Split("&")
-                If (Not String.IsNullOrEmpty(arrayDecimalesMonedas(1).Replace("|", ""))) Then
-                    saldoNotaGuardar = Convert.ToDouble(arrayDecimalesMonedas(1).Replace("|", ""))
-                    notaDatos = arrayDecimalesMonedas(0)
-                    arrayRfc = factura.Split("|")
-                    For i = 0 To arrayRfc.Length - 1
-                        If (Not String.IsNullOrEmpty(arrayRfc(i))) Then
-                            arrayNotasCredito = arrayRfc(i).Split("&")
-                            If Not String.IsNullOrEmpty(arrayNotasCredito(1)) Then
+                datosNota = notaCredito.Split("&")
+                If (Not String.IsNullOrEmpty(datosNota(1).Replace("|", ""))) Then
+                    saldoNotaGuardar = Convert.ToDouble(datosNota(1).Replace("|", ""))
+                    notaId = datosNota(0)
+                    listaFacturas = factura.Split("|")
+                    For i = 0 To listaFacturas.Length - 1
+                        If (Not String.IsNullOrEmpty(listaFacturas(i))) Then
+                            datosFactura = listaFacturas(i).Split("&")
+                            If Not String.IsNullOrEmpty(datosFactura(1)) Then
                                 Dim monedaNota As String = String.Empty
                                 Dim monedaFactura As String = String.Empty
                                 Dim tipoCambio As String = String.Empty
-                                monedaNota = arrayDecimalesMonedas(2).Replace("|", "")
-                                monedaFactura = arrayNotasCredito(4)
-                                tipoCambio = arrayNotasCredito(2)
+                                monedaNota = datosNota(2).Replace("|", "")
+                                monedaFactura = datosFactura(4)
+                                tipoCambio = datosFactura(2)
                                 If Not (monedaNota.Equals(monedaFactura)) Then
-                                    If (String.IsNullOrEmpty(arrayNotasCredito(2))) Then
+                                    If (String.IsNullOrEmpty(datosFactura(2))) Then
                                         flagGenerarNueva = False
-                                        resp = "{ success:false, msg1:'0',msg:'Es necesario capturar el tipo de cambio de la nota con Id: " + System.Web.HttpUtility.JavaScriptStringEncode(arrayNotasCredito(0)) + " '}"
+                                        resp = "{ success:false, msg1:'0',msg:'Es necesario capturar el tipo de cambio de la nota con Id: " + System.Web.HttpUtility.JavaScriptStringEncode(datosFactura(0)) + " '}"
                                         Exit For
                                     Else
-                                        saldoNota2 = Monedas.convertirMonto(monedaFactura, monedaNota, Convert.ToDouble(arrayNotasCredito(1)), Convert.ToDouble(tipoCambio))
+                                        saldoNota2 = Monedas.convertirMonto(monedaFactura, monedaNota, Convert.ToDouble(datosFactura(1)), Convert.ToDouble(tipoCambio))
                                         saldo2 = saldo2 + saldoNota2
                                     End If
                                 Else
-                                    saldoNota2 = Convert.ToDouble(arrayNotasCredito(1))
+                                    saldoNota2 = Convert.ToDouble(datosFactura(1))
                                     saldo2 = saldo2 + saldoNota2
                                 End If
                             End If
@@ -357,39 +357,39 @@ Partial Public Class remote
                             resp = "{ success:false, msg1:'0',msg:'El total de las Facturas no puede ser mayor al Saldo de la Nota de Crédito. '}"
                         Else
                             If (flagGenerarNueva) Then
-                                For i = 0 To arrayRfc.Length - 1
-                                    If Not (arrayRfc(i).Equals(String.Empty)) Then
-                                        If Convert.ToDouble(arrayRfc(i).Split("&")(1)) > Convert.ToDouble(arrayRfc(i).Split("&")(3)) Then
+                                For i = 0 To listaFacturas.Length - 1
+                                    If Not (listaFacturas(i).Equals(String.Empty)) Then
+                                        If Convert.ToDouble(listaFacturas(i).Split("&")(1)) > Convert.ToDouble(listaFacturas(i).Split("&")(3)) Then
                                             flagGenerarNueva = False
-                                            resp = "{ success:false, msg1:'1',msg:'El monto a aplicar de la factura con Id: " + System.Web.HttpUtility.JavaScriptStringEncode(arrayRfc(i).Split("&")(0)) + " es mayor al saldo de la misma.'}"
+                                            resp = "{ success:false, msg1:'1',msg:'El monto a aplicar de la factura con Id: " + System.Web.HttpUtility.JavaScriptStringEncode(listaFacturas(i).Split("&")(0)) + " es mayor al saldo de la misma.'}"
                                             Exit For
                                         End If
                                     End If
                                 Next
                             End If
                             If (flagGenerarNueva) Then
-                                For i = 0 To arrayRfc.Length - 1
-                                    arrayNotasCredito = arrayRfc(i).Split("&")
-                                    If (Not String.IsNullOrEmpty(arrayRfc(i))) Then
-                                        facturaId = arrayNotasCredito(0)
-                                        saldoNota = Convert.ToDouble(arrayNotasCredito(1))
-                                        metodoPagoFactura = arrayNotasCredito(2)
-                                        metodoPagoNota = Convert.ToDouble(arrayNotasCredito(3))
+                                For i = 0 To listaFacturas.Length - 1
+                                    datosFactura = listaFacturas(i).Split("&")
+                                    If (Not String.IsNullOrEmpty(listaFacturas(i))) Then
+                                        facturaId = datosFactura(0)
+                                        saldoNota = Convert.ToDouble(datosFactura(1))
+                                        metodoPagoFactura = datosFactura(2)
+                                        saldoFactura = Convert.ToDouble(datosFactura(3))
                                         If saldo2 < saldoNotaGuardar Then
-                                            nota2 = 2
+                                            estatusNota = 2
                                         ElseIf (saldo2 = saldoNotaGuardar) Then
-                                            nota2 = 3
+                                            estatusNota = 3
                                         End If
-                                        If saldoNota < metodoPagoNota Then
-                                            nota = 3
-                                        ElseIf (saldoNota = metodoPagoNota) Then
-                                            nota = 2
+                                        If saldoNota < saldoFactura Then
+                                            estatusFactura = 3
+                                        ElseIf (saldoNota = saldoFactura) Then
+                                            estatusFactura = 2
                                         End If
-                                        If (saldoNota > metodoPagoNota) Then
-                                            resp = "{ success:false, msg1:'0',msg:'El total de la Nota con facturaId: " + System.Web.HttpUtility.JavaScriptStringEncode(notaDatos) + ", no puede ser mayor al Saldo de la misma '}"
+                                        If (saldoNota > saldoFactura) Then
+                                            resp = "{ success:false, msg1:'0',msg:'El total de la Nota con facturaId: " + System.Web.HttpUtility.JavaScriptStringEncode(notaId) + ", no puede ser mayor al Saldo de la misma '}"
                                             Exit For
                                         Else
-                                            If (Not DataAccess.insFacturasNota(notaDatos, New Decimal(saldoNota), facturaId, metodoPagoFactura, nota, nota2, saldoNota, DateTime.Now.ToString("yyyyMMdd"), Session.Item("usuario"))) Then
+                                            If (Not DataAccess.insFacturasNota(notaId, New Decimal(saldoNota), facturaId, metodoPagoFactura, estatusFactura, estatusNota, saldoNota, DateTime.Now.ToString("yyyyMMdd"), Session.Item("usuario"))) Then
                                                 resp = "{ success:false, msg:'0',msg:'" + DataAccess._daError.Replace("'", "").Replace(vbCr, "").Replace(vbCrLf, "").Replace(vbLf, "") + "'}"
                                                 flagGenerarNueva = False
                                                 Exit For
@@ -399,7 +399,7 @@ Partial Public Class remote
                                 Next
                             End If
                             If (flagGenerarNueva) Then
-                                If (DataAccess.updNota(notaDatos, New Decimal(saldo2), nota2)) Then
+                                If (DataAccess.updNota(notaId, New Decimal(saldo2), estatusNota)) Then
                                     resp = "{ success:true, msg1:'1',msg:'Notas de credito aplicadas correctamente'}"
                                 Else
                                     resp = "{ success:false, msg:'0',msg:'" + DataAccess._daError.Replace("'", "").Replace(vbCr, "").Replace(vbCrLf, "").Replace(vbLf, "") + "'}"

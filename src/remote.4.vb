@@ -196,9 +196,9 @@ Partial Public Class remote
     Public Sub loadBancosEditar()
 
         Dim clienteId As String
-        Dim start As String = Request.Params("start").ToString().Trim()
-        Dim limit As String = Request.Params("limit").ToString().Trim()
-        clienteId = Request.Params("clienteId").ToString().Trim()
+        Dim start As String = Request.Params("start").Trim()
+        Dim limit As String = Request.Params("limit").Trim()
+        clienteId = Request.Params("clienteId").Trim()
 
 
         Dim dt As New DataTable
@@ -215,14 +215,12 @@ Partial Public Class remote
                     .WriteStartArray()
                     If dt.Rows.Count > 0 Then
 
-                        Dim initial As Integer = CInt(start) + CInt(limit)
-                        Dim final As Integer = dt.Rows.Count
-                        If initial > final Then
-                            limit -= (initial - final)
+                        Dim numReg As Integer = CInt(start) + CInt(limit)
+                        Dim totReg As Integer = dt.Rows.Count
+                        If numReg > totReg Then
+                            limit -= (numReg - totReg)
                         End If
 
-                        Dim e As String = String.Empty
-                        Dim fechaGeneracion As String = String.Empty
                         For index As Integer = CInt(start) To (CInt(start) + CInt(limit) - 1)
 
                             .WriteStartObject()
@@ -247,8 +245,7 @@ Partial Public Class remote
 
     Public Sub LoadAsignarParcialidad()
         Dim AsignarParcialidad As String = String.Empty
-        Dim startPage As New Start
-        AsignarParcialidad = If(startPage.Session("AsignarParcialidad") Is Nothing, String.Empty, startPage.Session("AsignarParcialidad").ToString())
+        AsignarParcialidad = If(Session("AsignarParcialidad") Is Nothing, String.Empty, Session("AsignarParcialidad").ToString())
         Response.ContentType = "text/html"
         Response.Write(AsignarParcialidad)
         Response.End()
@@ -271,7 +268,7 @@ Partial Public Class remote
 
             l.Clase = "DataAccess"
             l.MetodoFuncion = "getPagoEdit"
-            l.Error = DataAccess._daError.ToString().Replace("'", "").Replace(vbCr, "").Replace(vbCrLf, "").Replace(vbLf, "")
+            l.Error = DataAccess._daError.Replace("'", "").Replace(vbCr, "").Replace(vbCrLf, "").Replace(vbLf, "")
             l.LogTxt()
         End If
         Response.ContentType = "text/html"
@@ -280,7 +277,7 @@ Partial Public Class remote
     End Sub
 
     Public Sub loadInfoPago()
-        Dim pagoId As String = Request.Params("pagoId").ToString().Trim()
+        Dim pagoId As String = Request.Params("pagoId").Trim()
 
         Dim dt As New DataTable
         Dim stringWriter As New StringWriter()
@@ -332,7 +329,7 @@ Partial Public Class remote
     End Sub
 
     Public Sub loadInfoDR()
-        Dim pagoId As String = Request.Params("pagoId").ToString().Trim()
+        Dim pagoId As String = Request.Params("pagoId").Trim()
 
         Dim dt As New DataTable
         Dim stringWriter As New StringWriter()

@@ -55,13 +55,12 @@ Partial Public Class remote
         End If
     End Sub
     Sub loadPagos()
-        Dim iniPag As String = Me.Request.Params("start").ToString.Trim
-        Dim numPag As String = Me.Request.Params("limit").ToString.Trim
-        Dim campo As String = Me.Request.Params("sort").ToString.Trim
-        Dim dire As String = Me.Request.Params("dir").ToString.Trim
-        Dim facId As String = Me.Request.Params("facId").ToString.Trim
+        Dim iniPag As String = Me.Request.Params("start").Trim
+        Dim numPag As String = Me.Request.Params("limit").Trim
+        Dim campo As String = Me.Request.Params("sort").Trim
+        Dim dire As String = Me.Request.Params("dir").Trim
+        Dim facId As String = Me.Request.Params("facId").Trim
         Dim dt As New DataTable
-        Dim Start As New Start
 
         Dim salida As New IO.StringWriter
         Dim writer As New JsonTextWriter(salida)
@@ -149,7 +148,7 @@ Partial Public Class remote
         Try
             Dim comprobante As New SerializacionCfdi33.Comprobante33.Comprobante
 
-            Dim pathSpoolPagos As String = ConfigurationManager.AppSettings("pathSpoolPagos").ToString.Trim
+            Dim pathSpoolPagos As String = ConfigurationManager.AppSettings("pathSpoolPagos").Trim
             Dim folio, nombreEmisor, nombreReceptor, rfcReceptor, UUIDRel As String
             folio = Me.Request.Params("folio").Trim
             nombreEmisor = Me.Request.Params("nombreEmisor").Trim
@@ -208,16 +207,16 @@ Partial Public Class remote
                 xmls.Serialize(swriter, comprobante)
                 Dim cptxml As Byte() = ms.ToArray()
                 Dim xmlns As String = "xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"" xmlns:xsd=""http://www.w3.org/2001/XMLSchema"""
-                Dim result32 As String = String.Empty
-                result32 = System.Text.Encoding.UTF8.GetString(cptxml)
-                result32 = result32.Replace(xmlns, "")
-                result32 = result32.Substring(1)
+                Dim xmlComprobante As String = String.Empty
+                xmlComprobante = System.Text.Encoding.UTF8.GetString(cptxml)
+                xmlComprobante = xmlComprobante.Replace(xmlns, "")
+                xmlComprobante = xmlComprobante.Substring(1)
                 Dim validXSD As New ValidarXSD
-                validXSD.XmlCFDI = result32
+                validXSD.XmlCFDI = xmlComprobante
                 If validXSD.validaXsd Then
                     pathSpoolPagos &= DateTime.Now.ToString("yyyy-MM-ddTHH.mm.ss") & "_" & ds.Tables(0).Rows(0).Item("RFCEMISOR").ToString & "_" & ds.Tables(0).Rows(0).Item("RFCRECEPTORDR").ToString & "_" & folio.Replace("/", "_").Replace("\", "_") & ".xml"
                     Dim swArchivo As IO.StreamWriter = New IO.StreamWriter(pathSpoolPagos)
-                    swArchivo.WriteLine(result32)
+                    swArchivo.WriteLine(xmlComprobante)
                     swArchivo.Flush()
                     swArchivo.Close()
                     swArchivo.Dispose()
@@ -230,9 +229,9 @@ Partial Public Class remote
                 escribirLog(result, "1")
             End If
         Catch ex As Exception
-            result = "-Exc:<br> " & ex.Message.ToString
+            result = "-Exc:<br> " & ex.Message
             If ex.InnerException IsNot Nothing AndAlso Not String.IsNullOrEmpty(ex.InnerException.ToString) Then
-                result &= " Descripción: " & ex.InnerException.Message.ToString
+                result &= " Descripción: " & ex.InnerException.Message
             End If
             result = result.Replace("'", "").Replace(Chr(10), " ").Replace(Chr(13), " ")
             escribirLog(result, "1")
@@ -327,12 +326,9 @@ Partial Public Class remote
         Dim result As String = String.Empty
         Dim param2 As String = Me.Request.Params("param2")
 
-        Dim arrConsultas() As String = param2.Split("&"c)
+        Dim params() As String = param2.Split("&"c)
         Dim dtConsulta As New DataTable
-        Dim consultas() As String = arrConsultas
-        Dim params() As String = arrConsultas
         Dim salida As New IO.StringWriter
-        Dim Start As New Start
         Using writer As New JsonTextWriter(salida)
 
             With writer
@@ -347,36 +343,36 @@ Partial Public Class remote
                     If (DataAccess.getConsulta(params(i), dtConsulta)) Then
                         If dtConsulta.Rows.Count > 0 Then
                             Dim xml As String = String.Empty
-                            Dim folio As String = String.Empty
                             Dim rfcEmisor As String = String.Empty
-                            Dim nombreEmisor As String = String.Empty
-                            Dim nombreReceptor As String = String.Empty
+                            Dim versionCfdi As String = String.Empty
+                            Dim rfcReceptor As String = String.Empty
+                            Dim total As String = String.Empty
                             Dim uuid As String = String.Empty
                             Dim estatusCode As String = String.Empty
                             xml = dtConsulta.Rows(0).Item("XMLDOC").ToString.Trim
-                            Funciones.getValuesXML(xml, rfcEmisor, folio, nombreEmisor, nombreReceptor, uuid)
+                            Funciones.getValuesXML(xml, versionCfdi, rfcEmisor, rfcReceptor, total, uuid)
 
-                            If Not ValidarCFD.validarWsSat(rfcEmisor, folio, nombreEmisor, nombreReceptor, uuid) Then
+                            If Not ValidarCFD.validarWsSat(versionCfdi, rfcEmisor, rfcReceptor, total, uuid) Then
                                 estatusCode = "Cancelado"
                                 DataAccess.updateEstatusSAT(params(i), estatusCode)
                                 .WriteStartObject()
                                 .WriteMember("id")
-                                .WriteNumber(params(i).ToString())
+                                .WriteNumber(params(i))
                                 .WriteMember("uuid")
-                                .WriteString(uuid.ToString())
+                                .WriteString(uuid)
                                 .WriteMember("resultado")
-                                .WriteString(ValidarCFD._resultado.ToString)
+                                .WriteString(ValidarCFD._resultado)
                                 .WriteEndObject()
                             Else
                                 estatusCode = "Vigente"
                                 DataAccess.updateEstatusSAT(params(i), estatusCode)
                                 .WriteStartObject()
                                 .WriteMember("id")
-                                .WriteNumber(params(i).ToString())
+                                .WriteNumber(params(i))
                                 .WriteMember("uuid")
-                                .WriteString(uuid.ToString())
+                                .WriteString(uuid)
                                 .WriteMember("resultado")
-                                .WriteString(ValidarCFD._resultado.ToString)
+                                .WriteString(ValidarCFD._resultado)
                                 .WriteEndObject()
                             End If
                         End If
@@ -388,7 +384,7 @@ Partial Public Class remote
                 .WriteEndObject()
             End With
         End Using
-        Start.Session.Add("resultado", salida.ToString)
+        Session.Add("resultado", salida.ToString)
 
         Response.ContentType = "text/html"
         result = salida.ToString
@@ -397,8 +393,7 @@ Partial Public Class remote
     End Sub
     Sub loadValidacionWsSat()
         Dim msg As String = String.Empty
-        Dim Start As New Start
-        msg = Convert.ToString(Start.Session.Item("resultado"))
+        msg = Convert.ToString(Session.Item("resultado"))
 
         Response.ContentType = "text/html"
         Response.Write(msg)
