@@ -8,11 +8,11 @@ Partial Public Class remote
     Inherits System.Web.UI.Page
 
     Sub loadNotasAplicadas()
-        Dim start As String = Request.Params("start").ToString.Trim
-        Dim limit As String = Request.Params("limit").ToString.Trim
-        Dim sort As String = Request.Params("sort").ToString.Trim
-        Dim dir As String = Request.Params("dir").ToString.Trim
-        Dim facId As String = Request.Params("facId").ToString.Trim
+        Dim start As String = Request.Params("start").Trim
+        Dim limit As String = Request.Params("limit").Trim
+        Dim sort As String = Request.Params("sort").Trim
+        Dim dir As String = Request.Params("dir").Trim
+        Dim facId As String = Request.Params("facId").Trim
         Dim listaResult As New DataTable
         Dim data As New Start()
         Dim sw As New IO.StringWriter
@@ -27,7 +27,7 @@ Partial Public Class remote
                 writer.WriteStartArray()
                 If listaResult.Rows.Count > 0 Then
                     Dim end_ As Integer = CInt(start) + CInt(limit)
-                    Dim iLength As Integer = CInt(listaResult.Rows.Count)
+                    Dim iLength As Integer = listaResult.Rows.Count
                     If end_ > iLength Then
                         limit -= (end_ - iLength)
                     End If
@@ -115,8 +115,8 @@ Partial Public Class remote
     End Function
 
     Sub loadEmisores()
-        Dim orden As New DataTable
-        Dim success As Boolean = Me.DataAccess.getEmisores(orden)
+        Dim listaEmisores As New DataTable
+        Dim success As Boolean = Me.DataAccess.getEmisores(listaEmisores)
         Dim res As String
         If success Then
             Dim sw As New IO.StringWriter
@@ -124,11 +124,11 @@ Partial Public Class remote
             Using (writer)
                 writer.WriteStartObject()
                 writer.WriteMember("totalCount")
-                writer.WriteString(orden.Rows.Count.ToString)
+                writer.WriteString(listaEmisores.Rows.Count.ToString)
                 writer.WriteMember("data")
                 writer.WriteStartArray()
-                If (orden.Rows.Count > 0) Then
-                    For Each dr As DataRow In orden.Rows
+                If (listaEmisores.Rows.Count > 0) Then
+                    For Each dr As DataRow In listaEmisores.Rows
                         writer.WriteStartObject()
                         writer.WriteMember("recRfc")
                         writer.WriteString(dr("301rfc").ToString.Trim)
@@ -288,7 +288,7 @@ Partial Public Class remote
             If DataAccess.insImgBienvenida(fileData) Then
                 msjError = "Archivo Almacenado Correctamente"
             Else
-                msjError = DataAccess._daError.ToString.Trim.Replace("'", "").Replace(vbCr, "").Replace(vbCrLf, "").Replace(vbLf, "")
+                msjError = DataAccess._daError.Trim.Replace("'", "").Replace(vbCr, "").Replace(vbCrLf, "").Replace(vbLf, "")
                 success = False
             End If
         End If
@@ -299,11 +299,11 @@ Partial Public Class remote
     End Sub
 
     Sub loadFSaldada()
-        Dim start As String = Request.Params("start").ToString.Trim
-        Dim limit As String = Request.Params("limit").ToString.Trim
-        Dim sort As String = Request.Params("sort").ToString.Trim
-        Dim dir As String = Request.Params("dir").ToString.Trim
-        Dim facId As String = Request.Params("facId").ToString.Trim
+        Dim start As String = Request.Params("start").Trim
+        Dim limit As String = Request.Params("limit").Trim
+        Dim sort As String = Request.Params("sort").Trim
+        Dim dir As String = Request.Params("dir").Trim
+        Dim facId As String = Request.Params("facId").Trim
         Dim listaResult As New DataTable
         Dim data As New Start()
         Dim sw As New IO.StringWriter
@@ -318,7 +318,7 @@ Partial Public Class remote
                 writer.WriteStartArray()
                 If listaResult.Rows.Count > 0 Then
                     Dim end_ As Integer = CInt(start) + CInt(limit)
-                    Dim iLength As Integer = CInt(listaResult.Rows.Count)
+                    Dim iLength As Integer = listaResult.Rows.Count
                     If end_ > iLength Then
                         limit -= (end_ - iLength)
                     End If
@@ -365,8 +365,8 @@ Partial Public Class remote
 
             Dim facturaid As String = Request.Params("facturaid").Trim
             Dim motivoId As String = Request.Params("motivoId").Trim
-            Dim fecSaldada As String = Request.Params("fecSaldada").ToString.Trim.Replace("/", "")
-            Dim fecAplicada As String = Request.Params("fecAplicada").ToString.Trim.Replace("/", "")
+            Dim fecSaldada As String = Request.Params("fecSaldada").Trim.Replace("/", "")
+            Dim fecAplicada As String = Request.Params("fecAplicada").Trim.Replace("/", "")
             Dim Comentario As String = Request.Params("Comentario").Trim
             Dim Monto As String = Request.Params("Monto").Trim
             Dim Usuario As String = Request.Params("Usuario").Trim
@@ -384,7 +384,7 @@ Partial Public Class remote
             respuesta = "{ success:false, msg:'Error Interno de sistema, Favor de intentar mas tarde y/o contacte al equipo de soporte tecnico'}"
             l.Clase = "remote"
             l.MetodoFuncion = "insSaldarSinComplemento"
-            l.Error = ex.Message.ToString.Replace("'", "")
+            l.Error = ex.Message.Replace("'", "")
             l.LogTxt()
         End Try
         Response.ContentType = "text/html"
@@ -401,9 +401,9 @@ Partial Public Class remote
             "ExtraEstatusPago",
             "ExtraIdPago"
          }
-        For Each row As String In lista
-            If (ConfigurationManager.AppSettings(row) Is Nothing) Then
-                respuesta = "La Etiqueta (" + row + ") no se encunetra en el Archivo de Configuracion."
+        For Each etiqueta As String In lista
+            If (ConfigurationManager.AppSettings(etiqueta) Is Nothing) Then
+                respuesta = "La Etiqueta (" + etiqueta + ") no se encunetra en el Archivo de Configuracion."
                 Return False
             End If
         Next

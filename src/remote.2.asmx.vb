@@ -64,7 +64,7 @@ Partial Public Class remote
 
                 If String.IsNullOrEmpty(msg) Then
 
-                    Dim _SumImpPagado As Decimal = 0
+                    Dim _ImpPagadoDR As Decimal = 0
                     Dim _TotalImpPagado As Decimal = 0
                     Dim tipoCambio As String = String.Empty
                     Dim cntRows As Integer = 0
@@ -92,7 +92,7 @@ Partial Public Class remote
                             End If
 
                             If Not String.IsNullOrEmpty(tipoCambio) Then
-                                _SumImpPagado = Monedas.convertirMontoFinal("Facturas", Convert.ToDouble(drDR("ImpPagado").ToString()), Convert.ToDouble(tipoCambio))
+                                _ImpPagadoDR = Monedas.convertirMontoFinal("Facturas", Convert.ToDouble(drDR("ImpPagado").ToString()), Convert.ToDouble(tipoCambio))
                             Else
                                 ' An empty rate ends the loop with this message, and nothing is
                                 ' saved.
@@ -101,11 +101,11 @@ Partial Public Class remote
                             End If
 
                         Else
-                            _SumImpPagado = Convert.ToDouble(drDR("ImpPagado").ToString())
+                            _ImpPagadoDR = Convert.ToDouble(drDR("ImpPagado").ToString())
                         End If
-                        ' _SumImpPagado holds only the current row's amount. The running sum is
+                        ' _ImpPagadoDR holds only the current row's amount. The running sum is
                         ' _TotalImpPagado.
-                        _TotalImpPagado += _SumImpPagado
+                        _TotalImpPagado += _ImpPagadoDR
                     Next
 
                     If String.IsNullOrEmpty(msg) Then
@@ -131,7 +131,7 @@ Partial Public Class remote
                                 l.MetodoFuncion = "updEditPago"
                                 ' Quotes and line breaks are stripped from the error before it is
                                 ' logged.
-                                l.Error = DataAccess._daError.ToString().Replace("'", "").Replace(vbCr, "").Replace(vbCrLf, "").Replace(vbLf, "")
+                                l.Error = DataAccess._daError.Replace("'", "").Replace(vbCr, "").Replace(vbCrLf, "").Replace(vbLf, "")
                                 l.LogTxt()
 
                             Else
@@ -145,7 +145,7 @@ Partial Public Class remote
 
                 l.Clase = "remote"
                 l.MetodoFuncion = "updEditPago"
-                l.Error = ex.Message.ToString().Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace(Chr(34), "")
+                l.Error = ex.Message.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace(Chr(34), "")
                 l.LogTxt()
             End Try
         Else

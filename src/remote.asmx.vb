@@ -23,18 +23,18 @@ Partial Public Class remote
 #Region "Funcioones Rechazo de comprobnates CFD saliente"
 
     Public Sub loadRechazo()
-        Dim inicio As String = Request.Params("start").ToString().Trim
-        Dim tamaño As String = Request.Params("limit").ToString().Trim
-        Dim campoOrden As String = Request.Params("sort").ToString().Trim
-        Dim ordenDir As String = Request.Params("dir").ToString().Trim
-        Dim fecha1 As String = Request.Params("fecha1").ToString().Trim().Replace("/", "")
-        Dim fecha2 As String = Request.Params("fecha2").ToString().Trim().Replace("/", "")
-        Dim rfcE As String = Request.Params("rfcE").ToString().ToUpper().Trim()
-        Dim rfcR As String = Request.Params("rfcR").ToString().ToUpper().Trim()
-        Dim estatus As String = Request.Params("estatus").ToString().ToUpper().Trim()
+        Dim inicio As String = Request.Params("start").Trim
+        Dim tamaño As String = Request.Params("limit").Trim
+        Dim campoOrden As String = Request.Params("sort").Trim
+        Dim ordenDir As String = Request.Params("dir").Trim
+        Dim fecha1 As String = Request.Params("fecha1").Trim().Replace("/", "")
+        Dim fecha2 As String = Request.Params("fecha2").Trim().Replace("/", "")
+        Dim rfcE As String = Request.Params("rfcE").ToUpper().Trim()
+        Dim rfcR As String = Request.Params("rfcR").ToUpper().Trim()
+        Dim estatus As String = Request.Params("estatus").ToUpper().Trim()
         Dim facturaId As String = String.Empty
         If Not Request.Params("facturaId") Is Nothing Then
-            facturaId = Request.Params("facturaId").ToString().Trim()
+            facturaId = Request.Params("facturaId").Trim()
         End If
         Dim dt As New DataTable
         Dim objStart As New Start
@@ -49,10 +49,10 @@ Partial Public Class remote
                     .WriteMember("data")
                     .WriteStartArray()
                     If dt.Rows.Count > 0 Then
-                        Dim tamanio As Integer = CInt(inicio) + CInt(tamaño)
+                        Dim fin As Integer = CInt(inicio) + CInt(tamaño)
                         Dim totalRegistros As Integer = dt.Rows.Count
-                        If (tamanio > totalRegistros) Then
-                            tamaño -= (tamanio - totalRegistros)
+                        If (fin > totalRegistros) Then
+                            tamaño -= (fin - totalRegistros)
                         End If
                         Dim fechaTmp As String = String.Empty
                         Dim fecha3 As String = String.Empty
@@ -108,8 +108,7 @@ Partial Public Class remote
         Dim sr As New StreamReader(s)
         Dim ValidarCFD As New ValidarCFD()
         Dim l As New LogError
-        Dim objStart As New Start
-        Dim usuario = objStart.Session.Item("usuario")
+        Dim usuario = Session.Item("usuario")
         If Not String.IsNullOrEmpty(usuario) Then
             s.Seek(0, SeekOrigin.Begin)
             xmlFileContent = sr.ReadToEnd
@@ -137,7 +136,7 @@ Partial Public Class remote
         Else
             result = "{ success:false, msg:'Sesion de usuario Expirada'}"
         End If
-        objStart.Session.Add("validacion", result)
+        Session.Add("validacion", result)
         Response.ContentType = "text/html"
         Response.Write(result)
         Response.End()
@@ -209,9 +208,9 @@ Partial Public Class remote
     Public Sub loadFilePagos()
         Dim result As String = String.Empty
         Try
-            Dim estado As String = Request.Params("boolPagoCargaPDF").ToString.Trim
+            Dim estado As String = Request.Params("boolPagoCargaPDF").Trim
             If estado.Equals("true") Then
-                Dim LlavePago As String = Request.Params("LlavePago").ToString().Trim
+                Dim LlavePago As String = Request.Params("LlavePago").Trim
                 Dim UsuarioId As String = Session.Item("usrId").ToString
                 Dim hpf As HttpPostedFile = Request.Files(0)
                 Dim pdfbyte(hpf.ContentLength - 1) As Byte
@@ -236,7 +235,7 @@ Partial Public Class remote
             result = "{ success:true, msg1:'1',msg:'Error Interno de sistema, Favor de intentar mas tarde y/o contacte al equipo de soporte tecnico.'}"
             l.Clase = "remote"
             l.MetodoFuncion = "loadFilePagos"
-            l.Error = ex.Message.ToString().Replace("'", "").Replace(Chr(10), " ").Replace(Chr(13), " ").Replace("""", "")
+            l.Error = ex.Message.Replace("'", "").Replace(Chr(10), " ").Replace(Chr(13), " ").Replace("""", "")
             l.LogTxt()
         End Try
         Response.ContentType = "text/html"
@@ -246,7 +245,7 @@ Partial Public Class remote
     Public Sub EliminaDetPagoPDF()
         Dim result As String = String.Empty
         Dim UsuarioId As String = Session.Item("usrId").ToString
-        Dim LlavePago As String = Request.Params("LlavePago").ToString().Trim
+        Dim LlavePago As String = Request.Params("LlavePago").Trim
         If Data.d.ContainsKey(UsuarioId) Then
             Dim DiccionarioPDFPagos As System.Collections.Generic.Dictionary(Of String, Byte()) = Data.d(UsuarioId)
             If DiccionarioPDFPagos.ContainsKey(LlavePago) Then
@@ -263,7 +262,7 @@ Partial Public Class remote
 #End Region
     Public Sub aplicarFacturasAPago()
         Dim result As String = String.Empty
-        Dim Facturas As String
+        Dim strFacturas As String
         Dim auxFacturas As List(Of Facturas)
         Dim posInicio As Integer
         Dim last As Integer
@@ -286,11 +285,11 @@ Partial Public Class remote
             Thread.CurrentThread.CurrentCulture.NumberFormat.NumberDecimalSeparator = "."
             Thread.CurrentThread.CurrentCulture.NumberFormat.NumberGroupSeparator = ","
             Try
-                LlavePago = Request.Params("LlavePago").ToString().Trim
-                Facturas = Request.Params("facturaId").ToString().Trim
-                Facturas = Facturas.TrimEnd("&")
+                LlavePago = Request.Params("LlavePago").Trim
+                strFacturas = Request.Params("facturaId").Trim
+                strFacturas = strFacturas.TrimEnd("&")
 
-                jsonPago = Request.Params("json").ToString().Trim
+                jsonPago = Request.Params("json").Trim
                 jsonPago = jsonPago.Replace("txtPago", "").Replace("cmbPago", "").Replace("fechaPago", "fecha").Replace("Seleccionar...", "").Replace("}", ", ""LlavePago"":""" & LlavePago & """}")
                 jsonPago = "[" + jsonPago + "]"
                 mypago = New List(Of Pagos)
@@ -301,13 +300,13 @@ Partial Public Class remote
                 stream1.Close()
                 stream1.Dispose()
 
-                posInicio = Facturas.IndexOf("{")
-                last = Facturas.LastIndexOf("}")
-                Facturas = Facturas.Substring(posInicio + 1, last - 1)
-                Facturas = Facturas.Replace("""detalles"":", "")
-                Facturas = "[" & Facturas & "]"
+                posInicio = strFacturas.IndexOf("{")
+                last = strFacturas.LastIndexOf("}")
+                strFacturas = strFacturas.Substring(posInicio + 1, last - 1)
+                strFacturas = strFacturas.Replace("""detalles"":", "")
+                strFacturas = "[" & strFacturas & "]"
                 auxFacturas = New List(Of Facturas)
-                Dim stream2 As New System.IO.MemoryStream(System.Text.Encoding.Unicode.GetBytes(Facturas))
+                Dim stream2 As New System.IO.MemoryStream(System.Text.Encoding.Unicode.GetBytes(strFacturas))
                 serializer2 = New System.Runtime.Serialization.Json.DataContractJsonSerializer(auxFacturas.GetType())
                 auxFacturas = CType(serializer2.ReadObject(stream2), List(Of Facturas))
                 stream2.Close()
@@ -358,7 +357,7 @@ Partial Public Class remote
                         If SumaMontosPagar > montoPago Then
                             result = "{ success:true, msg1:'1',msg:'" & "El monto a aplicar (<b>" & FormatNumber(SumaMontosPagar, decimalesFacturas) & " " & HttpUtility.HtmlEncode(mypago(0).moneda) & "</b>) no debe ser mayor al monto del pago cargado (<b>" & HttpUtility.HtmlEncode(mypago(0).monto.ToString) & " " & HttpUtility.HtmlEncode(mypago(0).moneda) & "</b>) " & "'}"
                         Else
-                            estado = Request.Params("boolPagoCargaPDF").ToString().Trim
+                            estado = Request.Params("boolPagoCargaPDF").Trim
                             UsuarioId = Session.Item("usrId").ToString
                             If estado.Equals("true") Then
                                 Dim hpf As HttpPostedFile = Request.Files(0)
@@ -399,7 +398,7 @@ Partial Public Class remote
                 result = "{ success:true, msg1:'1',msg:'Error Interno de sistema, Favor de intentar mas tarde y/o contacte al equipo de soporte tecnico.'}"
                 l.Clase = "remote"
                 l.MetodoFuncion = "aplicarFacturasAPago"
-                l.Error = ex.Message.ToString().Replace("'", "").Replace(Chr(10), " ").Replace(Chr(13), " ").Replace("""", "")
+                l.Error = ex.Message.Replace("'", "").Replace(Chr(10), " ").Replace(Chr(13), " ").Replace("""", "")
                 l.LogTxt()
             End Try
         Else
