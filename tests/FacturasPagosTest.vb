@@ -3,7 +3,7 @@ Imports System.Text.RegularExpressions
 Imports SerializacionCfdi33.Comprobante33.Catalogos.FormaPago
 Imports Xunit
 
-''' <summary>Invoices (jobs 7 to 9) and payments (jobs 10 to 17), and the rules on their paths.</summary>
+''' <summary>Invoices and payments, and the rules on their paths.</summary>
 Public Class FacturasPagosTest
     Private Const Spool As String = "/tmp/cfdiweb/spool/", MailLog As String = "/tmp/cfdiweb/mail.log"
     Private Shared ReadOnly Pdf As Byte() = Text.Encoding.ASCII.GetBytes("%PDF-1.4 pago")

@@ -3,7 +3,7 @@ Imports Newtonsoft.Json.Linq
 Imports OfficeOpenXml
 Imports Xunit
 
-''' <summary>Jobs 1 to 6: sign-in, users, customers, issuers and bank accounts, through HTTP as the pages call them.</summary>
+''' <summary>Sign-in, users, customers, issuers and bank accounts, through HTTP as the pages call them.</summary>
 Public Class UsuariosClientesTest
 
     ''' <summary>The value of campoId in the row of a grid answer whose campo is valor.</summary>
