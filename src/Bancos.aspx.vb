@@ -20,7 +20,7 @@ Partial Public Class Bancos
 #End Region
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Dim numeroVersion As New Version
-        version = numeroVersion.h
+        version = numeroVersion.Version
         Dim countPermisos As Integer
 
         ' A missing session goes to the start page, while a session holding an empty user goes to

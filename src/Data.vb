@@ -3,5 +3,5 @@ Public Module Data
     ''' A single process-wide instance. Dictionary is not thread-safe, so concurrent writers need
     ''' external locking.
     ''' </summary>
-    Public d As New Dictionary(Of String, Dictionary(Of String, Byte()))
+    Public PDFPagosPorUsuario As New Dictionary(Of String, Dictionary(Of String, Byte()))
 End Module

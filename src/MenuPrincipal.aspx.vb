@@ -137,7 +137,7 @@ Public Class Pagos1
             Session("usrRfc") = r("401rfcE").ToString.Trim
             Session("usrRfc2") = r("401rfcR").ToString.Trim
             Session("usrTaxId") = r("401taxId").ToString.Trim
-            Session("version") = New Version().h
+            Session("version") = New Version().Version
         End If
     End Sub
 

@@ -18,9 +18,8 @@ Public Class ValidarCFD
 
     Dim _cfdid As String = String.Empty
 
-    Dim c As New Start
+    Dim oStart As New Start
 
-    Dim lg As New LogError
     Dim xmlDoc As New Xml.XmlDocument
     Dim VC As New ValidacionComercial
 
@@ -187,7 +186,7 @@ Public Class ValidarCFD
         Try
             Dim tableCliente As New DataTable
 
-            If Not DataAccess.getClienteByRfc(_strRfcReceptor, _strRfcEmisor, c.Session("usrTaxId"), tableCliente) Then
+            If Not DataAccess.getClienteByRfc(_strRfcReceptor, _strRfcEmisor, oStart.Session("usrTaxId"), tableCliente) Then
                 _resultado = DataAccess._daError.Replace("'", "").Replace(Chr(10), " ").Replace(Chr(13), " ")
                 Return False
             End If
@@ -264,9 +263,9 @@ Public Class ValidarCFD
         Dim mStrError As New System.Text.StringBuilder
         Dim mStrXML As New System.Text.StringBuilder
 
-        strDestino = c.Session("correo")
-        strCopia = c.Session("cc")
-        strCopiaOculta = c.Session("cco")
+        strDestino = oStart.Session("correo")
+        strCopia = oStart.Session("cc")
+        strCopiaOculta = oStart.Session("cco")
 
         If _boolCfdi Then
             strAsunto = "CFDI Web Fenbevia " & _strRfcEmisor & " " & _dllValidacion.Uuid
@@ -464,8 +463,8 @@ Public Class ValidarCFD
             Dim table As New DataTable
             _strEstatus = "1"
 
-            _dllValidacion.FiltrorfcReceptor = c.Session("usrRfc2").ToString.Trim()
-            _dllValidacion.FiltrorfcEmisor = c.Session("usrRfc").ToString.Trim()
+            _dllValidacion.FiltrorfcReceptor = oStart.Session("usrRfc2").ToString.Trim()
+            _dllValidacion.FiltrorfcEmisor = oStart.Session("usrRfc").ToString.Trim()
 
             '''''''''  Carga string XML     '''''
 
@@ -568,7 +567,7 @@ Public Class ValidarCFD
 
             ' Only this receiver RFC turns receptor validation off. Otherwise the library's flag
             ' is not touched here.
-            If c.Session("usrRfc2").ToString.ToUpper.Equals("AAA010101AAA") Then
+            If oStart.Session("usrRfc2").ToString.ToUpper.Equals("AAA010101AAA") Then
                 _dllValidacion.ValidaReceptor = False
             End If
 

@@ -14,7 +14,6 @@ Partial Public Class remote
         Dim dir As String = Request.Params("dir").Trim
         Dim facId As String = Request.Params("facId").Trim
         Dim listaResult As New DataTable
-        Dim data As New Start()
         Dim sw As New IO.StringWriter
         Dim writer As New JsonTextWriter(sw)
         Dim resultProcess As Boolean = Me.DataAccess.loadNotasAplicadas(start, limit, sort, dir, facId, listaResult)
@@ -305,7 +304,6 @@ Partial Public Class remote
         Dim dir As String = Request.Params("dir").Trim
         Dim facId As String = Request.Params("facId").Trim
         Dim listaResult As New DataTable
-        Dim data As New Start()
         Dim sw As New IO.StringWriter
         Dim writer As New JsonTextWriter(sw)
         Dim resultProcess As Boolean = Me.DataAccess.loadFSaldada(facId, listaResult)
@@ -375,17 +373,17 @@ Partial Public Class remote
             Else
                 success = False
                 respuesta = "{ success:false, msg:'Error Interno de sistema, Favor de intentar mas tarde y/o contacte al equipo de soporte tecnico'}"
-                l.Clase = "DataAccess"
-                l.MetodoFuncion = "insSaldarSinComplemento"
-                l.Error = DataAccess._daError
-                l.LogTxt()
+                log.Clase = "DataAccess"
+                log.MetodoFuncion = "insSaldarSinComplemento"
+                log.Error = DataAccess._daError
+                log.LogTxt()
             End If
         Catch ex As Exception
             respuesta = "{ success:false, msg:'Error Interno de sistema, Favor de intentar mas tarde y/o contacte al equipo de soporte tecnico'}"
-            l.Clase = "remote"
-            l.MetodoFuncion = "insSaldarSinComplemento"
-            l.Error = ex.Message.Replace("'", "")
-            l.LogTxt()
+            log.Clase = "remote"
+            log.MetodoFuncion = "insSaldarSinComplemento"
+            log.Error = ex.Message.Replace("'", "")
+            log.LogTxt()
         End Try
         Response.ContentType = "text/html"
         Response.Write(respuesta)
@@ -410,16 +408,16 @@ Partial Public Class remote
         CadEstatus = ConfigurationManager.AppSettings("ExtraEstatusPago").ToLower()
         CadPago = ConfigurationManager.AppSettings("ExtraIdPago").ToLower()
 
-        Dim ListaValidaci As New List(Of String)
+        Dim ListaValidacion As New List(Of String)
 
         For i = 1 To 50 Step 1
-            ListaValidaci.Add("extra" + i.ToString)
+            ListaValidacion.Add("extra" + i.ToString)
         Next
-        If Not ListaValidaci.Contains(CadEstatus) Then
+        If Not ListaValidacion.Contains(CadEstatus) Then
             respuesta = "El valor Asignado a ExtraEstatusPago en el Archivo de Configuracion No es Valido"
             Return False
         End If
-        If Not ListaValidaci.Contains(CadPago) Then
+        If Not ListaValidacion.Contains(CadPago) Then
             respuesta = "El valor Asignado a ExtraIdPago en el Archivo de Configuracion No es Valido"
             Return False
         End If

@@ -127,12 +127,12 @@ Partial Public Class remote
                             If Not DataAccess.updEditPago(xmlJsonPago) Then
                                 msg = "{ success:false, msg1:'0',msg:'No se pudo Actualizar el pago, favor de validar, Error Interno de sistema, Favor de intentar mas tarde y/o contacte al equipo de soporte tecnico.'}"
 
-                                l.Clase = "DataAccess"
-                                l.MetodoFuncion = "updEditPago"
+                                log.Clase = "DataAccess"
+                                log.MetodoFuncion = "updEditPago"
                                 ' Quotes and line breaks are stripped from the error before it is
                                 ' logged.
-                                l.Error = DataAccess._daError.Replace("'", "").Replace(vbCr, "").Replace(vbCrLf, "").Replace(vbLf, "")
-                                l.LogTxt()
+                                log.Error = DataAccess._daError.Replace("'", "").Replace(vbCr, "").Replace(vbCrLf, "").Replace(vbLf, "")
+                                log.LogTxt()
 
                             Else
                                 msg = "{ success:true, msg1:'0',msg:'Pago Modificado Correctamente.'}"
@@ -143,10 +143,10 @@ Partial Public Class remote
             Catch ex As Exception
                 msg = "{ success:false, msg1:'1',msg:'Error Interno de sistema, Favor de intentar mas tarde y/o contacte al equipo de soporte tecnico.'}"
 
-                l.Clase = "remote"
-                l.MetodoFuncion = "updEditPago"
-                l.Error = ex.Message.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace(Chr(34), "")
-                l.LogTxt()
+                log.Clase = "remote"
+                log.MetodoFuncion = "updEditPago"
+                log.Error = ex.Message.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace(Chr(34), "")
+                log.LogTxt()
             End Try
         Else
             msg = "{ success:false, msg1:'-1',msg:'La Session de Usuario ha finalizado por falta de actividad'}"

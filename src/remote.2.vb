@@ -127,7 +127,7 @@ Partial Public Class remote
 
             Dim dt As New DataTable
             Dim userId As String = Session("usrId").ToString()
-            Dim dic As Dictionary(Of String, Byte()) = Data.d(userId)
+            Dim dic As Dictionary(Of String, Byte()) = Data.PDFPagosPorUsuario(userId)
             Dim file As Byte() = dic(ListPagos(0).LlavePago)
             Dim flag As Boolean = DataAccess.insFacturasAPago(file, ListPagos(0), dt)
 
@@ -141,30 +141,30 @@ Partial Public Class remote
                 Next
                 If flag Then
                     message = "{ success:false, msg1:'0',msg:'No se pudo aplicar el pago, favor de validar, Error Interno de sistema, Favor de intentar mas tarde y/o contacte al equipo de soporte tecnico.'}"
-                    l.Clase = "DataAccess"
-                    l.MetodoFuncion = "updFacturasAPago"
-                    l.Error = DataAccess._daError
-                    l.LogTxt()
+                    log.Clase = "DataAccess"
+                    log.MetodoFuncion = "updFacturasAPago"
+                    log.Error = DataAccess._daError
+                    log.LogTxt()
                 Else
                     message = "{ success:true, msg1:'0',msg:'Pago Cargado Correctamente.'}"
-                    If Data.d.ContainsKey(userId) Then
-                        Data.d.Remove(userId)
+                    If Data.PDFPagosPorUsuario.ContainsKey(userId) Then
+                        Data.PDFPagosPorUsuario.Remove(userId)
                     End If
                 End If
             Else
                 message = "{ success:false, msg1:'0',msg:'Error Interno de sistema, Favor de intentar mas tarde y/o contacte al equipo de soporte tecnico.'}"
-                l.Clase = "DataAccess"
-                l.MetodoFuncion = "insFacturaAPagos"
-                l.Error = DataAccess._daError
-                l.LogTxt()
+                log.Clase = "DataAccess"
+                log.MetodoFuncion = "insFacturaAPagos"
+                log.Error = DataAccess._daError
+                log.LogTxt()
             End If
 
         Catch ex As Exception
             message = "{ success:false, msg1:'0',msg:'Error Interno de sistema, Favor de intentar mas tarde y/o contacte al equipo de soporte tecnico.'}"
-            l.Clase = "remote"
-            l.MetodoFuncion = "ConfirmaAplicarFacturasAPago"
-            l.Error = ex.Message.Replace("'", "").Replace(Chr(10), " ").Replace(Chr(13), " ").Replace(Chr(34), "")
-            l.LogTxt()
+            log.Clase = "remote"
+            log.MetodoFuncion = "ConfirmaAplicarFacturasAPago"
+            log.Error = ex.Message.Replace("'", "").Replace(Chr(10), " ").Replace(Chr(13), " ").Replace(Chr(34), "")
+            log.LogTxt()
         End Try
         Response.ContentType = "text/html"
         Response.Write(message)
@@ -247,10 +247,10 @@ Partial Public Class remote
 
             Catch ex As Exception
                 message = "{ success:false, msg1:'0',msg:'Error Interno de sistema, Favor de intentar mas tarde y/o contacte al equipo de soporte tecnico.'}"
-                l.Clase = "remote"
-                l.MetodoFuncion = "aplicarPagosAFactura"
-                l.Error = ex.Message.Replace("'", "").Replace(Chr(10), " ").Replace(Chr(13), " ").Replace(Chr(34), "")
-                l.LogTxt()
+                log.Clase = "remote"
+                log.MetodoFuncion = "aplicarPagosAFactura"
+                log.Error = ex.Message.Replace("'", "").Replace(Chr(10), " ").Replace(Chr(13), " ").Replace(Chr(34), "")
+                log.LogTxt()
             End Try
         Else
             message = "{ success:false, msg1:'-1',msg:'La Session de Usuario ha finalizado por falta de actividad'}"
@@ -356,15 +356,15 @@ Partial Public Class remote
             stream.Dispose()
             Dim flag As Boolean = False
             Dim userId As String = Session("usrId").ToString()
-            Dim dic As Dictionary(Of String, Byte()) = Data.d(userId)
+            Dim dic As Dictionary(Of String, Byte()) = Data.PDFPagosPorUsuario(userId)
             For i As Integer = 0 To ListPagos.Count - 1
                 Dim file As Byte() = dic(ListPagos(i).LlavePago)
                 If Not DataAccess.insFacturaAPagos(ListFacturas(i), file, ListPagos(i)) Then
                     message = "{ success:false, msg1:'0',msg:'No se pudo aplicar el pago, favor de validar, Error Interno de sistema, Favor de intentar mas tarde y/o contacte al equipo de soporte tecnico.'}"
-                    l.Clase = "DataAccess"
-                    l.MetodoFuncion = "insFacturaAPagos"
-                    l.Error = DataAccess._daError.Replace("'", "").Replace(Chr(13), "").Replace(Chr(13) & Chr(10), "").Replace(Chr(10), "")
-                    l.LogTxt()
+                    log.Clase = "DataAccess"
+                    log.MetodoFuncion = "insFacturaAPagos"
+                    log.Error = DataAccess._daError.Replace("'", "").Replace(Chr(13), "").Replace(Chr(13) & Chr(10), "").Replace(Chr(10), "")
+                    log.LogTxt()
                     flag = False
                     Exit For
                 Else
@@ -373,16 +373,16 @@ Partial Public Class remote
                 End If
             Next
             If flag Then
-                If Data.d.ContainsKey(userId) Then
-                    Data.d.Remove(userId)
+                If Data.PDFPagosPorUsuario.ContainsKey(userId) Then
+                    Data.PDFPagosPorUsuario.Remove(userId)
                 End If
             End If
         Catch ex As Exception
             message = "{ success:false, msg1:'0',msg:'Error Interno de sistema, Favor de intentar mas tarde y/o contacte al equipo de soporte tecnico.'}"
-            l.Clase = "remote"
-            l.MetodoFuncion = "ConfirmaAplicarPagosAFactura"
-            l.Error = ex.Message.Replace("'", "").Replace(Chr(10), " ").Replace(Chr(13), " ").Replace(Chr(34), "")
-            l.LogTxt()
+            log.Clase = "remote"
+            log.MetodoFuncion = "ConfirmaAplicarPagosAFactura"
+            log.Error = ex.Message.Replace("'", "").Replace(Chr(10), " ").Replace(Chr(13), " ").Replace(Chr(34), "")
+            log.LogTxt()
         End Try
         Response.ContentType = "text/html"
         Response.Write(message)

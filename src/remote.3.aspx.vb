@@ -307,7 +307,6 @@ Partial Public Class remote
     End Sub
 
     Public Sub insBanco()
-        Dim slc As Start = New Start
         Dim rfc As String
         Dim nombre As String
         Dim cuenta As String
@@ -462,7 +461,6 @@ Partial Public Class remote
             facturaId = Me.Request.Params("facturaId").Trim()
         End If
         Dim data As New DataTable
-        Dim slc As Start = New Start
         Dim stw As New StringWriter()
         Dim json As New JsonTextWriter(stw)
 

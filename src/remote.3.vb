@@ -6,8 +6,6 @@ Imports System.Data.SqlClient
 Partial Public Class remote
     Inherits System.Web.UI.Page
 
-    Private a As SerializacionCfdi33.Comprobante33.Comprobante
-
     Public Sub loadMoneda()
         Dim HayInfo As Boolean = New Boolean
         Dim daTable As New DataTable
@@ -97,17 +95,17 @@ Partial Public Class remote
                 result = "{ success:true, msg1:'0',msg:'Pago Rechazado Correctamente.'}"
             Else
                 result = "{ success:false, msg1:'0',msg:'Error Interno de sistema, Favor de intentar mas tarde y/o contacte al equipo de soporte tecnico.'}"
-                l.Clase = "DataAccess"
-                l.MetodoFuncion = "updRechazoPago"
-                l.Error = DataAccess._daError.Replace("'", "").Replace(vbCr, "").Replace(vbCrLf, "").Replace(vbLf, "")
-                l.LogTxt()
+                log.Clase = "DataAccess"
+                log.MetodoFuncion = "updRechazoPago"
+                log.Error = DataAccess._daError.Replace("'", "").Replace(vbCr, "").Replace(vbCrLf, "").Replace(vbLf, "")
+                log.LogTxt()
             End If
         Catch ex As Exception
             result = "{ success:false, msg1:'0',msg:'Error Interno de sistema, Favor de intentar mas tarde y/o contacte al equipo de soporte tecnico.'}"
-            l.Clase = "remote"
-            l.MetodoFuncion = "updRechazoPago"
-            l.Error = ex.Message.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace(Chr(34), "")
-            l.LogTxt()
+            log.Clase = "remote"
+            log.MetodoFuncion = "updRechazoPago"
+            log.Error = ex.Message.Replace("'", "").Replace(vbLf, " ").Replace(vbCr, " ").Replace(Chr(34), "")
+            log.LogTxt()
         End Try
         Response.ContentType = "text/html"
         Response.Write(result)
@@ -311,7 +309,7 @@ Partial Public Class remote
         Dim notaId As String = String.Empty
         Dim saldoNotaGuardar As String = String.Empty
         Dim saldoFactura As Decimal
-        Dim metodoPagoFactura As String = String.Empty
+        Dim tipoCambioFactura As String = String.Empty
         Dim listaFacturas As String()
         Dim saldoNota As Double = 0
         Dim saldo2 As Double = 0
@@ -373,7 +371,7 @@ Partial Public Class remote
                                     If (Not String.IsNullOrEmpty(listaFacturas(i))) Then
                                         facturaId = datosFactura(0)
                                         saldoNota = Convert.ToDouble(datosFactura(1))
-                                        metodoPagoFactura = datosFactura(2)
+                                        tipoCambioFactura = datosFactura(2)
                                         saldoFactura = Convert.ToDouble(datosFactura(3))
                                         If saldo2 < saldoNotaGuardar Then
                                             estatusNota = 2
@@ -389,7 +387,7 @@ Partial Public Class remote
                                             resp = "{ success:false, msg1:'0',msg:'El total de la Nota con facturaId: " + System.Web.HttpUtility.JavaScriptStringEncode(notaId) + ", no puede ser mayor al Saldo de la misma '}"
                                             Exit For
                                         Else
-                                            If (Not DataAccess.insFacturasNota(notaId, New Decimal(saldoNota), facturaId, metodoPagoFactura, estatusFactura, estatusNota, saldoNota, DateTime.Now.ToString("yyyyMMdd"), Session.Item("usuario"))) Then
+                                            If (Not DataAccess.insFacturasNota(notaId, New Decimal(saldoNota), facturaId, tipoCambioFactura, estatusFactura, estatusNota, saldoNota, DateTime.Now.ToString("yyyyMMdd"), Session.Item("usuario"))) Then
                                                 resp = "{ success:false, msg:'0',msg:'" + DataAccess._daError.Replace("'", "").Replace(vbCr, "").Replace(vbCrLf, "").Replace(vbLf, "") + "'}"
                                                 flagGenerarNueva = False
                                                 Exit For

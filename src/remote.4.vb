@@ -266,10 +266,10 @@ Partial Public Class remote
         Else
             msg = "{ success:false, msg1:'1',msg:'Error Interno de sistema, Favor de intentar mas tarde y/o contacte al equipo de soporte tecnico.'}"
 
-            l.Clase = "DataAccess"
-            l.MetodoFuncion = "getPagoEdit"
-            l.Error = DataAccess._daError.Replace("'", "").Replace(vbCr, "").Replace(vbCrLf, "").Replace(vbLf, "")
-            l.LogTxt()
+            log.Clase = "DataAccess"
+            log.MetodoFuncion = "getPagoEdit"
+            log.Error = DataAccess._daError.Replace("'", "").Replace(vbCr, "").Replace(vbCrLf, "").Replace(vbLf, "")
+            log.LogTxt()
         End If
         Response.ContentType = "text/html"
         Response.Write(msg)

@@ -37,7 +37,6 @@ Partial Public Class remote
             facturaId = Request.Params("facturaId").Trim()
         End If
         Dim dt As New DataTable
-        Dim objStart As New Start
         Dim sw As New StringWriter()
         Dim writer As New JsonTextWriter(sw)
         If DataAccess.getRechazo(rfcE, rfcR, fecha1, fecha2, campoOrden, ordenDir, estatus, dt) Then
@@ -107,7 +106,7 @@ Partial Public Class remote
         Dim s As Stream = New MemoryStream(fileBytes)
         Dim sr As New StreamReader(s)
         Dim ValidarCFD As New ValidarCFD()
-        Dim l As New LogError
+        Dim log As New LogError
         Dim usuario = Session.Item("usuario")
         If Not String.IsNullOrEmpty(usuario) Then
             s.Seek(0, SeekOrigin.Begin)
@@ -124,10 +123,10 @@ Partial Public Class remote
                     ValidarCFD._resultado = ValidarCFD._resultado.Replace("""", "").Replace("'", "")
                     result = "{""success"":false,""error"":""" & ValidarCFD._resultado & """}"
                     resultMsg = "Comprobante Invalido <br><br>" & ValidarCFD._resultado.Replace("'", "").Replace(Chr(10), " ").Replace(Chr(13), " ").Replace("""", "")
-                    l.Clase = "remote"
-                    l.MetodoFuncion = "ValidarCFD"
-                    l.Error = ValidarCFD._resultado.Replace("'", "").Replace(Chr(10), " ").Replace(Chr(13), " ").Replace("""", "")
-                    l.LogTxt()
+                    log.Clase = "remote"
+                    log.MetodoFuncion = "ValidarCFD"
+                    log.Error = ValidarCFD._resultado.Replace("'", "").Replace(Chr(10), " ").Replace(Chr(13), " ").Replace("""", "")
+                    log.LogTxt()
                 End If
                 result_correo = ValidarCFD.enviaCorreo(resultMsg.Replace("'", "").Replace(Chr(10), " ").Replace(Chr(13), " ").Replace("""", ""))
             Else
@@ -197,8 +196,8 @@ Partial Public Class remote
     Public Sub limpiarDiccionarioPDF()
         Dim result As String = String.Empty
         Dim UsuarioId As String = Session.Item("usrId").ToString
-        If Data.d.ContainsKey(UsuarioId) Then
-            Data.d.Remove(UsuarioId)
+        If Data.PDFPagosPorUsuario.ContainsKey(UsuarioId) Then
+            Data.PDFPagosPorUsuario.Remove(UsuarioId)
         End If
         result = "{ success:true, msg:'Correcto'}"
         Response.ContentType = "text/html"
@@ -214,29 +213,28 @@ Partial Public Class remote
                 Dim UsuarioId As String = Session.Item("usrId").ToString
                 Dim hpf As HttpPostedFile = Request.Files(0)
                 Dim pdfbyte(hpf.ContentLength - 1) As Byte
-                Dim arhivo_bytes As Stream = hpf.InputStream
-                arhivo_bytes.Read(pdfbyte, 0, hpf.ContentLength)
-                If Data.d.ContainsKey(UsuarioId) Then
-                    Dim DiccionarioPDFPagos As System.Collections.Generic.Dictionary(Of String, Byte()) = Data.d(UsuarioId)
+                hpf.InputStream.Read(pdfbyte, 0, hpf.ContentLength)
+                If Data.PDFPagosPorUsuario.ContainsKey(UsuarioId) Then
+                    Dim DiccionarioPDFPagos As System.Collections.Generic.Dictionary(Of String, Byte()) = Data.PDFPagosPorUsuario(UsuarioId)
                     If DiccionarioPDFPagos.ContainsKey(LlavePago) Then
                         DiccionarioPDFPagos.Remove(LlavePago)
                     End If
                     DiccionarioPDFPagos.Add(LlavePago, pdfbyte)
-                    Data.d.Remove(UsuarioId)
-                    Data.d.Add(UsuarioId, DiccionarioPDFPagos)
+                    Data.PDFPagosPorUsuario.Remove(UsuarioId)
+                    Data.PDFPagosPorUsuario.Add(UsuarioId, DiccionarioPDFPagos)
                 Else
                     Dim DiccionarioPDFPagos As New System.Collections.Generic.Dictionary(Of String, Byte())
                     DiccionarioPDFPagos.Add(LlavePago, pdfbyte)
-                    Data.d.Add(UsuarioId, DiccionarioPDFPagos)
+                    Data.PDFPagosPorUsuario.Add(UsuarioId, DiccionarioPDFPagos)
                 End If
             End If
             result = "{ success:true, msg1:'0',msg:'Registro Cargado Correctamente'}"
         Catch ex As Exception
             result = "{ success:true, msg1:'1',msg:'Error Interno de sistema, Favor de intentar mas tarde y/o contacte al equipo de soporte tecnico.'}"
-            l.Clase = "remote"
-            l.MetodoFuncion = "loadFilePagos"
-            l.Error = ex.Message.Replace("'", "").Replace(Chr(10), " ").Replace(Chr(13), " ").Replace("""", "")
-            l.LogTxt()
+            log.Clase = "remote"
+            log.MetodoFuncion = "loadFilePagos"
+            log.Error = ex.Message.Replace("'", "").Replace(Chr(10), " ").Replace(Chr(13), " ").Replace("""", "")
+            log.LogTxt()
         End Try
         Response.ContentType = "text/html"
         Response.Write(result)
@@ -246,13 +244,13 @@ Partial Public Class remote
         Dim result As String = String.Empty
         Dim UsuarioId As String = Session.Item("usrId").ToString
         Dim LlavePago As String = Request.Params("LlavePago").Trim
-        If Data.d.ContainsKey(UsuarioId) Then
-            Dim DiccionarioPDFPagos As System.Collections.Generic.Dictionary(Of String, Byte()) = Data.d(UsuarioId)
+        If Data.PDFPagosPorUsuario.ContainsKey(UsuarioId) Then
+            Dim DiccionarioPDFPagos As System.Collections.Generic.Dictionary(Of String, Byte()) = Data.PDFPagosPorUsuario(UsuarioId)
             If DiccionarioPDFPagos.ContainsKey(LlavePago) Then
                 DiccionarioPDFPagos.Remove(LlavePago)
             End If
-            Data.d.Remove(UsuarioId)
-            Data.d.Add(UsuarioId, DiccionarioPDFPagos)
+            Data.PDFPagosPorUsuario.Remove(UsuarioId)
+            Data.PDFPagosPorUsuario.Add(UsuarioId, DiccionarioPDFPagos)
         End If
         result = "{ success:true, msg:'Correcto'}"
         Response.ContentType = "text/html"
@@ -362,29 +360,27 @@ Partial Public Class remote
                             If estado.Equals("true") Then
                                 Dim hpf As HttpPostedFile = Request.Files(0)
                                 Dim pdfbyte(hpf.ContentLength - 1) As Byte
-                                Dim arhivo_bytes As Stream = hpf.InputStream
-                                arhivo_bytes.Read(pdfbyte, 0, hpf.ContentLength)
-                                Dim Myfilebyte() As Byte = pdfbyte
-                                If Data.d.ContainsKey(UsuarioId) Then
-                                    Data.d.Remove(UsuarioId)
+                                hpf.InputStream.Read(pdfbyte, 0, hpf.ContentLength)
+                                If Data.PDFPagosPorUsuario.ContainsKey(UsuarioId) Then
+                                    Data.PDFPagosPorUsuario.Remove(UsuarioId)
                                     Dim DiccionarioPDFPagos As New System.Collections.Generic.Dictionary(Of String, Byte())
-                                    DiccionarioPDFPagos.Add(LlavePago, Myfilebyte)
-                                    Data.d.Add(UsuarioId, DiccionarioPDFPagos)
+                                    DiccionarioPDFPagos.Add(LlavePago, pdfbyte)
+                                    Data.PDFPagosPorUsuario.Add(UsuarioId, DiccionarioPDFPagos)
                                 Else
                                     Dim DiccionarioPDFPagos As New System.Collections.Generic.Dictionary(Of String, Byte())
-                                    DiccionarioPDFPagos.Add(LlavePago, Myfilebyte)
-                                    Data.d.Add(UsuarioId, DiccionarioPDFPagos)
+                                    DiccionarioPDFPagos.Add(LlavePago, pdfbyte)
+                                    Data.PDFPagosPorUsuario.Add(UsuarioId, DiccionarioPDFPagos)
                                 End If
                             Else
-                                If Data.d.ContainsKey(UsuarioId) Then
-                                    Dim DiccionarioPDFPagos As System.Collections.Generic.Dictionary(Of String, Byte()) = Data.d(UsuarioId)
+                                If Data.PDFPagosPorUsuario.ContainsKey(UsuarioId) Then
+                                    Dim DiccionarioPDFPagos As System.Collections.Generic.Dictionary(Of String, Byte()) = Data.PDFPagosPorUsuario(UsuarioId)
                                     If DiccionarioPDFPagos.ContainsKey(LlavePago) Then
                                         Dim pdfbytes() As Byte
                                         pdfbytes = DiccionarioPDFPagos(LlavePago)
                                         Dim diccionarioPDF As New System.Collections.Generic.Dictionary(Of String, Byte())
                                         diccionarioPDF.Add(LlavePago, pdfbytes)
-                                        Data.d.Remove(UsuarioId)
-                                        Data.d.Add(UsuarioId, diccionarioPDF)
+                                        Data.PDFPagosPorUsuario.Remove(UsuarioId)
+                                        Data.PDFPagosPorUsuario.Add(UsuarioId, diccionarioPDF)
                                     End If
                                 End If
                             End If
@@ -396,10 +392,10 @@ Partial Public Class remote
                 End If
             Catch ex As Exception
                 result = "{ success:true, msg1:'1',msg:'Error Interno de sistema, Favor de intentar mas tarde y/o contacte al equipo de soporte tecnico.'}"
-                l.Clase = "remote"
-                l.MetodoFuncion = "aplicarFacturasAPago"
-                l.Error = ex.Message.Replace("'", "").Replace(Chr(10), " ").Replace(Chr(13), " ").Replace("""", "")
-                l.LogTxt()
+                log.Clase = "remote"
+                log.MetodoFuncion = "aplicarFacturasAPago"
+                log.Error = ex.Message.Replace("'", "").Replace(Chr(10), " ").Replace(Chr(13), " ").Replace("""", "")
+                log.LogTxt()
             End Try
         Else
             result = "{ success:true, msg1:'-1',msg:'La Session de Usuario ha finalizado por falta de actividad'}"

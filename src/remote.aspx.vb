@@ -27,7 +27,7 @@ Partial Public Class remote
     Dim ValidarCFD As New ValidarCFD
     Dim DataAccess As New DataAccess
     Dim Mail As New Mail
-    Dim l As New LogError
+    Dim log As New LogError
 
     Private Sub Page_Error(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Error
 
@@ -201,7 +201,7 @@ Partial Public Class remote
                         Session("usrRfc") = dt.Rows(0).Item("401rfcE").ToString.Trim
                         Session("usrRfc2") = dt.Rows(0).Item("401rfcR").ToString.Trim
                         Session("usrTaxId") = dt.Rows(0).Item("401taxId").ToString.Trim
-                        Session("version") = v.h
+                        Session("version") = v.Version
                         success = "{ success:true, msg:'Correcto'}"
                     Else
                         success = "{ success:false, msg:' Usuario y/o contraseña incorrectos'}"
@@ -216,10 +216,10 @@ Partial Public Class remote
             error_msg = EncriptacionAES.strResultado
             success = "{ success:false, msg1:'1',msg:'Error Interno de sistema, Favor de intentar mas tarde y/o contacte al equipo de soporte tecnico.'}"
 
-            l.Clase = "remote"
-            l.MetodoFuncion = "login"
-            l.Error = error_msg
-            l.LogTxt()
+            log.Clase = "remote"
+            log.MetodoFuncion = "login"
+            log.Error = error_msg
+            log.LogTxt()
         End If
 
         Response.ContentType = "text/html"
